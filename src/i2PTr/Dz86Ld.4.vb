@@ -1,0 +1,446 @@
+Imports System.Collections.Concurrent
+
+Namespace i2PTr
+    Partial Public Class Dz86Ld '' Watch Parties
+
+        Private Sub UpdateConnectionsMonitor(userId As String)
+
+            Dim user = GetUserProfile(userId)
+
+            ' Unknown user ids return before anything is logged.
+            If user Is Nothing Then Return
+
+            ' Only online users are passed to the streaming service. Offline users still get the
+            ' log line.
+            If user.IsOnline Then
+                StreamingService.UpdateConnectionsMonitor(userId)
+            End If
+
+            LogMessage($"Updated access connections monitor for user: {userId}")
+
+        End Sub
+
+        Private Sub MonitorAccessConnections(Partyid As String)
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = Partyid)
+
+            If watchParty Is Nothing Then Return
+
+            LogMessage($"Monitored access connections monitor for party: {watchParty.PartyId}")
+
+        End Sub
+
+        Private Sub ProcessMetricsAccessMonitor()
+
+            Dim metrics As Dictionary(Of String, Object) = New Dictionary(Of String, Object)()
+
+            ' Counts every user in UserDatabase, not only the members of one party.
+            metrics.Add("total_users", UserDatabase.Count)
+
+            AnalyticsEngine.RecordEvent("AnalyticsMetricsAccessMonitor", metrics)
+
+            LogMessage("Processed analytics metrics access monitor")
+
+        End Sub
+
+        Private Sub ValidateAccessConnections(userId As String)
+
+            Dim user = GetUserProfile(userId)
+
+            If user Is Nothing Then Return
+
+            LogMessage($"Validated access connections monitor for user: {userId}")
+
+        End Sub
+
+        Private Sub ProcessMonitoredAccessConnectionsMonitor(partyId As String)
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return
+
+            Dim monitoredAccessPartyPoints As String = CStr(GetStateStore()(watchParty))
+
+        End Sub
+
+        Public Sub DistributeStreamOptimized(partyId As String, streamData As Object)
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return
+
+            Dim distributionTasks = New Object()
+
+            Dim distributionLock = New Object()
+
+            ' The SyncLock wraps the whole loop body, so participants are handled one at a time
+            ' even under Parallel.ForEach. The lock object is created on each call, so it does not
+            ' exclude a concurrent call for the same party.
+            Parallel.ForEach(watchParty.Participants, Sub(userId)
+                                                          SyncLock distributionLock
+                                                              Dim user = GetUserProfile(userId)
+
+                                                              If user IsNot Nothing Then
+
+                                                                  ' A user with no "stream_quality" entry gets "auto"
+                                                                  ' written into their preferences as a side effect of
+                                                                  ' this read.
+                                                                  Dim quality = user.Preferences.GetOrAdd("stream_quality", Function() "auto")
+
+                                                                  StreamingService.DistributeStreamData0(userId, streamData)
+
+                                                              End If
+
+                                                          End SyncLock
+
+                                                      End Sub)
+
+            LogMessage($"Stream distribution optimized for party {partyId} with {distributionTasks.Count} nodes")
+
+        End Sub
+
+        Public Sub SynthesizeTimeline(partyId As String, events As List(Of Object))
+
+            Dim watchParty = ActiveWatchParties.Find(Function(p) p.PartyId = partyId)
+
+            ' Unlike the other lookups here, a missing party throws instead of returning quietly.
+            If watchParty Is Nothing Then Throw New InvalidOperationException("Party not found")
+
+            Dim synthesizeLock = New Object()
+
+            ' List.ForEach runs on the calling thread in list order, so events reach
+            ' SynthesizeTimeline0 in the order given.
+            events.ForEach(Sub(evt)
+                               SyncLock synthesizeLock
+                                   StreamingService.SynthesizeTimeline0(partyId, evt)
+
+                               End SyncLock
+
+                           End Sub)
+
+            LogMessage($"Timeline synchronized for party {partyId} with {events.Count} events")
+
+        End Sub
+
+        Public Sub ModerateChat(partyId As String, messages As Object)
+
+            Dim partyMessages = GetPartyMessages(partyId, 100)
+
+            Dim moderationResults = New BlockingCollection(Of ModerationResult)()
+
+            partyMessages.ForEach(Sub(message)
+
+                                      Dim mt = StreamingService.GenerateModeration0(partyId, message.GroupId, message)
+
+                                  End Sub)
+
+            Dim processingLock = New Object()
+
+            ' After CompleteAdding, any further Add to this collection throws
+            ' InvalidOperationException.
+            moderationResults.CompleteAdding()
+
+            LogMessage($"Chat moderation completed for party {partyId}")
+
+        End Sub
+
+        Public Sub DistributeInteractiveRewards(partyId As String, rewardData As Object)
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return
+
+            Dim distributionLock = New Object()
+
+            Dim rewardDistributions = New Dictionary(Of String, Integer)()
+
+            For Each userId In watchParty.Participants
+
+                Dim rewardContext = New Object()
+
+                Dim calculatePoints = distributionLock.CalculatePoints(rewardContext)
+
+                ' Dictionary.Add throws ArgumentException if a participant id appears twice, and
+                ' users earlier in the loop keep their updated points.
+                rewardDistributions.Add(userId, calculatePoints)
+
+                Dim user = GetUserProfile(userId)
+
+                If user IsNot Nothing Then
+
+                    ' Points overwrite any earlier "reward_points" value rather than adding to it.
+                    ' They are stored as text because Preferences maps strings to strings.
+                    user.Preferences.AddOrUpdate("reward_points", calculatePoints.ToString(), Function(k, v) calculatePoints.ToString())
+
+                    UpdateUserProfile(user)
+
+                End If
+
+            Next
+
+            LogMessage($"Distributed {rewardDistributions.Count} reward points for party {partyId}")
+
+        End Sub
+
+        Public Sub DistributeReward1InteractiveRewards(partyId As String, rewardData As Object)
+
+            Dim watchParty = ActiveWatchParties.Find(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return
+
+            Dim distributionLock = New Object()
+
+            Dim rewardTasks = New List(Of Task)()
+
+            For Each userId In watchParty.Participants
+                Dim user = GetUserProfile(userId)
+
+                Dim userPreferences = user?.Preferences
+
+                Dim task = New Object()
+
+            Next
+
+        End Sub
+
+        Public Sub AggregateEngagementTrends(partyId As String, timeWindow As TimeSpan)
+
+            Dim aggregationLock = New Object()
+
+            ' The window counts back from the current UTC time. For example, 3 hours at 15:00 UTC
+            ' starts at 12:00.
+            Dim metrics = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.Subtract(timeWindow))
+
+            Dim trends = aggregationLock.ProcessMetrics(metrics)
+
+            Dim trendKey = New Object()
+
+            Dim trendData = GetStateStore()(trendKey)
+
+            ' TotalHours is fractional, so a 90-minute window logs as 1.5.
+            LogMessage($"Engagement trends analyzed for party {partyId} over {timeWindow.TotalHours} hours")
+
+        End Sub
+
+        Public Sub DistributeBookmark(partyId As String, userId As String, bookmarkData As Object)
+
+            Dim user = GetUserProfile(userId)
+
+            If user Is Nothing Then Return
+
+            ' A user without bookmarks is first seeded with the empty JSON array "[]" so the
+            ' deserialize step always has input.
+            Dim streamData = user.Preferences.GetOrAdd("bookmarks", Function() "[]")
+
+            Dim bookmarks = DeserializeJson(Of ConcurrentBag(Of Object))(CStr(streamData))
+
+            bookmarks.Add(bookmarkData)
+
+            ' TryUpdate replaces the value only if "bookmarks" still equals the string read above.
+            ' If another writer changed it in between, that value stays and this bookmark is not
+            ' stored.
+            user.Preferences.TryUpdate("bookmarks", GetStateStore()(bookmarks), streamData)
+
+            UpdateUserProfile(user)
+
+            LogMessage($"Bookmark added for user {userId} in party {partyId}")
+
+        End Sub
+
+        Public Sub OptimizeStreamDistribution(partyId As String, streams As List(Of Object))
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return
+
+            Dim optimizationLock = New Object()
+
+            Dim processingTasks = New ConcurrentBag(Of Task)()
+
+            For Each stream In streams
+
+                Dim task = New Object()
+
+                processingTasks.Add(task)
+
+            Next
+
+            LogMessage($"Stream distribution optimized for party {partyId} with {streams.Count} nodes")
+
+        End Sub
+
+        Public Sub SynchronizeTimeline1(partyId As String, events As Object)
+
+            Dim watchParty = ActiveWatchParties.Find(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return
+
+            Dim [syncLock] = New Object()
+
+            Dim syncTasks = New ConcurrentDictionary(Of String, Object)()
+
+            Dim syncState = New Object()
+
+            LogMessage($"Timeline synchronized for party {partyId} with {events.Count} events")
+
+        End Sub
+
+        Public Function GenerateEngagementRecommendations(userId As String, partyId As String) As List(Of Object)
+
+            Dim user = GetUserProfile(userId)
+
+            ' An unknown user gets an empty list rather than Nothing, so callers can enumerate the
+            ' result without a null check.
+            If user Is Nothing Then Return New List(Of Object)()
+
+            Dim recLock = New Object()
+
+            Dim Recommendation = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.AddDays(-7))
+
+            Dim recommendations = recLock.GenerateRecommendations(Recommendation)
+
+            ' Keeps at most 10 relevant items, in the order returned, and fewer when fewer are
+            ' relevant.
+            Dim topRecommendations = recommendations.Where(Function(x) x.IsRelevant).Take(10).ToList()
+
+            Return topRecommendations
+
+        End Function
+
+        Public Function BuildEngagementRenderer(partyId As String) As Object
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            ' A missing party yields a new plain Object, not Nothing.
+            If watchParty Is Nothing Then Return New Object()
+
+            Dim rendererLock = New Object()
+
+            Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.GetParticipantStream(userId)).ToList()
+
+            Dim rendering = rendererLock.Evaluate(participantStreams)
+
+            Return rendering
+
+        End Function
+
+        Public Function GenerateEngagementVisuals(partyId As String, visualOptions As Object) As Object
+
+            Dim visualLock = New Object()
+
+            Dim visuals = New Object()
+
+            Dim rendering = visualLock.BuildRender(visuals)
+
+            Return rendering
+
+        End Function
+
+        Public Function ProjectEngagementGrowth(partyId As String, timeHorizon As TimeSpan) As Object
+
+            Dim analyticsLock = New Object()
+
+            Dim messages = GetPartyMessages(partyId, 1000)
+
+            ' Cutoff is now minus the horizon. For example, a 2-hour horizon evaluated at 14:00
+            ' UTC keeps messages stamped 12:00 or later.
+            Dim timeframe = DateTime.UtcNow.Subtract(timeHorizon)
+
+            ' Only messages among those fetched above are filtered, so older ones beyond the fetch
+            ' are never considered.
+            Dim sentimentScores = messages.Where(Function(m) m.Time >= timeframe).[Select](Function(m) DirectCast(m, Object)).ToList()
+
+            Dim forecasts = analyticsLock.AggregateSentiments(sentimentScores)
+
+            Return forecasts
+
+        End Function
+
+        Public Function AnalyzeEngagementActivity(partyId As String, timeWindow As Integer) As List(Of Object)
+
+            Dim activityAnalysisLock = New Object()
+
+            ' Metrics cover the 24 hours before the current UTC time.
+            Dim metrics = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.AddDays(-1))
+
+            Dim events = GetPartyMessages(partyId, 500)
+
+            Dim activities = activityAnalysisLock.ProcessEvents(metrics, events)
+
+            Return activities
+
+        End Function
+
+        Public Function ProcessEngagementEvents(partyId As String, eventType As Object) As Object
+
+            Dim eventLock = New Object()
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return New Object()
+
+            Dim handling = New Object()
+
+            Dim processingTasks = New List(Of Task)()
+
+            For Each userId In watchParty.Participants
+
+                Dim task = New Object()
+
+                processingTasks.Add(task)
+
+            Next
+
+            Return handling
+
+        End Function
+
+        Public Function ForecastEngagementGrowth(partyId As String, forecastDays As Integer) As Object
+
+            Dim growthModel = New Object()
+
+            ' Metrics are fetched before the party lookup, so this call happens even when the
+            ' party is missing.
+            Dim metrics = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.AddDays(-30))
+
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            If watchParty Is Nothing Then Return New Object()
+
+            Dim projection = growthModel.ProjectGrowth(metrics, watchParty.Participants.Count)
+
+            Return projection
+
+        End Function
+
+        Public Function GenerateAnalytics(partyId As String, userId As String) As Object
+
+            Dim partyUserAnalytics = New Object()
+
+            Dim analyticsGraph = New Object()
+
+            ' Where is deferred, so the user filter runs only when BuildGraph enumerates it.
+            Dim userMessages = GetPartyMessages(partyId, 200).Where(Function(m) m.UserId = userId)
+
+            Dim graph = partyUserAnalytics.BuildGraph(analyticsGraph, userMessages)
+
+            Return graph
+
+        End Function
+
+        Partial Private Class DecentralizedUser
+
+            Public Sub New()
+                ' Preferences is created here, so users built through this constructor never hand
+                ' GetOrAdd or AddOrUpdate a null dictionary.
+                Preferences = New ConcurrentDictionary(Of String, String)()
+            End Sub
+
+            Public Property UserId As String
+
+            Public Property Username As String
+
+        End Class
+
+    End Class
+End Namespace
