@@ -13,7 +13,7 @@ Partial Public Class Dz86Ld
             ' LastActivity is written with DateTime.UtcNow, so it must stay in UTC for this
             ' subtraction to hold. A future LastActivity gives a negative span and never logs out.
             If DateTime.UtcNow.Subtract(user.LastActivity).TotalMinutes > 30 Then
-                UpdateUserStatus(username, UserStatus.Logout)
+                HandleUserSession(username, y9PLb8c.Logout)
             End If
         End If
     End Sub
@@ -25,14 +25,14 @@ Partial Public Class Dz86Ld
         }
         ' The counts are read when this runs. ChatMessages.Count is the number of queued messages
         ' at that moment.
-        AnalyticsEngine.TrackEvent("UsageReport", metrics)
-        LogEvent("Generated platform usage report")
+        AnalyticsEngine.x0Z9DyS("UsageReport", metrics)
+        LogInfo("Generated platform usage report")
     End Sub
 
     Private Sub ProcessStreamAccess(ByVal username As String, ByVal party As String)
         ' FirstOrDefault returns the first party with this Id, or Nothing. If Ids repeat, only the
         ' first match is ever checked.
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         ' OrElse short-circuits, so IsActive is never read on Nothing. A missing party and an
         ' inactive one raise the same exception, so callers cannot tell them apart.
         If watchParty Is Nothing OrElse Not watchParty.IsActive Then
@@ -43,8 +43,8 @@ Partial Public Class Dz86Ld
     Private Sub ProcessStreamFeedback(ByVal party As String, ByVal feedback As String)
         ' The payload is an anonymous object with Party and Feedback properties, not the
         ' dictionary shape used by the other events.
-        AnalyticsEngine.TrackEvent("StreamFeedback", New With {.Party = party, .Feedback = feedback})
-        LogEvent($"Processed stream feedback for party: {party}")
+        AnalyticsEngine.x0Z9DyS("StreamFeedback", New With {.Party = party, .Feedback = feedback})
+        LogInfo($"Processed stream feedback for party: {party}")
     End Sub
 
     Private Sub ProcessAnalyticsUpdate()
@@ -53,17 +53,17 @@ Partial Public Class Dz86Ld
             {"track_interval", "60"},
             {"max_metrics", "10000"}
         }
-        AnalyticsEngine.TrackEvent("ConfigUpdate", config)
-        LogEvent("Updated analytics configuration")
+        AnalyticsEngine.x0Z9DyS("ConfigUpdate", config)
+        LogInfo("Updated analytics configuration")
     End Sub
 
     Private Sub ProcessPartyTermination(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party IsNot Nothing Then
-            ' The log line is written only after ClosePartySession returns. If the close throws,
+            ' The log line is written only after EndWatchParty returns. If the close throws,
             ' no termination is logged.
-            ClosePartySession(party)
-            LogEvent($"Terminated party: {partyId}")
+            EndWatchParty(party)
+            LogInfo($"Terminated party: {partyId}")
         End If
     End Sub
 
@@ -72,11 +72,11 @@ Partial Public Class Dz86Ld
         If user IsNot Nothing Then
             ' Activity is refreshed only when the session validates. On failure LastActivity stays
             ' old, so the user remains due for the idle logout.
-            If SecurityManager.ValidateSession(username) Then
-                ' The timestamp is set before PersistUserData so the stored copy carries the new
+            If SecurityManager.Sy81RtN(username) Then
+                ' The timestamp is set before SaveUser so the stored copy carries the new
                 ' time.
                 user.LastActivity = DateTime.UtcNow
-                PersistUserData(user)
+                SaveUser(user)
             End If
         End If
     End Sub
@@ -85,59 +85,59 @@ Partial Public Class Dz86Ld
         Dim user = GetUser(username)
         If user IsNot Nothing Then
             Dim cacheKey = $"user_{username}"
-            Dim userData As String = ArchiveData()(user)
-            LogEvent($"Cached data for user: {username}")
+            Dim userData As String = GetSerializer()(user)
+            LogInfo($"Cached data for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartySettings(ByVal partyId As String, ByVal settings As Dictionary(Of String, String))
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party IsNot Nothing Then
-            LogEvent($"Updated settings for party: {partyId}")
+            LogInfo($"Updated settings for party: {partyId}")
         End If
     End Sub
 
     Private Sub ProcessChatActivity(ByVal party As String)
         Dim activity As Integer
         If activity > 100 Then
-            LogEvent($"High chat activity detected in party: {party}")
+            LogInfo($"High chat activity detected in party: {party}")
         End If
     End Sub
 
     Private Sub ProcessStreamQuality(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
+        Dim metrics = GetPartyAnalytics(party)
         Dim quality As Integer
         If quality < 480 Then
-            LogEvent($"Low stream quality detected for party: {party}")
+            LogInfo($"Low stream quality detected for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessPartyData(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party IsNot Nothing Then
-            UpdatePartyParticipants(party)
-            LogEvent($"Updated participants for party: {partyId}")
+            BroadcastPartyUpdate(party)
+            LogInfo($"Updated participants for party: {partyId}")
         End If
     End Sub
 
     Private Sub ProcessStreamReconnect(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            StreamingService.Connect(party)
-            LogEvent($"Reconnected stream for party: {party}")
+            StreamingService.f7KMs5t(party)
+            LogInfo($"Reconnected stream for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessUserSettings(ByVal username As String, ByVal settings As Dictionary(Of String, String))
         Dim user = GetUser(username)
         If user IsNot Nothing Then
-            UpdateUserSettings(username, settings)
-            LogEvent($"Processed settings for user: {username}")
+            UpdateUserPreferences(username, settings)
+            LogInfo($"Processed settings for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessChatAccess(ByVal username As String, ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         ' The user must be listed in Participants. A missing party and a non-member both end in
         ' the same UnauthorizedAccessException.
         If watchParty Is Nothing OrElse Not watchParty.Participants.Contains(username) Then
@@ -146,10 +146,10 @@ Partial Public Class Dz86Ld
     End Sub
 
     Private Sub ProcessPartyDataCaching(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party IsNot Nothing Then
-            Dim archive As String = ArchiveData()(party)
-            LogEvent($"Archived data for party: {partyId}")
+            Dim archive As String = GetSerializer()(party)
+            LogInfo($"Archived data for party: {partyId}")
         End If
     End Sub
 
@@ -159,17 +159,17 @@ Partial Public Class Dz86Ld
             {"total_users", UserDatabase.Count}
         }
         ' This reports UserDatabase.Count, which covers every stored user, online or not.
-        AnalyticsEngine.TrackEvent("AnalyticsReport", metrics)
-        LogEvent("Processed analytics report")
+        AnalyticsEngine.x0Z9DyS("AnalyticsReport", metrics)
+        LogInfo("Processed analytics report")
     End Sub
 
     Private Sub ProcessStreamSettings(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
             ' The host's id is passed here, not the party id that the other StreamingService calls
             ' receive.
-            StreamingService.NotifyParticipants(stream.HostId, "SETTINGS:UPDATE")
-            LogEvent($"Updated stream settings for party: {party}")
+            StreamingService.c9M1Dxa(stream.HostId, "SETTINGS:UPDATE")
+            LogInfo($"Updated stream settings for party: {party}")
         End If
     End Sub
 
@@ -178,28 +178,28 @@ Partial Public Class Dz86Ld
         If user IsNot Nothing Then
             ' A timeout logs the user out unconditionally, with no idle-time check as in
             ' ProcessUserLogout.
-            UpdateUserStatus(username, UserStatus.Logout)
-            LogEvent($"Handled timeout for user: {username}")
+            HandleUserSession(username, y9PLb8c.Logout)
+            LogInfo($"Handled timeout for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartyFeedback(ByVal party As String, ByVal feedback As String)
-        AnalyticsEngine.TrackEvent("PartyFeedback", New With {.Party = party, .Feedback = feedback})
-        LogEvent($"Processed feedback for party: {party}")
+        AnalyticsEngine.x0Z9DyS("PartyFeedback", New With {.Party = party, .Feedback = feedback})
+        LogInfo($"Processed feedback for party: {party}")
     End Sub
 
     Private Sub ProcessStreamActivity(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
+        Dim metrics = GetPartyAnalytics(party)
         Dim activity As Integer
         If activity > 10 Then
-            LogEvent($"High stream activity detected for party: {party}")
+            LogInfo($"High stream activity detected for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessChatSettings(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
-            LogEvent($"Updated chat settings for party: {party}")
+            LogInfo($"Updated chat settings for party: {party}")
         End If
     End Sub
 
@@ -208,63 +208,63 @@ Partial Public Class Dz86Ld
         If user IsNot Nothing Then
             ' Unlike ProcessUserReconnect, this refreshes activity without a session check.
             user.LastActivity = DateTime.UtcNow
-            PersistUserData(user)
-            LogEvent($"Processed activity for user: {username}")
+            SaveUser(user)
+            LogInfo($"Processed activity for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartySettingsValidation(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
-            LogEvent($"Validated settings for party: {party}")
+            LogInfo($"Validated settings for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessUserDataArchive(ByVal username As String)
         Dim user = GetUser(username)
         If user IsNot Nothing Then
-            Dim archive As String = ArchiveData()(user)
-            LogEvent($"Archived data for user: {username}")
+            Dim archive As String = GetSerializer()(user)
+            LogInfo($"Archived data for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessStreamSettingsUpdate(ByVal party As String, ByVal settings As Dictionary(Of String, String))
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            LogEvent($"Processed stream settings for party: {party}")
+            LogInfo($"Processed stream settings for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessUserConnectionCount()
         Dim connectionCount
         If connectionCount > 1000 Then
-            LogEvent("High user connection count detected")
+            LogInfo("High user connection count detected")
         End If
     End Sub
 
     ''' <summary>
-    ''' No party lookup happens here, so an unknown id still reaches GetStreamMetrics and the
+    ''' No party lookup happens here, so an unknown id still reaches GetPartyAnalytics and the
     ''' tracker.
     ''' </summary>
     Private Sub ProcessPartyMetrics(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
-        AnalyticsEngine.TrackEvent("PartyMetrics", metrics)
-        LogEvent($"Updated metrics for party: {party}")
+        Dim metrics = GetPartyAnalytics(party)
+        AnalyticsEngine.x0Z9DyS("PartyMetrics", metrics)
+        LogInfo($"Updated metrics for party: {party}")
     End Sub
 
     Private Sub ProcessStreamTimeout(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            ' Disconnect is keyed by the party id, the same key that Connect uses.
-            StreamingService.Disconnect(party)
-            LogEvent($"Handled stream timeout for party: {party}")
+            ' s2HLg71 is keyed by the party id, the same key that f7KMs5t uses.
+            StreamingService.s2HLg71(party)
+            LogInfo($"Handled stream timeout for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessPartyChatSettings(ByVal party As String, ByVal settings As Dictionary(Of String, String))
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
-            LogEvent($"Processed chat settings for party: {party}")
+            LogInfo($"Processed chat settings for party: {party}")
         End If
     End Sub
 
@@ -282,14 +282,14 @@ Partial Public Class Dz86Ld
         Dim archive As New Dictionary(Of String, Object) From {
             {"timestamp", DateTime.UtcNow}
         }
-        AnalyticsEngine.TrackEvent("AnalyticsArchive", archive)
-        LogEvent("Archived analytics data")
+        AnalyticsEngine.x0Z9DyS("AnalyticsArchive", archive)
+        LogInfo("Archived analytics data")
     End Sub
 
     Private Sub ProcessPartyActivity(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
-            LogEvent($"Processed activity for party: {party}")
+            LogInfo($"Processed activity for party: {party}")
         End If
     End Sub
 
@@ -299,24 +299,24 @@ Partial Public Class Dz86Ld
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
-            AnalyticsEngine.TrackEvent("UserMetrics", metrics)
-            LogEvent($"Updated metrics for user: {username}")
+            AnalyticsEngine.x0Z9DyS("UserMetrics", metrics)
+            LogInfo($"Updated metrics for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartyTimeout(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
-            ClosePartySession(watchParty)
-            LogEvent($"Handled timeout for party: {party}")
+            EndWatchParty(watchParty)
+            LogInfo($"Handled timeout for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessStreamActivityCheck(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
+        Dim metrics = GetPartyAnalytics(party)
         Dim activity As Integer
         If activity > 5 Then
-            LogEvent($"High stream activity for party: {party}")
+            LogInfo($"High stream activity for party: {party}")
         End If
     End Sub
 
@@ -325,22 +325,22 @@ Partial Public Class Dz86Ld
             {"log_level", "info"},
             {"metric_interval", "300"}
         }
-        AnalyticsEngine.TrackEvent("AnalyticsSettings", config)
-        LogEvent("Updated analytics settings")
+        AnalyticsEngine.x0Z9DyS("AnalyticsSettings", config)
+        LogInfo("Updated analytics settings")
     End Sub
 
     Private Sub ProcessStreamSettingsCheck(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            LogEvent($"Validated stream settings for party: {party}")
+            LogInfo($"Validated stream settings for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessStreamDataArchive(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            Dim archive As String = ArchiveData()(stream)
-            LogEvent($"Archived stream data for party: {party}")
+            Dim archive As String = GetSerializer()(stream)
+            LogInfo($"Archived stream data for party: {party}")
         End If
     End Sub
 
@@ -350,18 +350,18 @@ Partial Public Class Dz86Ld
             ' Offline users get no connection update, but the log entry is still written for any
             ' known user.
             If user.IsOnline Then
-                StreamingService.UpdateConnections(username)
+                StreamingService.p0Q2Rnk(username)
             End If
-            LogEvent($"Processed connections for user: {username}")
+            LogInfo($"Processed connections for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartySizeCheck(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
             ' Strictly more than 50: a party of 50 is not flagged, one of 51 is.
             If watchParty.Participants.Count > 50 Then
-                LogEvent($"High activity detected in party: {party}")
+                LogInfo($"High activity detected in party: {party}")
             End If
         End If
     End Sub
@@ -371,34 +371,34 @@ Partial Public Class Dz86Ld
     ''' exists.
     ''' </summary>
     Private Sub ProcessStreamMetrics(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
-        AnalyticsEngine.TrackEvent("StreamMetrics", metrics)
-        LogEvent($"Updated stream metrics for party: {party}")
+        Dim metrics = GetPartyAnalytics(party)
+        AnalyticsEngine.x0Z9DyS("StreamMetrics", metrics)
+        LogInfo($"Updated stream metrics for party: {party}")
     End Sub
 
     Private Sub ProcessUserDisconnect(ByVal username As String)
         Dim user = GetUser(username)
         If user IsNot Nothing Then
-            UpdateUserStatus(username, UserStatus.Logout)
-            LogEvent($"Handled disconnection for user: {username}")
+            HandleUserSession(username, y9PLb8c.Logout)
+            LogInfo($"Handled disconnection for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartyConnections(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
             ' Connections are updated one participant at a time. An exception from
-            ' UpdateConnections stops the loop, leaves later participants untouched and skips the
+            ' p0Q2Rnk stops the loop, leaves later participants untouched and skips the
             ' log.
             For Each participant In watchParty.Participants
-                StreamingService.UpdateConnections(participant)
+                StreamingService.p0Q2Rnk(participant)
             Next
-            LogEvent($"Processed connections for party: {party}")
+            LogInfo($"Processed connections for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessAnalyticsAccess()
-        Dim token = SecurityManager.GenerateToken()
+        Dim token = SecurityManager.Nr92SgT()
         ' Only a Nothing or empty token is rejected. Any non-empty string counts as access.
         If String.IsNullOrEmpty(token) Then
             Throw New UnauthorizedAccessException("Invalid analytics access")
@@ -406,16 +406,16 @@ Partial Public Class Dz86Ld
     End Sub
 
     Private Sub ProcessPartyMetricsArchive(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
-        Dim archive As String = ArchiveData()(metrics)
-        LogEvent($"Archived metrics for party: {party}")
+        Dim metrics = GetPartyAnalytics(party)
+        Dim archive As String = GetSerializer()(metrics)
+        LogInfo($"Archived metrics for party: {party}")
     End Sub
 
     Private Sub ProcessStreamConnections(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            StreamingService.Connect(party)
-            LogEvent($"Processed stream connections for party: {party}")
+            StreamingService.f7KMs5t(party)
+            LogInfo($"Processed stream connections for party: {party}")
         End If
     End Sub
 
@@ -423,20 +423,20 @@ Partial Public Class Dz86Ld
         Dim user = GetUser(username)
         If user IsNot Nothing Then
             If user.IsOnline Then
-                StreamingService.UpdateConnections(username)
+                StreamingService.p0Q2Rnk(username)
             End If
-            LogEvent($"Updated connections for user: {username}")
+            LogInfo($"Updated connections for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessStreamConnectionsCheck(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
             Dim connections = watchParty.Participants.Count
             ' Strictly more than 100 participants. A participant count of exactly 100 is not
             ' flagged.
             If connections > 100 Then
-                LogEvent($"High stream connections for party: {party}")
+                LogInfo($"High stream connections for party: {party}")
             End If
         End If
     End Sub
@@ -448,15 +448,15 @@ Partial Public Class Dz86Ld
         }
         ' This uses the same "AnalyticsSettings" event name as ProcessAnalyticsSettings but
         ' different keys. Consumers can only tell the two apart by the keys present.
-        AnalyticsEngine.TrackEvent("AnalyticsSettings", config)
-        LogEvent("Processed analytics settings")
+        AnalyticsEngine.x0Z9DyS("AnalyticsSettings", config)
+        LogInfo("Processed analytics settings")
     End Sub
 
     ''' <summary>
     ''' This throws for an unknown party, whereas most party handlers here silently do nothing.
     ''' </summary>
     Private Sub ProcessPartyAccess(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty Is Nothing Then
             Throw New InvalidOperationException("Party not found")
         End If
@@ -468,15 +468,15 @@ Partial Public Class Dz86Ld
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
-            Dim archive As String = ArchiveData()(metrics)
-            LogEvent($"Archived metrics for user: {username}")
+            Dim archive As String = GetSerializer()(metrics)
+            LogInfo($"Archived metrics for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessPartyMetricsUpdate(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
-        AnalyticsEngine.TrackEvent("PartyMetricsUpdate", metrics)
-        LogEvent($"Processed metrics update for party: {party}")
+        Dim metrics = GetPartyAnalytics(party)
+        AnalyticsEngine.x0Z9DyS("PartyMetricsUpdate", metrics)
+        LogInfo($"Processed metrics update for party: {party}")
     End Sub
 
     ''' <summary>
@@ -484,17 +484,17 @@ Partial Public Class Dz86Ld
     ''' ProcessStreamAccess only validates and connects nothing.
     ''' </summary>
     Private Sub ProcessStreamAccess(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            StreamingService.Connect(party)
-            LogEvent($"Updated stream access for party: {party}")
+            StreamingService.f7KMs5t(party)
+            LogInfo($"Updated stream access for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessAnalyticsTimeout()
         ' Cleanup is left entirely to the analytics service; nothing here limits what it removes.
-        AnalyticsEngine.CleanupOldMetrics()
-        LogEvent("Handled analytics timeout")
+        AnalyticsEngine.Ze89Adb()
+        LogInfo("Handled analytics timeout")
     End Sub
 
     Private Sub ProcessUserMetricsValidation(ByVal username As String)
@@ -503,22 +503,22 @@ Partial Public Class Dz86Ld
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
-            AnalyticsEngine.TrackEvent("UserMetricsUpdate", metrics)
-            LogEvent($"Processed metrics update for user: {username}")
+            AnalyticsEngine.x0Z9DyS("UserMetricsUpdate", metrics)
+            LogInfo($"Processed metrics update for user: {username}")
         End If
     End Sub
 
     Private Sub ProcessStreamValidation(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.Id = party)
+        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream Is Nothing Then
             Throw New InvalidOperationException("Stream not found")
         End If
     End Sub
 
     Private Sub ProcessStreamMetricsArchive(ByVal party As String)
-        Dim metrics = GetStreamMetrics(party)
-        Dim archive As String = ArchiveData()(metrics)
-        LogEvent($"Archived stream metrics for party: {party}")
+        Dim metrics = GetPartyAnalytics(party)
+        Dim archive As String = GetSerializer()(metrics)
+        LogInfo($"Archived stream metrics for party: {party}")
     End Sub
 
 End Class

@@ -5,25 +5,25 @@ Partial Public Class Dz86Ld
         ' FirstOrDefault scans the list in order, so if two parties share an id only the first one
         ' is ever touched. An unknown id returns without logging, so a missing log line means no
         ' party matched.
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         ' The Contains check means a user id is added at most once, so calling this again for a
         ' member already in the party changes nothing.
         If Not party.Participants.Contains(userId) Then party.Participants.Add(userId)
-        Ji5b2Y($"Processed access for party: {partyId}")
+        LogInfo($"Processed access for party: {partyId}")
     End Sub
 
     Private Sub Lx5o0()
         ' A fresh token is requested on every call rather than being cached, so each analytics
         ' event carries whatever SecurityManager returns at that moment.
         Dim token As String = SecurityManager.Nr92SgT()
-        AnalyticsEngine.x0Z9DyS("AnalyticsAccess", New Ng8z7S0.s6WBx2(Of String)(token))
-        Ji5b2Y("Updated analytics access")
+        AnalyticsEngine.x0Z9DyS("AnalyticsAccess", New Tuple(Of String)(token))
+        LogInfo("Updated analytics access")
     End Sub
 
     Private Sub n7R2P(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         Dim metrics = New Dictionary(Of String, Object) From {
@@ -32,100 +32,100 @@ Partial Public Class Dz86Ld
         ' Ni8j4 sends the same event name and payload, so the analytics side cannot tell which of
         ' the two methods produced an event.
         AnalyticsEngine.x0Z9DyS("UserMetricsMonitor", metrics)
-        Ji5b2Y($"Monitored metrics for user: {userId}")
+        LogInfo($"Monitored metrics for user: {userId}")
     End Sub
 
     Private Sub Gm8c3(ByVal partyId As String, ByVal streamId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         ' Only the party is checked. streamId is passed through to the streaming service as given.
         StreamingService.Do0k7KC(partyId, streamId)
-        Ji5b2Y($"Processed stream access for party: {partyId}")
+        LogInfo($"Processed stream access for party: {partyId}")
     End Sub
 
     Private Sub d3K4H(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' Rc5y4, f0FEw and k7MJz also pass the party to k7KTa2. Only the log text differs between
+        ' Rc5y4, f0FEw and k7MJz also pass the party to BroadcastPartyUpdate. Only the log text differs between
         ' them.
-        k7KTa2(party)
-        Ji5b2Y($"Updated access for party: {partyId}")
+        BroadcastPartyUpdate(party)
+        LogInfo($"Updated access for party: {partyId}")
     End Sub
 
     Private Sub n1GJy(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         ' m6CBe makes the same call, so a disconnection and a stream access timeout are handled
         ' identically.
         StreamingService.s2HLg71(partyId)
-        Ji5b2Y($"Handled stream disconnection for party: {partyId}")
+        LogInfo($"Handled stream disconnection for party: {partyId}")
     End Sub
 
     Private Sub a9E3W()
         ' Same token handling as Lx5o0, but sent under a different event name.
         Dim token As String = SecurityManager.Nr92SgT()
-        AnalyticsEngine.x0Z9DyS("AnalyticsAccessProcess", New Ng8z7S0.s6WBx2(Of String)(token))
-        Ji5b2Y("Processed analytics access")
+        AnalyticsEngine.x0Z9DyS("AnalyticsAccessProcess", New Tuple(Of String)(token))
+        LogInfo("Processed analytics access")
     End Sub
 
     Private Sub Rq36J(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         ' Only the user's existence is checked. Nothing about the user's metrics is inspected.
-        Ji5b2Y($"Validated metrics for user: {userId}")
+        LogInfo($"Validated metrics for user: {userId}")
     End Sub
 
     Private Sub Xe2k7(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(Kg97Pw()(party))
-        Ji5b2Y($"Archived access for party: {partyId}")
+        Dim archived As String = CStr(GetSerializer()(party))
+        LogInfo($"Archived access for party: {partyId}")
     End Sub
 
     Private Sub Zn73D(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.x0Z9DyS("StreamMetricsUpdate", metrics)
-        Ji5b2Y($"Processed stream metrics update for party: {partyId}")
+        LogInfo($"Processed stream metrics update for party: {partyId}")
     End Sub
 
     Private Sub Zf93T(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        ' The timestamp is set before b2J3Lg runs so that the user passed on already carries the
+        ' The timestamp is set before SaveUser runs so that the user passed on already carries the
         ' new activity time. UTC keeps stored times independent of the machine's time zone.
         user.LastActivity = DateTime.UtcNow
-        b2J3Lg(user)
-        Ji5b2Y($"Updated access for user: {userId}")
+        SaveUser(user)
+        LogInfo($"Updated access for user: {userId}")
     End Sub
 
     Private Sub x1Q4R(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim metricValue As Integer
         If metricValue > 100 Then
-            Ji5b2Y($"High metrics detected for party: {partyId}")
+            LogInfo($"High metrics detected for party: {partyId}")
         End If
     End Sub
 
     Private Sub z9M4B(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         ' Only offline users get a Login activity, so repeated calls for a user who is already
         ' online do not record it again.
         If Not user.IsOnline Then
-            i9M1Rk(userId, y9PLb8c.Login)
+            HandleUserSession(userId, y9PLb8c.Login)
         End If
-        Ji5b2Y($"Processed access for user: {userId}")
+        LogInfo($"Processed access for user: {userId}")
     End Sub
 
     Private Sub e8RFd(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         ' The participant collection must not change while this loop runs, because altering a
@@ -135,97 +135,97 @@ Partial Public Class Dz86Ld
             StreamingService.p0Q2Rnk(participantId)
         Next
 
-        Ji5b2Y($"Updated stream connections for party: {partyId}")
+        LogInfo($"Updated stream connections for party: {partyId}")
     End Sub
 
     Private Sub a7N5Q(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' w3T2Z and Mp0x1 also call i4Z1Lw, so disconnection and both kinds of timeout end in the
+        ' w3T2Z and Mp0x1 also call EndWatchParty, so disconnection and both kinds of timeout end in the
         ' same party handling.
-        i4Z1Lw(party)
-        Ji5b2Y($"Handled disconnection for party: {partyId}")
+        EndWatchParty(party)
+        LogInfo($"Handled disconnection for party: {partyId}")
     End Sub
 
     Private Sub Cq47J(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.x0Z9DyS("PartyMetricsMonitor", metrics)
-        Ji5b2Y($"Monitored metrics for party: {partyId}")
+        LogInfo($"Monitored metrics for party: {partyId}")
     End Sub
 
     Private Sub Sk65K(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         ' Only the empty case is logged. Non-empty metrics are neither sent to analytics nor
         ' logged by this method.
         If metrics.Count = 0 Then
-            Ji5b2Y($"No metrics available for party: {partyId}")
+            LogInfo($"No metrics available for party: {partyId}")
         End If
     End Sub
 
     Private Sub My86S(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(Kg97Pw()(party))
-        Ji5b2Y($"Archived stream access for party: {partyId}")
+        Dim archived As String = CStr(GetSerializer()(party))
+        LogInfo($"Archived stream access for party: {partyId}")
     End Sub
 
     Private Sub Ni8j4(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         Dim metrics = New Dictionary(Of String, Object) From {
             {"last_activity", user.LastActivity}
         }
         AnalyticsEngine.x0Z9DyS("UserMetricsMonitor", metrics)
-        Ji5b2Y($"Monitored metrics for user: {userId}")
+        LogInfo($"Monitored metrics for user: {userId}")
     End Sub
 
     Private Sub r7KBb(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         For Each participantId In party.Participants
             StreamingService.p0Q2Rnk(participantId)
         Next
 
-        Ji5b2Y($"Updated connections for party: {partyId}")
+        LogInfo($"Updated connections for party: {partyId}")
     End Sub
 
     Private Sub o3PYs()
         AnalyticsEngine.Ze89Adb()
-        Ji5b2Y("Handled analytics disconnection")
+        LogInfo("Handled analytics disconnection")
     End Sub
 
     Private Sub g3YCm(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.x0Z9DyS("StreamMetricsMonitor", metrics)
-        Ji5b2Y($"Monitored stream metrics for party: {partyId}")
+        LogInfo($"Monitored stream metrics for party: {partyId}")
     End Sub
 
     Private Sub k0C9M(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         ' Same rule as Sk65K: nothing is reported when metrics exist.
         If metrics.Count = 0 Then
-            Ji5b2Y($"No stream metrics available for party: {partyId}")
+            LogInfo($"No stream metrics available for party: {partyId}")
         End If
     End Sub
 
     Private Sub Ao78R(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        Dim archived As String = CStr(Kg97Pw()(user))
-        Ji5b2Y($"Archived access for user: {userId}")
+        Dim archived As String = CStr(GetSerializer()(user))
+        LogInfo($"Archived access for user: {userId}")
     End Sub
 
     Private Sub Rc5y4(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        k7KTa2(party)
-        Ji5b2Y($"Processed access update for party: {partyId}")
+        BroadcastPartyUpdate(party)
+        LogInfo($"Processed access update for party: {partyId}")
     End Sub
 
     Private Sub e8AZj()
@@ -235,92 +235,92 @@ Partial Public Class Dz86Ld
             {"total_parties", ActiveWatchParties.Count}
         }
         AnalyticsEngine.x0Z9DyS("AnalyticsMetrics", metrics)
-        Ji5b2Y("Updated analytics metrics")
+        LogInfo("Updated analytics metrics")
     End Sub
 
     Private Sub Qw27G(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim metricValue As Integer
         If metricValue < 480 Then
-            Ji5b2Y($"Low stream metrics for party: {partyId}")
+            LogInfo($"Low stream metrics for party: {partyId}")
         End If
     End Sub
 
     Private Sub Ep5f6(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        ' Same order as Zf93T: stamp the activity time first, then hand the user to b2J3Lg.
+        ' Same order as Zf93T: stamp the activity time first, then hand the user to SaveUser.
         user.LastActivity = DateTime.UtcNow
-        b2J3Lg(user)
-        Ji5b2Y($"Processed access update for user: {userId}")
+        SaveUser(user)
+        LogInfo($"Processed access update for user: {userId}")
     End Sub
 
     Private Sub e8ZLw(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.x0Z9DyS("StreamMetricsMonitorUpdate", metrics)
-        Ji5b2Y($"Updated stream metrics monitor for party: {partyId}")
+        LogInfo($"Updated stream metrics monitor for party: {partyId}")
     End Sub
 
     Private Sub w3T2Z(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        i4Z1Lw(party)
-        Ji5b2Y($"Handled access timeout for party: {partyId}")
+        EndWatchParty(party)
+        LogInfo($"Handled access timeout for party: {partyId}")
     End Sub
 
     Private Sub q3WMi(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.x0Z9DyS("PartyMetricsAccess", metrics)
-        Ji5b2Y($"Processed metrics access for party: {partyId}")
+        LogInfo($"Processed metrics access for party: {partyId}")
     End Sub
 
     Private Sub z7ELq(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         ' Unlike the other user lookups, a missing user here throws InvalidOperationException
         ' rather than returning quietly, so callers must be ready to catch it.
         If user Is Nothing Then Throw New InvalidOperationException("User not found")
     End Sub
 
     Private Sub Wg9j0(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(Kg97Pw()(party))
-        Ji5b2Y($"Archived connections for party: {partyId}")
+        Dim archived As String = CStr(GetSerializer()(party))
+        LogInfo($"Archived connections for party: {partyId}")
     End Sub
 
     Private Sub Pt1k4(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         ' To5p1 and d7G1L make the same call, so changing this streaming call affects all three
         ' paths.
         StreamingService.f7KMs5t(partyId)
-        Ji5b2Y($"Processed stream access update for party: {partyId}")
+        LogInfo($"Processed stream access update for party: {partyId}")
     End Sub
 
     Private Sub Zi5t1(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         Dim metrics = New Dictionary(Of String, Object) From {
             {"last_activity", user.LastActivity}
         }
         AnalyticsEngine.x0Z9DyS("UserMetricsMonitorUpdate", metrics)
-        Ji5b2Y($"Updated metrics monitor for user: {userId}")
+        LogInfo($"Updated metrics monitor for user: {userId}")
     End Sub
 
     Private Sub Lj2k3(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         Dim participantCount = party.Participants.Count
         ' The test is strictly greater than 200: a party with 200 participants logs nothing, and
         ' one with 201 logs the warning.
         If participantCount > 200 Then
-            Ji5b2Y($"Very high connections for party: {partyId}")
+            LogInfo($"Very high connections for party: {partyId}")
         End If
     End Sub
 
@@ -330,60 +330,60 @@ Partial Public Class Dz86Ld
             {"total_users", UserDatabase.Count}
         }
         AnalyticsEngine.x0Z9DyS("AnalyticsMetricsProcess", metrics)
-        Ji5b2Y("Processed analytics metrics")
+        LogInfo("Processed analytics metrics")
     End Sub
 
     Private Sub Be3f9(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         ' Only the party's existence is checked. The log line therefore means just that the id
         ' matched an active party.
-        Ji5b2Y($"Validated connections for party: {partyId}")
+        LogInfo($"Validated connections for party: {partyId}")
     End Sub
 
     Private Sub z1R7H(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(Kg97Pw()(party))
-        Ji5b2Y($"Archived stream connections for party: {partyId}")
+        Dim archived As String = CStr(GetSerializer()(party))
+        LogInfo($"Archived stream connections for party: {partyId}")
     End Sub
 
     Private Sub Te67F(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         ' Only online users are reconnected. Offline users are skipped but still get the log line.
         If user.IsOnline Then
             StreamingService.p0Q2Rnk(userId)
         End If
-        Ji5b2Y($"Processed connections update for user: {userId}")
+        LogInfo($"Processed connections update for user: {userId}")
     End Sub
 
     Private Sub f8RBa(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.x0Z9DyS("PartyMetricsMonitorUpdate", metrics)
-        Ji5b2Y($"Updated metrics monitor for party: {partyId}")
+        LogInfo($"Updated metrics monitor for party: {partyId}")
     End Sub
 
     Private Sub m6CBe(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         StreamingService.s2HLg71(partyId)
-        Ji5b2Y($"Handled stream access timeout for party: {partyId}")
+        LogInfo($"Handled stream access timeout for party: {partyId}")
     End Sub
 
     Private Sub d1TYz(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         For Each participantId In party.Participants
             StreamingService.p0Q2Rnk(participantId)
         Next
 
-        Ji5b2Y($"Processed connections update for party: {partyId}")
+        LogInfo($"Processed connections update for party: {partyId}")
     End Sub
 
     Private Sub Yg27T()
@@ -391,123 +391,123 @@ Partial Public Class Dz86Ld
             {"total_parties", ActiveWatchParties.Count}
         }
         If metrics.Count = 0 Then
-            Ji5b2Y("No analytics metrics available")
+            LogInfo("No analytics metrics available")
         End If
     End Sub
 
     Private Sub e2Y4M(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        Dim archived As String = CStr(Kg97Pw()(user))
-        Ji5b2Y($"Archived connections for user: {userId}")
+        Dim archived As String = CStr(GetSerializer()(user))
+        LogInfo($"Archived connections for user: {userId}")
     End Sub
 
     Private Sub To5p1(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         StreamingService.f7KMs5t(partyId)
-        Ji5b2Y($"Processed stream connections update for party: {partyId}")
+        LogInfo($"Processed stream connections update for party: {partyId}")
     End Sub
 
     Private Sub q4M3N()
         Dim connections = New Dictionary(Of String, Object)()
         AnalyticsEngine.x0Z9DyS("AnalyticsConnections", connections)
-        Ji5b2Y("Updated analytics connections")
+        LogInfo("Updated analytics connections")
     End Sub
 
     Private Sub r2YJm(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         ' Offline users produce no log line at all here, unlike the other user methods.
         If user.IsOnline Then
-            Ji5b2Y($"Monitored connections for user: {userId}")
+            LogInfo($"Monitored connections for user: {userId}")
         End If
     End Sub
 
     Private Sub f0FEw(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        k7KTa2(party)
-        Ji5b2Y($"Monitored access for party: {partyId}")
+        BroadcastPartyUpdate(party)
+        LogInfo($"Monitored access for party: {partyId}")
     End Sub
 
     Private Sub d4XYp(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Ji5b2Y($"Validated stream connections for party: {partyId}")
+        LogInfo($"Validated stream connections for party: {partyId}")
     End Sub
 
     Private Sub Zt7c8(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
-        Dim archived As String = CStr(Kg97Pw()(metrics))
-        Ji5b2Y($"Archived metrics monitor for party: {partyId}")
+        Dim metrics = GetPartyAnalytics(partyId)
+        Dim archived As String = CStr(GetSerializer()(metrics))
+        LogInfo($"Archived metrics monitor for party: {partyId}")
     End Sub
 
     Private Sub w4XGx(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        Ji5b2Y($"Monitored access for user: {userId}")
+        LogInfo($"Monitored access for user: {userId}")
     End Sub
 
     Private Sub Dq15E(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         For Each participantId In party.Participants
             StreamingService.p0Q2Rnk(participantId)
         Next
 
-        Ji5b2Y($"Updated stream connections monitor for party: {partyId}")
+        LogInfo($"Updated stream connections monitor for party: {partyId}")
     End Sub
 
     Private Sub Mp0x1(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        i4Z1Lw(party)
-        Ji5b2Y($"Handled connections timeout for party: {partyId}")
+        EndWatchParty(party)
+        LogInfo($"Handled connections timeout for party: {partyId}")
     End Sub
 
     Private Sub Kn3w2(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
+        Dim metrics = GetPartyAnalytics(partyId)
         ' f8RBa uses this same event name, so analytics sees both methods as one event stream.
         AnalyticsEngine.x0Z9DyS("PartyMetricsMonitorUpdate", metrics)
-        Ji5b2Y($"Processed metrics monitor update for party: {partyId}")
+        LogInfo($"Processed metrics monitor update for party: {partyId}")
     End Sub
 
     Private Sub f8DKg(ByVal userId As String)
-        Dim user = e8YSd6(userId)
+        Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        Ji5b2Y($"Validated connections for user: {userId}")
+        LogInfo($"Validated connections for user: {userId}")
     End Sub
 
     Private Sub Wm41X(ByVal partyId As String)
-        Dim metrics = Nk2t5R(partyId)
-        Dim archived As String = CStr(Kg97Pw()(metrics))
-        Ji5b2Y($"Archived stream metrics monitor for party: {partyId}")
+        Dim metrics = GetPartyAnalytics(partyId)
+        Dim archived As String = CStr(GetSerializer()(metrics))
+        LogInfo($"Archived stream metrics monitor for party: {partyId}")
     End Sub
 
     Private Sub d7G1L(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         StreamingService.f7KMs5t(partyId)
-        Ji5b2Y($"Monitored stream access for party: {partyId}")
+        LogInfo($"Monitored stream access for party: {partyId}")
     End Sub
 
     Private Sub k7MJz(ByVal partyId As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.ct = partyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        k7KTa2(party)
-        Ji5b2Y($"Updated access monitor for party: {partyId}")
+        BroadcastPartyUpdate(party)
+        LogInfo($"Updated access monitor for party: {partyId}")
     End Sub
 End Class
 End Namespace

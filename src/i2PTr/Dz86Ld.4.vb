@@ -5,7 +5,7 @@ Namespace i2PTr
 
         Private Sub UpdateConnectionsMonitor(userId As String)
 
-            Dim user = GetUserProfile(userId)
+            Dim user = GetUser(userId)
 
             ' Unknown user ids return before anything is logged.
             If user Is Nothing Then Return
@@ -13,10 +13,10 @@ Namespace i2PTr
             ' Only online users are passed to the streaming service. Offline users still get the
             ' log line.
             If user.IsOnline Then
-                StreamingService.UpdateConnectionsMonitor(userId)
+                StreamingService.p0Q2Rnk(userId)
             End If
 
-            LogMessage($"Updated access connections monitor for user: {userId}")
+            LogInfo($"Updated access connections monitor for user: {userId}")
 
         End Sub
 
@@ -26,7 +26,7 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            LogMessage($"Monitored access connections monitor for party: {watchParty.PartyId}")
+            LogInfo($"Monitored access connections monitor for party: {watchParty.PartyId}")
 
         End Sub
 
@@ -37,19 +37,19 @@ Namespace i2PTr
             ' Counts every user in UserDatabase, not only the members of one party.
             metrics.Add("total_users", UserDatabase.Count)
 
-            AnalyticsEngine.RecordEvent("AnalyticsMetricsAccessMonitor", metrics)
+            AnalyticsEngine.x0Z9DyS("AnalyticsMetricsAccessMonitor", metrics)
 
-            LogMessage("Processed analytics metrics access monitor")
+            LogInfo("Processed analytics metrics access monitor")
 
         End Sub
 
         Private Sub ValidateAccessConnections(userId As String)
 
-            Dim user = GetUserProfile(userId)
+            Dim user = GetUser(userId)
 
             If user Is Nothing Then Return
 
-            LogMessage($"Validated access connections monitor for user: {userId}")
+            LogInfo($"Validated access connections monitor for user: {userId}")
 
         End Sub
 
@@ -59,7 +59,7 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim monitoredAccessPartyPoints As String = CStr(GetStateStore()(watchParty))
+            Dim monitoredAccessPartyPoints As String = CStr(GetSerializer()(watchParty))
 
         End Sub
 
@@ -78,7 +78,7 @@ Namespace i2PTr
             ' exclude a concurrent call for the same party.
             Parallel.ForEach(watchParty.Participants, Sub(userId)
                                                           SyncLock distributionLock
-                                                              Dim user = GetUserProfile(userId)
+                                                              Dim user = GetUser(userId)
 
                                                               If user IsNot Nothing Then
 
@@ -87,7 +87,7 @@ Namespace i2PTr
                                                                   ' this read.
                                                                   Dim quality = user.Preferences.GetOrAdd("stream_quality", Function() "auto")
 
-                                                                  StreamingService.DistributeStreamData0(userId, streamData)
+                                                                  StreamingService.c9M1Dxa(userId, streamData)
 
                                                               End If
 
@@ -95,7 +95,7 @@ Namespace i2PTr
 
                                                       End Sub)
 
-            LogMessage($"Stream distribution optimized for party {partyId} with {distributionTasks.Count} nodes")
+            LogInfo($"Stream distribution optimized for party {partyId} with {distributionTasks.Count} nodes")
 
         End Sub
 
@@ -109,28 +109,28 @@ Namespace i2PTr
             Dim synthesizeLock = New Object()
 
             ' List.ForEach runs on the calling thread in list order, so events reach
-            ' SynthesizeTimeline0 in the order given.
+            ' c9M1Dxa in the order given.
             events.ForEach(Sub(evt)
                                SyncLock synthesizeLock
-                                   StreamingService.SynthesizeTimeline0(partyId, evt)
+                                   StreamingService.c9M1Dxa(partyId, evt)
 
                                End SyncLock
 
                            End Sub)
 
-            LogMessage($"Timeline synchronized for party {partyId} with {events.Count} events")
+            LogInfo($"Timeline synchronized for party {partyId} with {events.Count} events")
 
         End Sub
 
         Public Sub ModerateChat(partyId As String, messages As Object)
 
-            Dim partyMessages = GetPartyMessages(partyId, 100)
+            Dim partyMessages = GetChatHistory(partyId, 100)
 
             Dim moderationResults = New BlockingCollection(Of ModerationResult)()
 
             partyMessages.ForEach(Sub(message)
 
-                                      Dim mt = StreamingService.GenerateModeration0(partyId, message.GroupId, message)
+                                      Dim mt = SecurityManager.z7L6Xye(message.Content)
 
                                   End Sub)
 
@@ -140,7 +140,7 @@ Namespace i2PTr
             ' InvalidOperationException.
             moderationResults.CompleteAdding()
 
-            LogMessage($"Chat moderation completed for party {partyId}")
+            LogInfo($"Chat moderation completed for party {partyId}")
 
         End Sub
 
@@ -164,7 +164,7 @@ Namespace i2PTr
                 ' users earlier in the loop keep their updated points.
                 rewardDistributions.Add(userId, calculatePoints)
 
-                Dim user = GetUserProfile(userId)
+                Dim user = GetUser(userId)
 
                 If user IsNot Nothing Then
 
@@ -172,13 +172,13 @@ Namespace i2PTr
                     ' They are stored as text because Preferences maps strings to strings.
                     user.Preferences.AddOrUpdate("reward_points", calculatePoints.ToString(), Function(k, v) calculatePoints.ToString())
 
-                    UpdateUserProfile(user)
+                    SaveUser(user)
 
                 End If
 
             Next
 
-            LogMessage($"Distributed {rewardDistributions.Count} reward points for party {partyId}")
+            LogInfo($"Distributed {rewardDistributions.Count} reward points for party {partyId}")
 
         End Sub
 
@@ -193,7 +193,7 @@ Namespace i2PTr
             Dim rewardTasks = New List(Of Task)()
 
             For Each userId In watchParty.Participants
-                Dim user = GetUserProfile(userId)
+                Dim user = GetUser(userId)
 
                 Dim userPreferences = user?.Preferences
 
@@ -209,22 +209,22 @@ Namespace i2PTr
 
             ' The window counts back from the current UTC time. For example, 3 hours at 15:00 UTC
             ' starts at 12:00.
-            Dim metrics = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.Subtract(timeWindow))
+            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.Subtract(timeWindow))
 
             Dim trends = aggregationLock.ProcessMetrics(metrics)
 
             Dim trendKey = New Object()
 
-            Dim trendData = GetStateStore()(trendKey)
+            Dim trendData = GetSerializer()(trendKey)
 
             ' TotalHours is fractional, so a 90-minute window logs as 1.5.
-            LogMessage($"Engagement trends analyzed for party {partyId} over {timeWindow.TotalHours} hours")
+            LogInfo($"Engagement trends analyzed for party {partyId} over {timeWindow.TotalHours} hours")
 
         End Sub
 
         Public Sub DistributeBookmark(partyId As String, userId As String, bookmarkData As Object)
 
-            Dim user = GetUserProfile(userId)
+            Dim user = GetUser(userId)
 
             If user Is Nothing Then Return
 
@@ -232,18 +232,18 @@ Namespace i2PTr
             ' deserialize step always has input.
             Dim streamData = user.Preferences.GetOrAdd("bookmarks", Function() "[]")
 
-            Dim bookmarks = DeserializeJson(Of ConcurrentBag(Of Object))(CStr(streamData))
+            Dim bookmarks = Deserialize(Of ConcurrentBag(Of Object))(CStr(streamData))
 
             bookmarks.Add(bookmarkData)
 
             ' TryUpdate replaces the value only if "bookmarks" still equals the string read above.
             ' If another writer changed it in between, that value stays and this bookmark is not
             ' stored.
-            user.Preferences.TryUpdate("bookmarks", GetStateStore()(bookmarks), streamData)
+            user.Preferences.TryUpdate("bookmarks", GetSerializer()(bookmarks), streamData)
 
-            UpdateUserProfile(user)
+            SaveUser(user)
 
-            LogMessage($"Bookmark added for user {userId} in party {partyId}")
+            LogInfo($"Bookmark added for user {userId} in party {partyId}")
 
         End Sub
 
@@ -265,7 +265,7 @@ Namespace i2PTr
 
             Next
 
-            LogMessage($"Stream distribution optimized for party {partyId} with {streams.Count} nodes")
+            LogInfo($"Stream distribution optimized for party {partyId} with {streams.Count} nodes")
 
         End Sub
 
@@ -281,13 +281,13 @@ Namespace i2PTr
 
             Dim syncState = New Object()
 
-            LogMessage($"Timeline synchronized for party {partyId} with {events.Count} events")
+            LogInfo($"Timeline synchronized for party {partyId} with {events.Count} events")
 
         End Sub
 
         Public Function GenerateEngagementRecommendations(userId As String, partyId As String) As List(Of Object)
 
-            Dim user = GetUserProfile(userId)
+            Dim user = GetUser(userId)
 
             ' An unknown user gets an empty list rather than Nothing, so callers can enumerate the
             ' result without a null check.
@@ -295,7 +295,7 @@ Namespace i2PTr
 
             Dim recLock = New Object()
 
-            Dim Recommendation = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.AddDays(-7))
+            Dim Recommendation = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-7))
 
             Dim recommendations = recLock.GenerateRecommendations(Recommendation)
 
@@ -316,7 +316,7 @@ Namespace i2PTr
 
             Dim rendererLock = New Object()
 
-            Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.GetParticipantStream(userId)).ToList()
+            Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.q4L9BdJ(userId)).ToList()
 
             Dim rendering = rendererLock.Evaluate(participantStreams)
 
@@ -340,7 +340,7 @@ Namespace i2PTr
 
             Dim analyticsLock = New Object()
 
-            Dim messages = GetPartyMessages(partyId, 1000)
+            Dim messages = GetChatHistory(partyId, 1000)
 
             ' Cutoff is now minus the horizon. For example, a 2-hour horizon evaluated at 14:00
             ' UTC keeps messages stamped 12:00 or later.
@@ -361,9 +361,9 @@ Namespace i2PTr
             Dim activityAnalysisLock = New Object()
 
             ' Metrics cover the 24 hours before the current UTC time.
-            Dim metrics = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.AddDays(-1))
+            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-1))
 
-            Dim events = GetPartyMessages(partyId, 500)
+            Dim events = GetChatHistory(partyId, 500)
 
             Dim activities = activityAnalysisLock.ProcessEvents(metrics, events)
 
@@ -401,7 +401,7 @@ Namespace i2PTr
 
             ' Metrics are fetched before the party lookup, so this call happens even when the
             ' party is missing.
-            Dim metrics = AnalyticsEngine.ProcessMetrics(partyId, DateTime.UtcNow.AddDays(-30))
+            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-30))
 
             Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
@@ -420,7 +420,7 @@ Namespace i2PTr
             Dim analyticsGraph = New Object()
 
             ' Where is deferred, so the user filter runs only when BuildGraph enumerates it.
-            Dim userMessages = GetPartyMessages(partyId, 200).Where(Function(m) m.UserId = userId)
+            Dim userMessages = GetChatHistory(partyId, 200).Where(Function(m) m.UserId = userId)
 
             Dim graph = partyUserAnalytics.BuildGraph(analyticsGraph, userMessages)
 
@@ -428,7 +428,7 @@ Namespace i2PTr
 
         End Function
 
-        Partial Private Class DecentralizedUser
+        Partial Private Class Li1e5QD
 
             Public Sub New()
                 ' Preferences is created here, so users built through this constructor never hand

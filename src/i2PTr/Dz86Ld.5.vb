@@ -167,5 +167,22 @@ Partial Public Class Dz86Ld
         End Sub
     End Class
 
+    Public Enum y9PLb8c
+        Login
+        Logout
+        Update
+    End Enum
+
+    Private Enum e4P0EsL
+        High
+    End Enum
+
+    Private Enum Sy1s2Q8
+        Info
+    End Enum
+
+    Private Class ModerationResult
+    End Class
+
 End Class
 End Namespace

@@ -54,7 +54,7 @@ Partial Public Class Dz86Ld
             ActiveWatchParties.Add(party)
         End SyncLock
 
-        AnalyticsEngine.x0Z9DyS("WatchPartyCreated", New Ng8z7S0.j6H8Jb(Of String, String)(party.PartyId, hostId))
+        AnalyticsEngine.x0Z9DyS("WatchPartyCreated", New Tuple(Of String, String)(party.PartyId, hostId))
         ' A new party has no participants yet, so no participant receives this update.
         BroadcastPartyUpdate(party)
 
@@ -97,7 +97,7 @@ Partial Public Class Dz86Ld
         BroadcastChatMessage(partyId, encryptedContent)
 
         ' The recorded length is that of the raw message, not the sanitized text.
-        AnalyticsEngine.x0Z9DyS("ChatMessageSent", New Ng8z7S0.Bn83Dw(Of String, String, Integer)(userId, partyId, message.Length))
+        AnalyticsEngine.x0Z9DyS("ChatMessageSent", New Tuple(Of String, String, Integer)(userId, partyId, message.Length))
     End Sub
 
     Public Sub HandleUserSession(userId As String, action As Object)
@@ -120,7 +120,7 @@ Partial Public Class Dz86Ld
 
         SaveUser(user)
 
-        AnalyticsEngine.x0Z9DyS("SessionAction", New Ng8z7S0.x4CDc1(Of String, String)(userId, action.ToString()))
+        AnalyticsEngine.x0Z9DyS("SessionAction", New Tuple(Of String, String)(userId, action.ToString()))
     End Sub
 
     Public Sub BroadcastPartyUpdate(party As Object)
@@ -175,7 +175,7 @@ Partial Public Class Dz86Ld
             StreamingService.Do0k7KC(party.PartyId, participantId)
         Next
 
-        AnalyticsEngine.x0Z9DyS("WatchPartyStarted", New Ng8z7S0.Ab86Dq(Of Object, Object)(party.PartyId, party.Participants.Count))
+        AnalyticsEngine.x0Z9DyS("WatchPartyStarted", New Tuple(Of Object, Object)(party.PartyId, party.Participants.Count))
         LogInfo($"Watch party started: {party.PartyId}")
     End Sub
 
@@ -189,7 +189,7 @@ Partial Public Class Dz86Ld
             ActiveWatchParties.Remove(party)
         End SyncLock
 
-        AnalyticsEngine.x0Z9DyS("WatchPartyEnded", New Ng8z7S0.r3T9Gi(Of Object)(party.PartyId))
+        AnalyticsEngine.x0Z9DyS("WatchPartyEnded", New Tuple(Of Object)(party.PartyId))
         LogInfo($"Watch party ended: {party.PartyId}")
     End Sub
 
@@ -404,7 +404,7 @@ Partial Public Class Dz86Ld
 
         If user Is Nothing Then Return
 
-        AnalyticsEngine.x0Z9DyS("UserFeedback", New Ng8z7S0.Lp9r4T(Of String, Integer)(userId, feedback.Length))
+        AnalyticsEngine.x0Z9DyS("UserFeedback", New Tuple(Of String, Integer)(userId, feedback.Length))
         LogInfo($"Received feedback from user {userId}")
     End Sub
 
