@@ -6,19 +6,30 @@ Public Class CelebrationReplayForm : Inherits Form
     Private currentReplayFrame As Integer
     Private totalReplayFrames As Integer
     Private isCelebrationActive As Boolean
-    Private avatarPositions As Dictionary(Of String, Object)
+    Private avatarPositions As Dictionary(Of String, Vector3)
     Private replayTimer As Timer
 
     Private Sub InitializeReplayState()
         Me.playerAvatars = New Dictionary(Of String, Bitmap)()
         Me.celebrationSounds = New Dictionary(Of String, System.Media.SoundPlayer)()
+        ' The two sounds are short WAV files shipped beside the program in Sounds/.
+        For Each soundName In {"GoalCheer", "CrowdRoar"}
+            Me.celebrationSounds.Add(soundName, New System.Media.SoundPlayer(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Sounds", soundName & ".wav")))
+        Next
+        Me.avatarPositions = New Dictionary(Of String, Vector3)()
         Me.currentReplayFrame = 0
         ' Every fade and progress ratio divides by this value, so it must stay positive. At the 33
         ' ms timer interval, 300 frames last about 9.9 seconds.
         Me.totalReplayFrames = 300 ' Assuming 10 seconds at 30 fps
     End Sub
 
-    Private ReadOnly Vector3 As Object
+    Public Sub New()
+        InitializeReplayState()
+        InitializeReplayTimer()
+        AddHandler replayTimer.Tick, AddressOf OnReplayTimerTick
+        AddHandler Me.Paint, AddressOf OnReplayPaint
+        ClientSize = New Size(800, 600)
+    End Sub
 
     ' Private Methods
     Private Sub InitializeReplayTimer()
@@ -57,6 +68,7 @@ Public Class CelebrationReplayForm : Inherits Form
         ' The frame is reset before the timer starts, so the first tick updates and paints frame
         ' 0, not the frame where an earlier replay stopped.
         currentReplayFrame = 0
+        isCelebrationActive = True
         ResetAvatarPositions()
         PlayCelebrationSounds()
         replayTimer.Start()
@@ -64,6 +76,12 @@ Public Class CelebrationReplayForm : Inherits Form
 
     Private Sub ResetAvatarPositions()
         avatarPositions.Clear()
+        ' Each loaded avatar stands on the floor of the client area (positions are bottom-centre
+        ' anchors), spread evenly across the width.
+        Dim ids = playerAvatars.Keys.ToList()
+        For i As Integer = 0 To ids.Count - 1
+            avatarPositions(ids(i)) = New Vector3(ClientSize.Width * (i + 1) / (ids.Count + 1), ClientSize.Height - 20, 0)
+        Next
     End Sub
 
     ''' <summary>
@@ -109,6 +127,9 @@ Public Class CelebrationReplayForm : Inherits Form
         For Each playerId In avatarPositions.Keys.ToList()
             Dim pos = avatarPositions(playerId)
             Dim offset As Single = amplitude
+            ' Each frame's step is a sine of the frame, so the avatars hop up to about 2 × amplitude
+            ' and back down over a cycle of about 63 frames.
+            avatarPositions(playerId) = pos + New Vector3(0, -offset * interpolationFactor * CSng(Math.Sin(frame * interpolationFactor)), 0)
         Next
     End Sub
 
@@ -116,6 +137,7 @@ Public Class CelebrationReplayForm : Inherits Form
         ' The frame counter is kept, so the final frame stays on screen after stopping. Invalidate
         ' repaints it once more.
         replayTimer.Stop()
+        isCelebrationActive = False
         Invalidate()
     End Sub
 
@@ -197,7 +219,7 @@ Public Class CelebrationReplayForm : Inherits Form
         Return totalReplayFrames
     End Function
 
-    Public Function GetAvatarPosition(playerId As String) As Object
+    Public Function GetAvatarPosition(playerId As String) As Vector3
         If avatarPositions.ContainsKey(playerId) Then
             Return avatarPositions(playerId)
         End If
@@ -261,7 +283,7 @@ Public Class CelebrationReplayForm : Inherits Form
         Await Task.Run(Sub() LoadPlayerAvatars())
     End Sub
 
-    Protected Overridable Sub HandleFormClosing(e As FormClosingEventArgs)
+    Protected Overrides Sub OnFormClosing(e As FormClosingEventArgs)
         MyBase.OnFormClosing(e)
         replayTimer.Stop()
         For Each sound In celebrationSounds.Values
@@ -269,8 +291,8 @@ Public Class CelebrationReplayForm : Inherits Form
         Next
     End Sub
 
-    Public Function CalculateAnimationSpeed(playerId As String, position As Object) As Single
-        Dim lastPosition As Object = Vector3.Zero
+    Public Function CalculateAnimationSpeed(playerId As String, position As Vector3) As Single
+        Dim lastPosition As Vector3 = Vector3.Zero
         If avatarPositions.TryGetValue(playerId, lastPosition) Then
             Dim distance As Single = Vector3.Distance(position, lastPosition)
             ' A stored position 250 px away gives 1.5. Distances of 750 px or more are held at
@@ -286,8 +308,9 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim angle As Single = (frame Mod 360) * 0.017453292519943295 ' Convert degrees to radians
         For Each playerId In avatarPositions.Keys.ToList()
             Dim initialPosition = avatarPositions(playerId)
-            Dim wideOffset As Single = initialPosition.X * 96
-            Dim narrowOffset As Single = initialPosition.X * 8
+            Dim wideOffset As Single = CSng(Math.Cos(angle) * 96)
+            Dim narrowOffset As Single = CSng(Math.Sin(angle) * 8)
+            avatarPositions(playerId) = initialPosition + New Vector3(wideOffset, narrowOffset, 0)
         Next
     End Sub
 
@@ -327,7 +350,7 @@ Public Class CelebrationReplayForm : Inherits Form
         Next
     End Sub
 
-    Public Function SmoothInterpolate(start As Object, finish As Object, factor As Single) As Object
+    Public Function SmoothInterpolate(start As Vector3, finish As Vector3, factor As Single) As Vector3
         ' Interpolates position using cubic interpolation for smoother motion
         Dim t As Single = Math.Min(Math.Max(factor, 0.0F), 1.0F)
         ' For t = 0.25 this gives 0.15625, and for t = 0.5 it gives 0.5. The curve starts and ends
@@ -342,10 +365,14 @@ Public Class CelebrationReplayForm : Inherits Form
         ' For example, frame 150 of 300 gives 0.5.
         Dim interpolationFactor As Single = CSng(frame / totalFrames)
 
-        Dim keyFrameAPositions As New Dictionary(Of String, Object)()
-        Dim keyFrameBPositions As New Dictionary(Of String, Object)()
+        Dim keyFrameAPositions As New Dictionary(Of String, Vector3)()
+        Dim keyFrameBPositions As New Dictionary(Of String, Vector3)()
 
         For Each playerId In avatarPositions.Keys.ToList()
+            ' Key frame A is where the avatar stands now, key frame B the centre of the client area
+            ' at the same height.
+            keyFrameAPositions(playerId) = avatarPositions(playerId)
+            keyFrameBPositions(playerId) = New Vector3(ClientSize.Width / 2.0F, avatarPositions(playerId).Y, 0)
             If keyFrameAPositions.ContainsKey(playerId) AndAlso keyFrameBPositions.ContainsKey(playerId) Then
                 ' Interpolate between two key frames
                 avatarPositions(playerId) = SmoothInterpolate(keyFrameAPositions(playerId), keyFrameBPositions(playerId), interpolationFactor)
@@ -483,6 +510,7 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim deltaY As Single = secondPos.Y - firstPos.Y
 
         Dim angle As Single
+        angle = CSng(Math.Atan2(deltaY, deltaX) * 180 / Math.PI)
 
         Return If(angle < 0, angle + 360, angle)
     End Function
@@ -494,12 +522,13 @@ Public Class CelebrationReplayForm : Inherits Form
         For Each playerId In avatarPositions.Keys.ToList()
             Dim centerPos = avatarPositions(playerId)
             Dim radius As Single = amplitude
+            avatarPositions(playerId) = centerPos + New Vector3(radius * CSng(Math.Cos(frame * angularSpeed)), radius * CSng(Math.Sin(frame * angularSpeed)), 0)
         Next
     End Sub
 
-    Public Function CalculateParticleAlpha(playerId As String, playerPosition As Object) As Byte
+    Public Function CalculateParticleAlpha(playerId As String, playerPosition As Vector3) As Byte
         ' Calculate the alpha value for the particle effect based on the distance between avatar and player
-        Dim avatarPos As Object
+        Dim avatarPos As Vector3
         If Not avatarPositions.TryGetValue(playerId, avatarPos) Then
             Return 255 ' Avatar not found, set alpha to default
         End If
@@ -521,15 +550,17 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim angle As Single = (frame Mod totalFrames) / totalFrames
         For Each playerId In avatarPositions.Keys.ToList()
             Dim centerPos = avatarPositions(playerId)
+            ' angle is the fraction of the 60-frame cycle, so one cycle is a full circle.
+            avatarPositions(playerId) = centerPos + New Vector3(amplitude * CSng(Math.Cos(angle * 2 * Math.PI)), amplitude * CSng(Math.Sin(angle * 2 * Math.PI)), 0)
         Next
     End Sub
 
-    Public Function GenerateRandomOffset(frame As Integer, maxDistance As Single) As Object
+    Public Function GenerateRandomOffset(frame As Integer, maxDistance As Single) As Vector3
         Dim rand As New Random(frame)
         Dim randX As Single = CSng((rand.NextDouble() - 0.5) * 2.0 * maxDistance)
         Dim randY As Single = CSng((rand.NextDouble() - 0.5) * 2.0 * maxDistance)
         Dim randZ As Single = CSng((rand.NextDouble() - 0.5) * 2.0 * maxDistance)
-        Return New Object()
+        Return New Vector3(randX, randY, randZ)
     End Function
 
     Public Sub ExplodeAvatars(frame As Integer, totalFrames As Integer)
@@ -544,7 +575,7 @@ Public Class CelebrationReplayForm : Inherits Form
         ' enumerating the live Keys collection throws InvalidOperationException in .NET Framework.
         For Each playerId In avatarPositions.Keys.ToList()
             Dim pos = avatarPositions(playerId)
-            Dim explosionVector As Object = GenerateRandomOffset(frame, amplitude)
+            Dim explosionVector As Vector3 = GenerateRandomOffset(frame, amplitude)
             avatarPositions(playerId) = pos + explosionVector
         Next
     End Sub
@@ -558,7 +589,7 @@ Public Class CelebrationReplayForm : Inherits Form
         ' Draw a trail effect behind each avatar based on their last known positions
         Dim trailSize As Single = 60.0F
         Dim amplitude As Single = 0.1F
-        Dim trailAlpha As Integer = 1144
+        Dim trailAlpha As Integer = CInt(127.5 * (1 + Math.Sin(frame * amplitude)))
 
         For Each playerId In avatarPositions.Keys
             If playerAvatars.ContainsKey(playerId) Then
@@ -578,13 +609,14 @@ Public Class CelebrationReplayForm : Inherits Form
     Public Function GetBreathingScale(frame As Integer) As Single
         Dim amplitude As Single = 0.05F
         Dim baseScale As Single = 1.1F
-        Return baseScale
+        Return baseScale + amplitude * CSng(Math.Sin(frame * 0.1))
     End Function
 
     Public Sub ApplyScaleAnimation(frame As Integer)
         For Each playerId In avatarPositions.Keys.ToList()
             Dim scale As Single = GetBreathingScale(frame + playerId.GetHashCode())
             Dim pos = avatarPositions(playerId)
+            avatarPositions(playerId) = pos * scale
         Next
     End Sub
 
@@ -616,14 +648,15 @@ Public Class CelebrationReplayForm : Inherits Form
         End Using
     End Sub
 
-    Public Function GetRandomUnitVector() As Object
-        Return New Object()
+    Public Function GetRandomUnitVector() As Vector3
+        Dim rand As New Random()
+        Return Vector3.Normalize(New Vector3(CSng(rand.NextDouble() - 0.5), CSng(rand.NextDouble() - 0.5), CSng(rand.NextDouble() - 0.5)))
     End Function
 
     Public Sub SimulateConfetti(currentFrame As Integer, startFrame As Integer, endFrame As Integer)
         Dim gravity As Single = 9.8F
         Dim particleLifetime As Single = 80.0F ' Duration each particle is alive
-        Dim initialVelocity As Single
+        Dim initialVelocity As Single = 50.0F
 
         ' Calculate interpolation factor
         Dim t As Single = CSng((currentFrame - startFrame) / endFrame)
@@ -636,18 +669,19 @@ Public Class CelebrationReplayForm : Inherits Form
 
         For Each playerId In avatarPositions.Keys.ToList()
             Dim pos = avatarPositions(playerId)
+            avatarPositions(playerId) = pos + New Vector3(0, -interpolatedLifetime, 0)
         Next
     End Sub
 
-    Public Function GetProjectedPosition(playerId As String, lookAtPosition As Object) As PointF
+    Public Function GetProjectedPosition(playerId As String, lookAtPosition As Vector3) As PointF
         ' Return the 2D position of an avatar relative to a given 3D point, taking depth into account
-        Dim avatarPos As Object
+        Dim avatarPos As Vector3
         If Not avatarPositions.TryGetValue(playerId, avatarPos) Then
             ' Avatar not found, return empty point
             Return PointF.Empty
         End If
 
-        Dim direction As Object = Vector3.Normalize(avatarPos - lookAtPosition)
+        Dim direction As Vector3 = Vector3.Normalize(avatarPos - lookAtPosition)
 
         Dim scaleFactor As Single = 15.0F
         Dim offsetX As Single = direction.X * scaleFactor
@@ -662,6 +696,7 @@ Public Class CelebrationReplayForm : Inherits Form
             If playerAvatars.ContainsKey(playerId) Then
                 Dim pos = avatarPositions(playerId)
                 Dim shadowPosition As PointF
+                shadowPosition = New PointF(pos.X, pos.Y)
                 Dim shadowWidth As Single = 80.0F
                 Dim shadowHeight As Single = 30.0F
 
@@ -687,6 +722,12 @@ Public Class CelebrationReplayForm : Inherits Form
             Dim hShift As Single = (hue + playerId.GetHashCode() / 1000.0F) Mod 1.0F
             Dim newColor As Color = HsvToRgb(hShift * 360, 0.8, 0.9)
             Dim avatar = playerAvatars(playerId)
+            For x As Integer = 0 To avatar.Width - 1
+                For y As Integer = 0 To avatar.Height - 1
+                    Dim pixel = avatar.GetPixel(x, y)
+                    If pixel.A > 0 Then avatar.SetPixel(x, y, Color.FromArgb(pixel.A, newColor))
+                Next
+            Next
         Next
     End Sub
 
@@ -714,10 +755,12 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim cycle As Single = (frame Mod totalFrames) / totalFrames
         For Each playerId In avatarPositions.Keys.ToList()
             Dim centerPos = avatarPositions(playerId)
+            ' One 30 px hop per 120-frame cycle.
+            avatarPositions(playerId) = centerPos + New Vector3(0, -30.0F * CSng(Math.Abs(Math.Sin(cycle * Math.PI))), 0)
         Next
     End Sub
 
-    Public Function GenerateExplosionVector(radius As Single, frame As Integer) As Object
+    Public Function GenerateExplosionVector(radius As Single, frame As Integer) As Vector3
         Dim rand As New Random(frame)
 
         ' Generate random azimuthal and elevation angles
@@ -727,17 +770,18 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim inclineRad As Single = 2.0F
         Dim heightOfCone As Single = radius * CSng(Math.Pow(rand.NextDouble(), 1.0 / 3.0))
         Dim spread As Single
+        spread = CSng(Math.Sin(elevationAngle * inclineRad))
         Dim x As Single = heightOfCone * spread
         Dim y As Single = heightOfCone * spread
         Dim z As Single = heightOfCone
 
-        Return New Object()
+        Return New Vector3(x * CSng(Math.Cos(azimuthAngle * 2 * Math.PI)), y * CSng(Math.Sin(azimuthAngle * 2 * Math.PI)), z)
     End Function
 
-    Public Sub ExplodeFromPosition(position As Object, radius As Single, totalFrames As Integer)
+    Public Sub ExplodeFromPosition(position As Vector3, radius As Single, totalFrames As Integer)
         ' Explode particles in random directions from a center position
         For Each playerId In avatarPositions.Keys.ToList()
-            Dim explosionVector As Object = GenerateExplosionVector(radius, totalFrames + playerId.GetHashCode())
+            Dim explosionVector As Vector3 = GenerateExplosionVector(radius, totalFrames + playerId.GetHashCode())
             avatarPositions(playerId) = position + explosionVector
         Next
     End Sub

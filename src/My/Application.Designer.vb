@@ -21,7 +21,11 @@ Namespace My
             If Me.CommandLineArgs.Count > 0 AndAlso Me.CommandLineArgs(0) = "fans" Then
                 Me.MainForm = New Global.FanResponse.FanResponseController()
             Else
-                Me.MainForm = New Global.CelebrationReplay.CelebrationReplayForm()
+                ' The replay window loads its avatars now and plays one replay once it is shown.
+                Dim replay As New Global.CelebrationReplay.CelebrationReplayForm()
+                replay.BeginLoadingAvatars()
+                AddHandler replay.Shown, Sub(sender, e) replay.TriggerReplay()
+                Me.MainForm = replay
             End If
         End Sub
     End Class
