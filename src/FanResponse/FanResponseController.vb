@@ -15,6 +15,27 @@ Public Class FanResponseController
     Dim updateTimer As Timers.Timer
     Dim isTracking As Boolean = False
 
+    Public Sub New()
+        InitializeControls()
+        ConfigureTimer()
+        AddHandler updateTimer.Elapsed, AddressOf OnUpdateTimerElapsed
+    End Sub
+
+    ' Each tick adds a sensor reading, counts the fans' reaction to the social-media text with the
+    ' commentary sentiment rule (a "Neutral" text counts under neither), recalculates the mood
+    ' score and shows it. Elapsed runs on a pool thread, so the label is set through Invoke.
+    Private Sub OnUpdateTimerElapsed(sender As Object, e As ElapsedEventArgs)
+        AddSensorData(SimulateSensorData())
+        Dim reaction As String = New i2PTr.FanCommentary().AnalyzeSentiment(FetchSocialMediaData())
+        If reaction <> "Neutral" Then
+            fanReactions(reaction) = If(fanReactions.ContainsKey(reaction), fanReactions(reaction), 0) + 1
+        End If
+        CalculateMoodScore()
+        Dim lblStatus As Control = Controls("lblStatus")
+        Dim status As String = GetMoodScoreText() & Environment.NewLine & AnalyzeTrends()
+        lblStatus.Invoke(New Action(Sub() lblStatus.Text = status))
+    End Sub
+
     ' Initialize UI controls
     Private Sub InitializeControls()
         Dim btnStartTracking As New Button() With {.Text = "Start Tracking", .Location = New Point(10, 10)}
