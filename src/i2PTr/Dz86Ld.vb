@@ -194,7 +194,7 @@ Partial Public Class Dz86Ld
     End Sub
 
     Public Sub UpdateUserPreferences(userId As String, preferences As Dictionary(Of String, String))
-        Dim user = GetUser(userId)
+        Dim user As Li1e5QD = GetUser(userId)
         If user Is Nothing Then Return
 
         For Each pref In preferences
@@ -206,6 +206,14 @@ Partial Public Class Dz86Ld
         SaveUser(user)
 
         LogInfo($"Updated preferences for user: {userId}")
+    End Sub
+
+    ''' <summary>
+    ''' Registers a user under the id and name given, with the default preferences.
+    ''' </summary>
+    Public Sub RegisterUser(userId As String, username As String)
+        SaveUser(New Li1e5QD With {.UserId = userId, .Username = username})
+        InitializeDefaultPreferences()
     End Sub
 
     Public Function GetUser(userId As String) As Object
@@ -361,12 +369,12 @@ Partial Public Class Dz86Ld
         AnalyticsEngine.t3PYe60(entry)
     End Sub
 
-    Private Function GetSerializer() As Object
-        Return New Object()
+    Private Function GetSerializer() As Func(Of Object, String)
+        Return Function(value) Newtonsoft.Json.JsonConvert.SerializeObject(value)
     End Function
 
     Private Function Deserialize(Of T)(json As String) As T
-        Return New Object()
+        Return Newtonsoft.Json.JsonConvert.DeserializeObject(Of T)(json)
     End Function
 
     Private Sub MonitorStreamQuality()
@@ -486,7 +494,7 @@ Partial Public Class Dz86Ld
         LogInfo($"Archived chat history for party: {partyId}")
     End Sub
 
-    Private Sub InviteUserToParty(partyId As String, userId As String)
+    Public Sub InviteUserToParty(partyId As String, userId As String)
         Dim targetPartyId = partyId
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
 

@@ -1,0 +1,99 @@
+Imports i2PTr
+
+Public Class WatchPartyTests
+    Implements IDisposable
+
+    Private ReadOnly platform As New Dz86Ld()
+
+    Public Sub New()
+        platform.InitializePlatform()
+        platform.RegisterUser("u1", "Ann")
+        platform.RegisterUser("u2", "Bob")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        platform.Dispose()
+    End Sub
+
+    Private Function CreateParty(Optional name As String = "Final") As Object
+        platform.CreateWatchParty(name, "u1", DateTime.UtcNow.AddMinutes(-1))
+        Return platform.GetActiveWatchParties().Last()
+    End Function
+
+    <Fact>
+    Public Sub PartiesAreCreatedStartedAndEndedByTheScheduler()
+        Assert.Throws(Of ArgumentException)(Sub() platform.CreateWatchParty("", "u1", DateTime.UtcNow))
+        Assert.Throws(Of ArgumentException)(Sub() platform.CreateWatchParty("Final", "", DateTime.UtcNow))
+        Dim party = CreateParty()
+        Assert.Equal("Final", party.Name)
+        Assert.False(party.IsStarted)
+
+        platform.OnSchedulerElapsed(Nothing, Nothing)
+        Assert.True(party.IsStarted)
+        Assert.Single(platform.GetActiveWatchParties())
+        platform.OnSchedulerElapsed(Nothing, Nothing)
+        Assert.Empty(platform.GetActiveWatchParties())
+        Assert.False(party.IsActive)
+    End Sub
+
+    <Fact>
+    Public Sub UserSessionsAndPreferences()
+        Dim user = platform.GetUser("u1")
+        Assert.Equal("Ann", user.Username)
+        Assert.Equal("auto", user.Preferences("video_quality"))
+        Assert.True(platform.IsUserAuthenticated("u1"))
+        Assert.False(platform.IsUserAuthenticated("nobody"))
+
+        platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Login)
+        Assert.True(user.IsOnline)
+        Assert.True(DateTime.UtcNow - CDate(user.LastLogin) < TimeSpan.FromMinutes(1))
+        platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Update)
+        Assert.True(DateTime.UtcNow - CDate(user.LastActivity) < TimeSpan.FromMinutes(1))
+        platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Logout)
+        Assert.False(user.IsOnline)
+        Assert.Throws(Of InvalidOperationException)(Sub() platform.HandleUserSession("nobody", Dz86Ld.y9PLb8c.Login))
+
+        platform.UpdateUserPreferences("u1", New Dictionary(Of String, String) From {{"video_quality", "1080"}, {"theme", "dark"}})
+        Assert.Equal("1080", user.Preferences("video_quality"))
+        Assert.Equal("dark", user.Preferences("theme"))
+        Assert.Equal("on", user.Preferences("chat_notifications"))
+    End Sub
+
+    <Fact>
+    Public Sub InvitedUsersChatInOrder()
+        Dim party = CreateParty()
+        platform.InviteUserToParty(party.PartyId, "u2")
+        Assert.Contains("u2", CType(party.Participants, List(Of String)))
+
+        platform.SendChatMessage("u2", "Goal!", party.PartyId)
+        platform.SendChatMessage("stranger", "Hi", party.PartyId)
+        platform.SendChatMessage("u2", "", party.PartyId)
+        platform.SendChatMessage("u1", "What a strike", party.PartyId)
+        platform.SendChatMessage("u1", "Elsewhere", "other-party")
+
+        Dim history = platform.GetChatHistory(party.PartyId, 10)
+        Assert.Equal({"Goal!", "What a strike"}, history.Select(Function(m) CStr(m.Content)))
+        Assert.Equal("u2", history(0).UserId)
+        Assert.Single(platform.GetChatHistory(party.PartyId, 1))
+    End Sub
+
+    <Fact>
+    Public Sub InvitesRoundTrip()
+        Dim party = CreateParty()
+        Assert.Equal("", platform.GenerateInviteLink("missing", "u1"))
+        Dim invite = platform.GenerateInviteLink(party.PartyId, "u1")
+        Assert.Contains(CStr(party.PartyId), invite)
+        Assert.True(platform.ValidateInvite(invite))
+        Assert.False(platform.ValidateInvite("{not json"))
+        Dim expired = invite.Substring(0, invite.IndexOf("""Expiry"":""") + 10) & "2000-01-01T00:00:00Z" & invite.Substring(invite.IndexOf("""Token"":") - 2)
+        Assert.False(platform.ValidateInvite(expired))
+    End Sub
+
+    <Fact>
+    Public Sub QualityAndAnalytics()
+        Dim party = CreateParty()
+        Assert.Equal(480, platform.GetRecommendedQuality("nobody", party.PartyId))
+        Assert.Equal(360, platform.GetRecommendedQuality("u1", party.PartyId))
+        Assert.Empty(platform.GetPartyAnalytics(party.PartyId))
+    End Sub
+End Class
