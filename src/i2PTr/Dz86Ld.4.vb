@@ -69,7 +69,7 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim distributionTasks = New Object()
+            Dim distributionTasks = New ConcurrentBag(Of String)()
 
             Dim distributionLock = New Object()
 
@@ -78,7 +78,7 @@ Namespace i2PTr
             ' exclude a concurrent call for the same party.
             Parallel.ForEach(watchParty.Participants, Sub(userId)
                                                           SyncLock distributionLock
-                                                              Dim user = GetUser(userId)
+                                                              Dim user As Li1e5QD = GetUser(userId)
 
                                                               If user IsNot Nothing Then
 
@@ -88,6 +88,7 @@ Namespace i2PTr
                                                                   Dim quality = user.Preferences.GetOrAdd("stream_quality", Function() "auto")
 
                                                                   StreamingService.c9M1Dxa(userId, streamData)
+                                                                  distributionTasks.Add(userId)
 
                                                               End If
 
@@ -131,6 +132,7 @@ Namespace i2PTr
             partyMessages.ForEach(Sub(message)
 
                                       Dim mt = SecurityManager.z7L6Xye(message.Content)
+                                      moderationResults.Add(New ModerationResult With {.MessageId = message.MessageId, .Content = mt})
 
                                   End Sub)
 
@@ -150,13 +152,13 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim distributionLock = New Object()
+            Dim distributionLock = New RewardCalculator()
 
             Dim rewardDistributions = New Dictionary(Of String, Integer)()
 
             For Each userId In watchParty.Participants
 
-                Dim rewardContext = New Object()
+                Dim rewardContext = rewardData
 
                 Dim calculatePoints = distributionLock.CalculatePoints(rewardContext)
 
@@ -164,7 +166,7 @@ Namespace i2PTr
                 ' users earlier in the loop keep their updated points.
                 rewardDistributions.Add(userId, calculatePoints)
 
-                Dim user = GetUser(userId)
+                Dim user As Li1e5QD = GetUser(userId)
 
                 If user IsNot Nothing Then
 
@@ -188,24 +190,32 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim distributionLock = New Object()
+            Dim distributionLock = New RewardCalculator()
 
             Dim rewardTasks = New List(Of Task)()
 
             For Each userId In watchParty.Participants
-                Dim user = GetUser(userId)
+                Dim user As Li1e5QD = GetUser(userId)
 
                 Dim userPreferences = user?.Preferences
 
-                Dim task = New Object()
+                Dim points As Integer = distributionLock.CalculatePoints(rewardData)
+                Dim task = Threading.Tasks.Task.Run(Sub()
+                                                        If user Is Nothing Then Return
+                                                        userPreferences.AddOrUpdate("reward_points", points.ToString(), Function(k, v) points.ToString())
+                                                        SaveUser(user)
+                                                    End Sub)
+                rewardTasks.Add(task)
 
             Next
+
+            Task.WaitAll(rewardTasks.ToArray())
 
         End Sub
 
         Public Sub AggregateEngagementTrends(partyId As String, timeWindow As TimeSpan)
 
-            Dim aggregationLock = New Object()
+            Dim aggregationLock = New TrendAggregator()
 
             ' The window counts back from the current UTC time. For example, 3 hours at 15:00 UTC
             ' starts at 12:00.
@@ -213,7 +223,7 @@ Namespace i2PTr
 
             Dim trends = aggregationLock.ProcessMetrics(metrics)
 
-            Dim trendKey = New Object()
+            Dim trendKey = New Tuple(Of String, TimeSpan)(partyId, timeWindow)
 
             Dim trendData = GetSerializer()(trendKey)
 
@@ -224,7 +234,7 @@ Namespace i2PTr
 
         Public Sub DistributeBookmark(partyId As String, userId As String, bookmarkData As Object)
 
-            Dim user = GetUser(userId)
+            Dim user As Li1e5QD = GetUser(userId)
 
             If user Is Nothing Then Return
 
@@ -259,11 +269,13 @@ Namespace i2PTr
 
             For Each stream In streams
 
-                Dim task = New Object()
+                Dim task = Threading.Tasks.Task.Run(Sub() StreamingService.Do0k7KC(partyId, stream))
 
                 processingTasks.Add(task)
 
             Next
+
+            Task.WaitAll(processingTasks.ToArray())
 
             LogInfo($"Stream distribution optimized for party {partyId} with {streams.Count} nodes")
 
@@ -281,6 +293,13 @@ Namespace i2PTr
 
             Dim syncState = New Object()
 
+            ' Sent in the order given, as in SynthesizeTimeline.
+            For Each evt In events
+                SyncLock [syncLock]
+                    StreamingService.c9M1Dxa(partyId, evt)
+                End SyncLock
+            Next
+
             LogInfo($"Timeline synchronized for party {partyId} with {events.Count} events")
 
         End Sub
@@ -293,7 +312,7 @@ Namespace i2PTr
             ' result without a null check.
             If user Is Nothing Then Return New List(Of Object)()
 
-            Dim recLock = New Object()
+            Dim recLock = New RecommendationBuilder()
 
             Dim Recommendation = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-7))
 
@@ -314,7 +333,7 @@ Namespace i2PTr
             ' A missing party yields a new plain Object, not Nothing.
             If watchParty Is Nothing Then Return New Object()
 
-            Dim rendererLock = New Object()
+            Dim rendererLock = New StreamEvaluator()
 
             Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.q4L9BdJ(userId)).ToList()
 
@@ -326,9 +345,14 @@ Namespace i2PTr
 
         Public Function GenerateEngagementVisuals(partyId As String, visualOptions As Object) As Object
 
-            Dim visualLock = New Object()
+            Dim visualLock = New VisualRenderer()
 
-            Dim visuals = New Object()
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+
+            Dim visuals = New Dictionary(Of String, Integer) From {
+                {"participants", If(watchParty Is Nothing, 0, watchParty.Participants.Count)},
+                {"messages", GetChatHistory(partyId, 1000).Count}
+            }
 
             Dim rendering = visualLock.BuildRender(visuals)
 
@@ -338,7 +362,7 @@ Namespace i2PTr
 
         Public Function ProjectEngagementGrowth(partyId As String, timeHorizon As TimeSpan) As Object
 
-            Dim analyticsLock = New Object()
+            Dim analyticsLock = New SentimentAggregator()
 
             Dim messages = GetChatHistory(partyId, 1000)
 
@@ -348,7 +372,7 @@ Namespace i2PTr
 
             ' Only messages among those fetched above are filtered, so older ones beyond the fetch
             ' are never considered.
-            Dim sentimentScores = messages.Where(Function(m) m.Time >= timeframe).[Select](Function(m) DirectCast(m, Object)).ToList()
+            Dim sentimentScores = messages.Where(Function(m) m.Timestamp >= timeframe).[Select](Function(m) DirectCast(m, Object)).ToList()
 
             Dim forecasts = analyticsLock.AggregateSentiments(sentimentScores)
 
@@ -358,7 +382,7 @@ Namespace i2PTr
 
         Public Function AnalyzeEngagementActivity(partyId As String, timeWindow As Integer) As List(Of Object)
 
-            Dim activityAnalysisLock = New Object()
+            Dim activityAnalysisLock = New ActivityAnalyzer()
 
             ' Metrics cover the 24 hours before the current UTC time.
             Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-1))
@@ -379,17 +403,20 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return New Object()
 
-            Dim handling = New Object()
+            Dim handling = 0
 
             Dim processingTasks = New List(Of Task)()
 
             For Each userId In watchParty.Participants
 
-                Dim task = New Object()
+                Dim task = Threading.Tasks.Task.Run(Sub() StreamingService.c9M1Dxa(userId, eventType))
 
                 processingTasks.Add(task)
 
             Next
+
+            Task.WaitAll(processingTasks.ToArray())
+            handling = processingTasks.Count
 
             Return handling
 
@@ -397,7 +424,7 @@ Namespace i2PTr
 
         Public Function ForecastEngagementGrowth(partyId As String, forecastDays As Integer) As Object
 
-            Dim growthModel = New Object()
+            Dim growthModel = New GrowthModel(forecastDays)
 
             ' Metrics are fetched before the party lookup, so this call happens even when the
             ' party is missing.
@@ -415,9 +442,9 @@ Namespace i2PTr
 
         Public Function GenerateAnalytics(partyId As String, userId As String) As Object
 
-            Dim partyUserAnalytics = New Object()
+            Dim partyUserAnalytics = New GraphBuilder()
 
-            Dim analyticsGraph = New Object()
+            Dim analyticsGraph = New SortedDictionary(Of DateTime, Integer)()
 
             ' Where is deferred, so the user filter runs only when BuildGraph enumerates it.
             Dim userMessages = GetChatHistory(partyId, 200).Where(Function(m) m.UserId = userId)

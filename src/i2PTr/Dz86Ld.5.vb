@@ -182,6 +182,131 @@ Partial Public Class Dz86Ld
     End Enum
 
     Private Class ModerationResult
+        Public Property MessageId As String
+        Public Property Content As String
+    End Class
+
+    ''' <summary>
+    ''' The reward amount in the reward data (an Integer) is the points each participant gets.
+    ''' </summary>
+    Private Class RewardCalculator
+        Public Function CalculatePoints(rewardData As Object) As Integer
+            Return CInt(rewardData)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Keeps the numeric metrics as trend values; other metrics carry no trend.
+    ''' </summary>
+    Private Class TrendAggregator
+        Public Function ProcessMetrics(metrics As Dictionary(Of String, Object)) As Dictionary(Of String, Double)
+            Return metrics.Where(Function(m) IsNumeric(m.Value)).ToDictionary(Function(m) m.Key, Function(m) CDbl(m.Value))
+        End Function
+    End Class
+
+    Private Class EngagementRecommendation
+        Public Property Name As String
+        Public Property Value As Object
+        Public Property IsRelevant As Boolean
+    End Class
+
+    ''' <summary>
+    ''' One recommendation per metric, relevant when its value is a positive number.
+    ''' </summary>
+    Private Class RecommendationBuilder
+        Public Function GenerateRecommendations(metrics As Dictionary(Of String, Object)) As List(Of Object)
+            Return metrics.Select(Function(m) CObj(New EngagementRecommendation With {
+                .Name = m.Key,
+                .Value = m.Value,
+                .IsRelevant = IsNumeric(m.Value) AndAlso CDbl(m.Value) > 0
+            })).ToList()
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The number of participant streams and their average bandwidth (0 with no streams).
+    ''' </summary>
+    Private Class StreamEvaluator
+        Public Function Evaluate(streams As List(Of r4AJy5e)) As Dictionary(Of String, Object)
+            Return New Dictionary(Of String, Object) From {
+                {"stream_count", streams.Count},
+                {"average_bandwidth", If(streams.Count = 0, 0.0, streams.Average(Function(s) s.Bandwidth))}
+            }
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Draws each count as a bar, scaled to the largest, on a 200 × 100 bitmap.
+    ''' </summary>
+    Private Class VisualRenderer
+        Public Function BuildRender(visuals As Dictionary(Of String, Integer)) As Bitmap
+            Dim render As New Bitmap(200, 100)
+            Dim largest As Integer = Math.Max(1, visuals.Values.DefaultIfEmpty(0).Max())
+            Dim barWidth As Integer = render.Width \ Math.Max(1, visuals.Count)
+            Using g As Graphics = Graphics.FromImage(render)
+                g.Clear(Color.White)
+                For i As Integer = 0 To visuals.Count - 1
+                    Dim barHeight As Integer = visuals.Values(i) * render.Height \ largest
+                    g.FillRectangle(Brushes.SteelBlue, i * barWidth + 2, render.Height - barHeight, barWidth - 4, barHeight)
+                Next
+            End Using
+            Return render
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Counts the messages' sentiments with the commentary sentiment rule.
+    ''' </summary>
+    Private Class SentimentAggregator
+        Public Function AggregateSentiments(messages As List(Of Object)) As Dictionary(Of String, Integer)
+            Dim rule As New FanCommentary()
+            Dim counts As New Dictionary(Of String, Integer) From {{"Positive", 0}, {"Negative", 0}, {"Neutral", 0}}
+            For Each message In messages
+                counts(rule.AnalyzeSentiment(message.Content)) += 1
+            Next
+            Return counts
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' One entry per user with their message count, most first.
+    ''' </summary>
+    Private Class ActivityAnalyzer
+        Public Function ProcessEvents(metrics As Dictionary(Of String, Object), events As List(Of Object)) As List(Of Object)
+            Return events.GroupBy(Function(e) CStr(e.UserId)).OrderByDescending(Function(g) g.Count()) _
+                .Select(Function(g) CObj(New KeyValuePair(Of String, Integer)(g.Key, g.Count()))).ToList()
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Projects the participant count for each day ahead at the daily "growth_rate" metric (a
+    ''' fraction); without that metric the projection is flat.
+    ''' </summary>
+    Private Class GrowthModel
+        Private ReadOnly _days As Integer
+
+        Public Sub New(days As Integer)
+            _days = days
+        End Sub
+
+        Public Function ProjectGrowth(metrics As Dictionary(Of String, Object), participantCount As Integer) As List(Of Integer)
+            Dim rate As Double = If(metrics.ContainsKey("growth_rate") AndAlso IsNumeric(metrics("growth_rate")), CDbl(metrics("growth_rate")), 0.0)
+            Return Enumerable.Range(1, Math.Max(0, _days)).Select(Function(day) CInt(participantCount * Math.Pow(1 + rate, day))).ToList()
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Counts the messages per hour (UTC) into the graph and returns it.
+    ''' </summary>
+    Private Class GraphBuilder
+        Public Function BuildGraph(graph As SortedDictionary(Of DateTime, Integer), messages As IEnumerable(Of Object)) As SortedDictionary(Of DateTime, Integer)
+            For Each message In messages
+                Dim stamp As DateTime = message.Timestamp
+                Dim hour As New DateTime(stamp.Year, stamp.Month, stamp.Day, stamp.Hour, 0, 0, DateTimeKind.Utc)
+                graph(hour) = If(graph.ContainsKey(hour), graph(hour), 0) + 1
+            Next
+            Return graph
+        End Function
     End Class
 
 End Class
