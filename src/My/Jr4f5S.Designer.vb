@@ -43,6 +43,19 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        ' The address FanCommentary.CheckInternetConnection asks to see whether the machine is online.
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.google.com")>  _
+        Public Property ConnectivityCheckUrl() As String
+            Get
+                Return CType(Me("ConnectivityCheckUrl"), String)
+            End Get
+            Set
+                Me("ConnectivityCheckUrl") = value
+            End Set
+        End Property
     End Class
 End Namespace
 

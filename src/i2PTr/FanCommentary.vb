@@ -19,6 +19,8 @@ Public Class FanCommentary
     ' Track if recording is active
     Private _uploadedCommentaries As Integer = 0
     ' Track number of commentaries uploaded for reporting
+    Private _recordingTask As Task
+    ' The background RecordAudio loop of the active recording
 
     ' Method to initialize the commentary directory
     Public Sub InitializeCommentaryDirectory()
@@ -39,6 +41,7 @@ Public Class FanCommentary
         End If
 
         _isRecording = True
+        _recordingTask = Task.Run(AddressOf RecordAudio)
 
         ' Simulate recording startup
         Console.WriteLine("Recording started...")
@@ -52,9 +55,11 @@ Public Class FanCommentary
         End If
 
         _isRecording = False
+        _recordingTask.Wait()
 
         ' Simulate stopping the recording
         Console.WriteLine("Recording stopped.")
+        SaveCommentary()
     End Sub
 
     ' Method to sync the commentary with a game ID and timestamp
@@ -66,6 +71,7 @@ Public Class FanCommentary
             _syncedTimestamps.Add(gameID, timestamp)
         End If
 
+        _currentGameID = gameID
         Console.WriteLine($"Synced commentary for Game ID {gameID} at {timestamp}.")
     End Sub
 
@@ -94,6 +100,7 @@ Public Class FanCommentary
         End If
 
         Console.WriteLine("Uploading commentary to the server...")
+        UploadToServer()
     End Sub
 
     ' Method to clear all recorded commentary
@@ -165,7 +172,7 @@ Public Class FanCommentary
             Using client As New HttpClient()
                 ' Result blocks the caller until the request finishes. Any non-2xx status returns
                 ' False, and any thrown exception returns False through the Catch.
-                Dim result = client.GetAsync("https://www.google.com").Result
+                Dim result = client.GetAsync(My.Settings.ConnectivityCheckUrl).Result
                 Return result.IsSuccessStatusCode
             End Using
         Catch ex As Exception
@@ -176,11 +183,11 @@ Public Class FanCommentary
 
     ' Method to simulate recording audio (background process)
     Private Sub RecordAudio()
-        ' This loop runs until StopRecording clears the flag. Called on the thread that would call
-        ' StopRecording, it never ends.
+        ' This loop runs on the task StartRecording starts, until StopRecording clears the flag.
         While _isRecording
             Console.WriteLine("Recording audio...")
             ' Simulate recording some commentary line
+            _userCommentary.Add($"Commentary line {_userCommentary.Count + 1} for game {_currentGameID}")
             Threading.Thread.Sleep(1000)
         End While
     End Sub
@@ -188,6 +195,7 @@ Public Class FanCommentary
     ' Method to save the recorded commentary to a file
     Private Sub SaveCommentary()
         Dim fileName As String
+        fileName = $"commentary_{_currentGameID}.txt"
         Dim commentaryFile As String = Path.Combine(_commentaryFilePath, fileName)
         File.WriteAllLines(commentaryFile, _userCommentary)
         Console.WriteLine($"Commentary saved to {commentaryFile}.")
