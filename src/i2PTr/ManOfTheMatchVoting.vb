@@ -529,7 +529,7 @@ Public Class ManOfTheMatchVoting
     End Function
 
     ''' <summary>
-    ''' Collects the current voting state as log entries on a worker task
+    ''' Collects the current voting state as log entries on a worker task and appends them to the log file
     ''' </summary>
     ''' <param name="logFilePath">Path to the log file</param>
     Public Sub LogVotingStateAsync(logFilePath As String)
@@ -547,6 +547,7 @@ Public Class ManOfTheMatchVoting
                              logEntries.Add($"Total Votes,{_totalVotes}")
                              logEntries.Add($"Leader,{_maxVotesPlayer}")
                          End SyncLock
+                         File.AppendAllLines(logFilePath, logEntries)
                      Catch ex As Exception
                      End Try
                  End Function)
