@@ -51,7 +51,9 @@ Public Class WatchPartyEngagementTests
 
     <Fact>
     Public Sub AnalyticsAreComputedFromTheParty()
-        Assert.Empty(platform.GenerateEngagementRecommendations("u1", partyId))
+        Dim recommendations = platform.GenerateEngagementRecommendations("u1", partyId)
+        Assert.Equal({"WatchPartyCreated:1", "ChatMessageSent:3"}, recommendations.Select(Function(r) $"{r.Name}:{r.Value}"))
+        Assert.Empty(platform.GenerateEngagementRecommendations("nobody", partyId))
 
         Dim rendering = platform.BuildEngagementRenderer(partyId)
         Assert.Equal(2, rendering("stream_count"))

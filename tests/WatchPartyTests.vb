@@ -28,11 +28,17 @@ Public Class WatchPartyTests
         Assert.Equal("Final", party.Name)
         Assert.False(party.IsStarted)
 
+        platform.CreateWatchParty("Later", "u1", DateTime.UtcNow.AddHours(2))
+        Dim later = platform.GetActiveWatchParties().Last()
+
+        platform.OnSchedulerElapsed(Nothing, Nothing)
         platform.OnSchedulerElapsed(Nothing, Nothing)
         Assert.True(party.IsStarted)
-        Assert.Single(platform.GetActiveWatchParties())
-        platform.OnSchedulerElapsed(Nothing, Nothing)
-        Assert.Empty(platform.GetActiveWatchParties())
+        Assert.False(later.IsStarted)
+        Assert.Equal(2, platform.GetActiveWatchParties().Count)
+
+        platform.EndWatchParty(party)
+        Assert.Same(later, Enumerable.Single(platform.GetActiveWatchParties()))
         Assert.False(party.IsActive)
     End Sub
 
@@ -47,6 +53,8 @@ Public Class WatchPartyTests
         platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Login)
         Assert.True(user.IsOnline)
         Assert.True(DateTime.UtcNow - CDate(user.LastLogin) < TimeSpan.FromMinutes(1))
+        platform.OnSchedulerElapsed(Nothing, Nothing)
+        Assert.True(user.IsOnline)
         platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Update)
         Assert.True(DateTime.UtcNow - CDate(user.LastActivity) < TimeSpan.FromMinutes(1))
         platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Logout)
@@ -94,6 +102,14 @@ Public Class WatchPartyTests
         Dim party = CreateParty()
         Assert.Equal(480, platform.GetRecommendedQuality("nobody", party.PartyId))
         Assert.Equal(360, platform.GetRecommendedQuality("u1", party.PartyId))
-        Assert.Empty(platform.GetPartyAnalytics(party.PartyId))
+        Dim other = CreateParty("Other")
+        platform.InviteUserToParty(party.PartyId, "u2")
+        platform.SendChatMessage("u2", "Goal!", party.PartyId)
+        platform.SendChatMessage("u2", "Save!", party.PartyId)
+        platform.SendChatMessage("u1", "Elsewhere", other.PartyId)
+        platform.OnSchedulerElapsed(Nothing, Nothing)
+
+        Dim analytics = platform.GetPartyAnalytics(party.PartyId)
+        Assert.Equal(New Dictionary(Of String, Object) From {{"WatchPartyCreated", 1}, {"WatchPartyStarted", 1}, {"ChatMessageSent", 2}}, analytics)
     End Sub
 End Class

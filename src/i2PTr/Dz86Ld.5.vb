@@ -131,24 +131,52 @@ Partial Public Class Dz86Ld
         End Function
     End Class
 
+    ''' <summary>
+    ''' Stands in for the analytics database: it keeps the events and log entries in memory.
+    ''' </summary>
     Private Class m8TNy67
         Private ReadOnly _dbConnection As String
+        Private ReadOnly _events As New List(Of Tuple(Of String, Object, DateTime))()
+        Private ReadOnly _entries As New List(Of j7LDq3e)()
 
         Public Sub New(connectionString As String)
             _dbConnection = connectionString
         End Sub
 
         Public Sub x0Z9DyS(eventName As String, data As Object)
+            SyncLock _events
+                _events.Add(Tuple.Create(eventName, data, DateTime.UtcNow))
+            End SyncLock
         End Sub
 
         Public Sub t3PYe60(entry As j7LDq3e)
+            SyncLock _entries
+                _entries.Add(entry)
+            End SyncLock
         End Sub
 
+        ''' <summary>
+        ''' Drops what is older than 30 days, the longest window any caller asks for.
+        ''' </summary>
         Public Sub Ze89Adb()
+            Dim cutoff = DateTime.UtcNow.AddDays(-30)
+            SyncLock _events
+                _events.RemoveAll(Function(e) e.Item3 < cutoff)
+            End SyncLock
+            SyncLock _entries
+                _entries.RemoveAll(Function(e) e.Timestamp < cutoff)
+            End SyncLock
         End Sub
 
+        ''' <summary>
+        ''' The count per event name of the events since the given time whose data, as JSON text,
+        ''' mentions the key.
+        ''' </summary>
         Public Function Az0n3GL(key As String, since As DateTime) As Dictionary(Of String, Object)
-            Return New Dictionary(Of String, Object)()
+            SyncLock _events
+                Return _events.Where(Function(e) e.Item3 >= since AndAlso Newtonsoft.Json.JsonConvert.SerializeObject(e.Item2).Contains(key)) _
+                    .GroupBy(Function(e) e.Item1).ToDictionary(Function(g) g.Key, Function(g) CObj(g.Count()))
+            End SyncLock
         End Function
     End Class
 

@@ -109,6 +109,7 @@ Partial Public Class Dz86Ld
         Select Case action
             Case y9PLb8c.Login
                 user.LastLogin = DateTime.UtcNow
+                user.LastActivity = DateTime.UtcNow
                 user.IsOnline = True
                 StreamingService.p0Q2Rnk(userId)
             Case y9PLb8c.Logout
@@ -153,10 +154,10 @@ Partial Public Class Dz86Ld
             For Each party In ActiveWatchParties.ToList()
                 ' StartTime and EndTime are compared with UtcNow, so they must be UTC. Because of
                 ' ElseIf, a party started in this tick can only be ended on a later tick, 60
-                ' seconds on.
+                ' seconds on. An unset EndTime (DateTime.MinValue) means no scheduled end.
                 If party.StartTime <= DateTime.UtcNow AndAlso Not party.IsStarted Then
                     StartWatchParty(party)
-                ElseIf party.EndTime <= DateTime.UtcNow AndAlso party.IsActive Then
+                ElseIf party.EndTime <> DateTime.MinValue AndAlso party.EndTime <= DateTime.UtcNow AndAlso party.IsActive Then
                     EndWatchParty(party)
                 End If
             Next
