@@ -47,7 +47,7 @@ Namespace My
         ' The address FanCommentary.CheckInternetConnection asks to see whether the machine is online.
         <Global.System.Configuration.UserScopedSettingAttribute(),  _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
-         Global.System.Configuration.DefaultSettingValueAttribute("https://www.google.com")>  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1/")>  _
         Public Property ConnectivityCheckUrl() As String
             Get
                 Return CType(Me("ConnectivityCheckUrl"), String)
