@@ -110,6 +110,10 @@ Public Class CelebrationReplayTests
         Assert.Equal(New Vector3(400, 580, 0), form.GetAvatarPosition("Player1"))
         form.ComputeCircularOffsets(0)
         Assert.Equal(New Vector3(496, 580, 0), form.GetAvatarPosition("Player1"))
+        form.SimulateConfetti(250, 100, 200) ' past the window
+        Assert.Equal(New Vector3(496, 580, 0), form.GetAvatarPosition("Player1"))
+        form.SimulateConfetti(110, 100, 200)
+        Assert.NotEqual(New Vector3(496, 580, 0), form.GetAvatarPosition("Player1"))
         Pump.Until(Function() False, 0.5) ' lets the replay's sounds finish
     End Sub
 

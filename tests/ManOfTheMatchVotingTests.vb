@@ -77,6 +77,20 @@ Public Class ManOfTheMatchVotingTests
     End Sub
 
     <Fact>
+    Public Sub UpdatesAreStampedInUtcAndRollbacksRestoreTheLeader()
+        Votes(P("A", 5), P("B", 3))
+        Assert.Equal(DateTimeKind.Utc, voting.GetLastUpdateTime().Kind)
+        voting.IncrementVote("B")
+        Assert.Equal(DateTimeKind.Utc, voting.GetLastUpdateTime().Kind)
+
+        AddHandler voting.VotesUpdated, Sub(name, votes, total) Throw New InvalidOperationException()
+        Assert.Throws(Of InvalidOperationException)(Sub() voting.SwitchVotesWithRollback("A", "B"))
+        Assert.Throws(Of InvalidOperationException)(Sub() voting.UpdateVotesTransaction(New Dictionary(Of String, Integer) From {{"B", 9}}))
+        Assert.Equal({5, 4}, {voting.GetPlayerVotes("A"), voting.GetPlayerVotes("B")})
+        Assert.Equal("A", voting.GetMaxVotesPlayer())
+    End Sub
+
+    <Fact>
     Public Sub VotesAreEdited()
         Votes(P("A", 4), P("B", 6), P("C", 0))
         voting.SetPlayerVotes("A", 7)

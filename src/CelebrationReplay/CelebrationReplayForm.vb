@@ -659,7 +659,7 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim initialVelocity As Single = 50.0F
 
         ' Calculate interpolation factor
-        Dim t As Single = CSng((currentFrame - startFrame) / endFrame)
+        Dim t As Single = CSng((currentFrame - startFrame) / (endFrame - startFrame))
         If t < 0.0F OrElse t > 1.0F Then
             ' Skip frames outside of the current keyframe bounds
             Return

@@ -68,7 +68,7 @@ Public Class ManOfTheMatchVoting
             _isVotingActive = True
             ' SyncLock is reentrant, so the nested lock taken in ResetVotes does not block here.
             ResetVotes()
-            _lastUpdateTime = DateTime.Now
+            _lastUpdateTime = DateTime.UtcNow
         End SyncLock
     End Sub
 
@@ -96,7 +96,7 @@ Public Class ManOfTheMatchVoting
             Next
             _totalVotes = 0
             _maxVotesPlayer = String.Empty
-            _lastUpdateTime = DateTime.Now
+            _lastUpdateTime = DateTime.UtcNow
             OnVotesUpdated()
         End SyncLock
     End Sub
@@ -121,7 +121,7 @@ Public Class ManOfTheMatchVoting
 
             _votes(playerName) += 1
             _totalVotes += 1
-            _lastUpdateTime = DateTime.Now
+            _lastUpdateTime = DateTime.UtcNow
             UpdateLeadingPlayer()
             OnVotesUpdated()
         End SyncLock
@@ -220,7 +220,7 @@ Public Class ManOfTheMatchVoting
             ' The total moves by the difference: with a total of 10, setting a player from 4 to 7
             ' gives 13.
             _totalVotes = _totalVotes - oldVotes + votes
-            _lastUpdateTime = DateTime.Now
+            _lastUpdateTime = DateTime.UtcNow
             UpdateLeadingPlayer()
             OnVotesUpdated()
         End SyncLock
@@ -444,7 +444,7 @@ Public Class ManOfTheMatchVoting
 
         SyncLock _lock
             ' The copy is taken before any change. Any exception in the loop or from a
-            ' VotesUpdated handler swaps _votes back to it and restores the total, so a rejected
+            ' VotesUpdated handler swaps _votes back to it and restores the total and leader, so a rejected
             ' entry leaves no earlier entry applied.
             Dim originalVotes As New Dictionary(Of String, Integer)(_votes)
             Dim originalTotal As Integer = _totalVotes
@@ -467,6 +467,7 @@ Public Class ManOfTheMatchVoting
                 ' Rollback on failure
                 _votes = originalVotes
                 _totalVotes = originalTotal
+                UpdateMaxVotesPlayer()
                 Throw
             End Try
         End SyncLock
@@ -1371,6 +1372,7 @@ Public Class ManOfTheMatchVoting
                 ' Rollback on failure
                 _votes(player1) = originalVotes(player1)
                 _votes(player2) = originalVotes(player2)
+                UpdateMaxVotesPlayer()
                 Throw
             End Try
         End SyncLock
