@@ -444,8 +444,8 @@ Public Class ManOfTheMatchVoting
 
         SyncLock _lock
             ' The copy is taken before any change. Any exception in the loop or from a
-            ' VotesUpdated handler swaps _votes back to it and restores the total and leader, so a rejected
-            ' entry leaves no earlier entry applied.
+            ' VotesUpdated handler swaps _votes back to it and restores the total and the leader,
+            ' so a rejected entry leaves no earlier entry applied.
             Dim originalVotes As New Dictionary(Of String, Integer)(_votes)
             Dim originalTotal As Integer = _totalVotes
 
