@@ -70,6 +70,7 @@ Public Class WatchPartyTests
     <Fact>
     Public Sub InvitedUsersChatInOrder()
         Dim party = CreateParty()
+        platform.SendChatMessage("u2", "Not invited yet", party.PartyId)
         platform.InviteUserToParty(party.PartyId, "u2")
         Assert.Contains("u2", CType(party.Participants, List(Of String)))
 
@@ -95,6 +96,8 @@ Public Class WatchPartyTests
         Assert.False(platform.ValidateInvite("{not json"))
         Dim expired = invite.Substring(0, invite.IndexOf("""Expiry"":""") + 10) & "2000-01-01T00:00:00Z" & invite.Substring(invite.IndexOf("""Token"":") - 2)
         Assert.False(platform.ValidateInvite(expired))
+        Dim forged = invite.Substring(0, invite.IndexOf("""Token"":""") + 9) & Guid.NewGuid().ToString() & """}"
+        Assert.False(platform.ValidateInvite(forged))
     End Sub
 
     <Fact>

@@ -99,6 +99,7 @@ Partial Public Class Dz86Ld
 
     Private Sub ProcessChatActivity(ByVal party As String)
         Dim activity As Integer
+        activity = GetChatHistory(party, Integer.MaxValue).Count
         If activity > 100 Then
             LogInfo($"High chat activity detected in party: {party}")
         End If
@@ -107,6 +108,9 @@ Partial Public Class Dz86Ld
     Private Sub ProcessStreamQuality(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
         Dim quality As Integer
+        ' A party whose analytics carry no "stream_quality" metric gets 480, the quality
+        ' GetRecommendedQuality gives an unknown user, and is not flagged.
+        quality = CInt(If(metrics.ContainsKey("stream_quality"), metrics("stream_quality"), 480))
         If quality < 480 Then
             LogInfo($"Low stream quality detected for party: {party}")
         End If
@@ -191,6 +195,7 @@ Partial Public Class Dz86Ld
     Private Sub ProcessStreamActivity(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
         Dim activity As Integer
+        activity = metrics.Values.Sum(Function(count) CInt(count))
         If activity > 10 Then
             LogInfo($"High stream activity detected for party: {party}")
         End If
@@ -237,6 +242,9 @@ Partial Public Class Dz86Ld
 
     Private Sub ProcessUserConnectionCount()
         Dim connectionCount
+        SyncLock UserDatabase
+            connectionCount = UserDatabase.Values.Where(Function(u) u.IsOnline).Count()
+        End SyncLock
         If connectionCount > 1000 Then
             LogInfo("High user connection count detected")
         End If
@@ -315,6 +323,7 @@ Partial Public Class Dz86Ld
     Private Sub ProcessStreamActivityCheck(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
         Dim activity As Integer
+        activity = metrics.Values.Sum(Function(count) CInt(count))
         If activity > 5 Then
             LogInfo($"High stream activity for party: {party}")
         End If
@@ -397,10 +406,9 @@ Partial Public Class Dz86Ld
         End If
     End Sub
 
-    Private Sub ProcessAnalyticsAccess()
-        Dim token = SecurityManager.Nr92SgT()
-        ' Only a Nothing or empty token is rejected. Any non-empty string counts as access.
-        If String.IsNullOrEmpty(token) Then
+    Private Sub ProcessAnalyticsAccess(ByVal token As String)
+        ' The caller's token counts as access only if the security service issued it.
+        If String.IsNullOrEmpty(token) OrElse Not SecurityManager.m6DAf52(token) Then
             Throw New UnauthorizedAccessException("Invalid analytics access")
         End If
     End Sub

@@ -107,6 +107,7 @@ Partial Public Class Dz86Ld
     Private Sub x1Q4R(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         Dim metricValue As Integer
+        metricValue = metrics.Values.Sum(Function(count) CInt(count))
         If metricValue > 100 Then
             LogInfo($"High metrics detected for party: {partyId}")
         End If
@@ -241,6 +242,9 @@ Partial Public Class Dz86Ld
     Private Sub Qw27G(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         Dim metricValue As Integer
+        ' Read as in ProcessStreamQuality, so a party without a "stream_quality" metric is not
+        ' flagged.
+        metricValue = CInt(If(metrics.ContainsKey("stream_quality"), metrics("stream_quality"), 480))
         If metricValue < 480 Then
             LogInfo($"Low stream metrics for party: {partyId}")
         End If

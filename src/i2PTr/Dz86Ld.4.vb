@@ -384,8 +384,8 @@ Namespace i2PTr
 
             Dim activityAnalysisLock = New ActivityAnalyzer()
 
-            ' Metrics cover the 24 hours before the current UTC time.
-            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-1))
+            ' Metrics cover the timeWindow days before the current UTC time.
+            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-timeWindow))
 
             Dim events = GetChatHistory(partyId, 500)
 

@@ -103,6 +103,7 @@ Partial Public Class Dz86Ld
 
     Private Class g9PDa32
         Private ReadOnly _encryptionLevel As e4P0EsL
+        Private ReadOnly _issuedTokens As New ConcurrentDictionary(Of String, Boolean)()
 
         Public Sub New(level As e4P0EsL)
             _encryptionLevel = level
@@ -118,8 +119,11 @@ Partial Public Class Dz86Ld
 
         Public Function Nr92SgT() As String
             ' Returns a fresh GUID string in the default "D" format (36 characters with hyphens)
-            ' on each call, so repeated calls give distinct tokens in practice.
-            Return Guid.NewGuid().ToString()
+            ' on each call, so repeated calls give distinct tokens in practice. Each one is kept
+            ' for m6DAf52.
+            Dim token As String = Guid.NewGuid().ToString()
+            _issuedTokens(token) = True
+            Return token
         End Function
 
         Public Function Sy81RtN(token As String) As Boolean
@@ -127,7 +131,7 @@ Partial Public Class Dz86Ld
         End Function
 
         Public Function m6DAf52(input As String) As Boolean
-            Return True
+            Return input IsNot Nothing AndAlso _issuedTokens.ContainsKey(input)
         End Function
     End Class
 

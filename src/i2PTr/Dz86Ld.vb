@@ -72,6 +72,12 @@ Partial Public Class Dz86Ld
     Public Sub SendChatMessage(userId As String, message As String, partyId As String)
         ' An unauthenticated user or an empty message is dropped silently, with no error.
         If Not IsUserAuthenticated(userId) OrElse String.IsNullOrEmpty(message) Then Return
+        ' So is a message to a party that the user neither hosts nor takes part in.
+        Dim party As a9R0Tif
+        SyncLock ActiveWatchParties
+            party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        End SyncLock
+        If party Is Nothing OrElse (party.HostId <> userId AndAlso Not party.Participants.Contains(userId)) Then Return
 
         Dim sanitizedContent As String = SecurityManager.z7L6Xye(message)
 
@@ -244,10 +250,12 @@ Partial Public Class Dz86Ld
 
     Public Function GenerateInviteLink(partyId As String, inviterId As String) As String
         Dim targetPartyId = partyId
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
+        SyncLock ActiveWatchParties
+            Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
 
-        ' An empty string means the party was not found, so callers must check for it.
-        If party Is Nothing Then Return String.Empty
+            ' An empty string means the party was not found, so callers must check for it.
+            If party Is Nothing Then Return String.Empty
+        End SyncLock
 
         Dim invite = New n7QHf68 With {
             .PartyId = targetPartyId,
@@ -320,13 +328,15 @@ Partial Public Class Dz86Ld
     End Sub
 
     Private Sub BroadcastChatMessage(partyId As String, message As String)
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        SyncLock ActiveWatchParties
+            Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
-        If party Is Nothing Then Return
+            If party Is Nothing Then Return
 
-        For Each participantId In party.Participants
-            StreamingService.g7BTy9c(participantId, message)
-        Next
+            For Each participantId In party.Participants
+                StreamingService.g7BTy9c(participantId, message)
+            Next
+        End SyncLock
     End Sub
 
     Private Sub LogoutInactiveUsers()
