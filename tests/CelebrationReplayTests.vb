@@ -62,6 +62,22 @@ Public Class CelebrationReplayTests
         Assert.True(form.RemovePlayerAvatar("Mine"))
         Assert.False(form.RemovePlayerAvatar("Mine"))
 
+        ' A white avatar of alpha 1 keeps its alpha when blurred, so the black scene shows through.
+        Dim clear As New Bitmap(10, 10)
+        Using g = Graphics.FromImage(clear)
+            g.Clear(Color.FromArgb(1, Color.White))
+        End Using
+        form.AddPlayerAvatar("Clear", clear)
+        form.TriggerReplay()
+        form.ApplyBlurFilter("Clear")
+        Using shot As New Bitmap(800, 600)
+            form.DrawToBitmap(shot, New Rectangle(0, 0, 800, 600))
+            Dim anchor = form.GetAvatarPosition("Clear")
+            Assert.True(shot.GetPixel(CInt(anchor.X), CInt(anchor.Y) - 5).B < 128)
+        End Using
+        form.StopReplay()
+        Assert.True(form.RemovePlayerAvatar("Clear"))
+
         Dim png As Byte()
         Using bmp As New Bitmap(4, 6), ms As New MemoryStream()
             bmp.Save(ms, Imaging.ImageFormat.Png)

@@ -426,8 +426,10 @@ Public Class CelebrationReplayForm : Inherits Form
             Using client As New System.Net.Http.HttpClient()
                 Dim imageBytes As Byte() = Await client.GetByteArrayAsync(url)
 
-                Using ms As New IO.MemoryStream(imageBytes)
-                    Dim image As New Bitmap(ms)
+                Using ms As New IO.MemoryStream(imageBytes), decoded As New Bitmap(ms)
+                    ' A copy, because a Bitmap read from a stream needs the stream for as long as
+                    ' it lives, and this one is closed below.
+                    Dim image As New Bitmap(decoded)
                     ' The stored bitmap is disposed before it is replaced. Any earlier reference
                     ' to it, such as one passed to AddPlayerAvatar, becomes unusable.
                     If playerAvatars.ContainsKey(avatarId) Then
@@ -467,6 +469,7 @@ Public Class CelebrationReplayForm : Inherits Form
             For y As Integer = 1 To original.Height - 2
                 Dim sum As New Color
                 Dim rSum As Single = 0, gSum As Single = 0, bSum As Single = 0
+                Dim aSum As Single = 0
 
                 ' Calculate weighted sum for each color channel
                 For i As Integer = -1 To 1
@@ -479,11 +482,13 @@ Public Class CelebrationReplayForm : Inherits Form
                         rSum += pixel.R * weight
                         gSum += pixel.G * weight
                         bSum += pixel.B * weight
+                        aSum += pixel.A * weight
                     Next
                 Next
 
                 ' Scale sums to be within 0-255 and set the blurred pixel
                 sum = Color.FromArgb(
+                    Math.Min(255, CInt(aSum)),
                     Math.Min(255, CInt(rSum)),
                     Math.Min(255, CInt(gSum)),
                     Math.Min(255, CInt(bSum))
