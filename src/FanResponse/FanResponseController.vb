@@ -194,17 +194,21 @@ Public Class FanResponseController
     Private Async Function AggregateBroadcastDataAsync(cancellationToken As Threading.CancellationToken) As Task(Of List(Of String))
         Dim broadcastData As New List(Of String)()
         Dim socialMediaData As String
+        socialMediaData = My.Settings.SocialMediaStreamUrl
 
         Try
             Using response As HttpResponseMessage = Await socialMediaStream.GetAsync(socialMediaData, cancellationToken)
                 If response.IsSuccessStatusCode Then
                     Dim data As String = Await response.Content.ReadAsStringAsync()
                     ' Process the incoming data and update the broadcastData list
-                    broadcastData = DirectCast(New Object(), List(Of String))
+                    ' Each non-empty line of the response is one item.
+                    broadcastData = data.Split({ControlChars.Cr, ControlChars.Lf}, StringSplitOptions.RemoveEmptyEntries).ToList()
                 End If
             End Using
         Catch ex As OperationCanceledException
         Catch ex As Exception
+            ' A failed fetch reaches the caller instead of passing as an empty result.
+            Throw
         End Try
 
         Return broadcastData
@@ -232,10 +236,11 @@ Public Class FanResponseController
 
     ' Queue a fan reaction log entry
     Private Sub LogFanReactions()
-        Dim logQueue As New Object()
+        Dim logQueue As New Queue(Of String)()
         Dim loggingPath As String = "fan_reactions.log"
         Dim logEntry As String = $"[{DateTime.UtcNow:O}] Positive: {If(fanReactions.ContainsKey("Positive"), fanReactions("Positive"), 0)}, Negative: {If(fanReactions.ContainsKey("Negative"), fanReactions("Negative"), 0)}"
         logQueue.Enqueue(logEntry)
+        File.AppendAllLines(loggingPath, logQueue)
     End Sub
 
     ' Render heatmap data onto the PictureBox
@@ -267,6 +272,8 @@ Public Class FanResponseController
         End Using
 
         ' Update PictureBox with the heatmap
+        ' The bitmap it replaces is disposed once the box no longer shows it.
+        Dim previous As Image = wrmBackground.Image
         If wrmBackground.InvokeRequired Then
             ' Controls may only be touched on the thread that created them, so the bitmap is
             ' passed through Invoke.
@@ -274,6 +281,7 @@ Public Class FanResponseController
         Else
             wrmBackground.Image = heatmap
         End If
+        previous?.Dispose()
     End Sub
 
     ' Predict fan reactions (simplified example)
@@ -285,8 +293,10 @@ Public Class FanResponseController
         End If
 
         Dim totalReactions As Integer = fanReactions.Values.Sum()
-        Dim historicalAverage As Object = New Object()
-        Dim currentAverage As Object = New Object()
+        ' A positive reaction counts 1 and a negative one -1: the two averages are their shares of
+        ' all reactions, so baseValue is the average reaction, from -1 to 1.
+        Dim historicalAverage As Object = If(fanReactions.ContainsKey("Positive"), fanReactions("Positive"), 0) / totalReactions
+        Dim currentAverage As Object = If(fanReactions.ContainsKey("Negative"), fanReactions("Negative"), 0) / totalReactions
         ' Example of using historical data for base value
         Dim baseValue As Object = historicalAverage - currentAverage
         Dim random As New Random()
@@ -302,6 +312,7 @@ Public Class FanResponseController
     ' Export fan reactions based on mood data for historical or predictive analysis
     Private Sub ExportFanReactions(filePath As String)
         Dim dataPoints As Object
+        dataPoints = String.Join(Environment.NewLine, fanReactions.Select(Function(r) $"{r.Key}: {r.Value}"))
         Try
             File.WriteAllText(filePath, dataPoints)
         Catch ex As Exception

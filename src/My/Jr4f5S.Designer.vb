@@ -56,6 +56,20 @@ Namespace My
                 Me("ConnectivityCheckUrl") = value
             End Set
         End Property
+
+        ' The address FanResponseController.AggregateBroadcastDataAsync fetches the social-media
+        ' stream from.
+        <Global.System.Configuration.UserScopedSettingAttribute(),  _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("http://127.0.0.1/")>  _
+        Public Property SocialMediaStreamUrl() As String
+            Get
+                Return CType(Me("SocialMediaStreamUrl"), String)
+            End Get
+            Set
+                Me("SocialMediaStreamUrl") = value
+            End Set
+        End Property
     End Class
 End Namespace
 
