@@ -77,7 +77,7 @@ Public Class ManOfTheMatchVotingTests
     End Sub
 
     <Fact>
-    Public Sub UpdatesAreStampedInUtcAndRollbacksRestoreTheLeader()
+    Public Sub UpdatesAreStampedInUtcAndHandlerFailuresAreRolledBackOrPassedOn()
         Votes(P("A", 5), P("B", 3))
         Assert.Equal(DateTimeKind.Utc, voting.GetLastUpdateTime().Kind)
         voting.IncrementVote("B")
@@ -88,6 +88,20 @@ Public Class ManOfTheMatchVotingTests
         Assert.Throws(Of InvalidOperationException)(Sub() voting.UpdateVotesTransaction(New Dictionary(Of String, Integer) From {{"B", 9}}))
         Assert.Equal({5, 4}, {voting.GetPlayerVotes("A"), voting.GetPlayerVotes("B")})
         Assert.Equal("A", voting.GetMaxVotesPlayer())
+        Assert.Throws(Of AggregateException)(Sub() Task.Run(Sub() voting.ResetVotesAsync()).Wait(5000))
+    End Sub
+
+    <Fact>
+    Public Sub TheVoteStreamIsReadWhilePlayersAreAdded()
+        Dim adding = Task.Run(Sub()
+                                  For i = 1 To 50000
+                                      voting.EnsurePlayerExists($"P{i}")
+                                  Next
+                              End Sub)
+        While Not adding.IsCompleted
+            voting.GenerateVoteStream(Integer.MaxValue).Count()
+        End While
+        Assert.Equal(50000, voting.GenerateVoteStream(Integer.MaxValue).Count())
     End Sub
 
     <Fact>
@@ -206,6 +220,7 @@ Public Class ManOfTheMatchVotingTests
 
         Dim state = Path.Combine(folder, "state.bin")
         voting.SaveVotingStateToBinary(state)
+        Assert.Throws(Of DirectoryNotFoundException)(Sub() voting.SaveVotingStateToBinary(Path.Combine(folder, "missing", "state.bin")))
         Dim restored As New ManOfTheMatchVoting()
         Assert.True(restored.LoadVotingStateFromBinary(state))
         Assert.Equal(voting.GenerateJsonOutput(), restored.GenerateJsonOutput())

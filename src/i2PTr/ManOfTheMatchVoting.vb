@@ -158,9 +158,13 @@ Public Class ManOfTheMatchVoting
 
         While DateTime.Now < endTime AndAlso _isVotingActive
             ' Each vote goes through IncrementVote, which takes the lock and drops votes once
-            ' voting stops.
-            Dim playerIndex As Integer = random.Next(_players.Count)
-            IncrementVote(_players(playerIndex))
+            ' voting stops. The player is picked under the lock too, and with no players left
+            ' the simulation ends.
+            SyncLock _lock
+                If _players.Count = 0 Then Exit While
+                Dim playerIndex As Integer = random.Next(_players.Count)
+                IncrementVote(_players(playerIndex))
+            End SyncLock
             ' Sleeps 50 to 199 ms, since the upper bound of Next is exclusive.
             Thread.Sleep(random.Next(50, 200))
         End While
@@ -374,9 +378,12 @@ Public Class ManOfTheMatchVoting
     ''' <param name="maxCount">Maximum number of players to include</param>
     ''' <returns>IEnumerable of KeyValuePair with player names and vote counts</returns>
     Public Iterator Function GenerateVoteStream(maxCount As Integer) As IEnumerable(Of KeyValuePair(Of String, Integer))
-        ' Iterator bodies run only as the caller enumerates, and this one does not take _lock. A
-        ' maxCount of zero or less yields nothing.
+        ' Iterator bodies run only as the caller enumerates, so the sorted copy is taken under
+        ' _lock when enumeration starts. A maxCount of zero or less yields nothing.
         Dim sorted = From entry In _votes Order By entry.Value Descending Select entry
+        SyncLock _lock
+            sorted = sorted.ToList()
+        End SyncLock
         Dim index As Integer = 0
         For Each kvp In sorted
             If index >= maxCount Then Exit For
@@ -501,18 +508,24 @@ Public Class ManOfTheMatchVoting
     Public Sub ResetVotesAsync()
         ' The caller blocks until the worker finishes. Must not be called from a thread holding
         ' _lock, since the worker would wait for the lock while this thread waits on the worker.
+        ' An exception from a VotesUpdated handler ends the wait and reaches the caller, wrapped
+        ' in an AggregateException.
         Dim tcs As New TaskCompletionSource(Of Boolean)()
         Task.Run(Sub()
-                     SyncLock _lock
-                         For Each player In _votes.Keys.ToList()
-                             _votes(player) = 0
-                         Next
-                         _totalVotes = 0
-                         _maxVotesPlayer = String.Empty
-                         _lastUpdateTime = DateTime.UtcNow
-                         OnVotesUpdated()
-                     End SyncLock
-                     tcs.SetResult(True)
+                     Try
+                         SyncLock _lock
+                             For Each player In _votes.Keys.ToList()
+                                 _votes(player) = 0
+                             Next
+                             _totalVotes = 0
+                             _maxVotesPlayer = String.Empty
+                             _lastUpdateTime = DateTime.UtcNow
+                             OnVotesUpdated()
+                         End SyncLock
+                         tcs.SetResult(True)
+                     Catch ex As Exception
+                         tcs.SetException(ex)
+                     End Try
                  End Sub)
         tcs.Task.Wait()
     End Sub
@@ -867,8 +880,8 @@ Public Class ManOfTheMatchVoting
         For attempt As Integer = 0 To maxRetries - 1
             Try
                 SyncLock _lock
-                    ' Another attempt follows only when voting is inactive, the player is missing
-                    ' or something throws. Delays double as 50, 100, 200 ms, and a sleep also
+                    ' Another attempt follows only when voting is inactive or the player is
+                    ' missing. Delays double as 50, 100, 200 ms, and a sleep also
                     ' follows the last failed attempt. A maxRetries of 0 or less makes no attempt.
                     If _isVotingActive AndAlso _votes.ContainsKey(playerName) Then
                         _votes(playerName) += 1
@@ -881,6 +894,9 @@ Public Class ManOfTheMatchVoting
                     End If
                 End SyncLock
             Catch ex As Exception
+                ' Only a VotesUpdated handler throws here, after the vote is counted, so another
+                ' attempt would count it again.
+                Throw
             End Try
             ' The sleep is outside the lock, so other threads can vote during the backoff.
             Thread.Sleep(delay)
@@ -1195,8 +1211,8 @@ Public Class ManOfTheMatchVoting
     ''' <param name="filePath">Path to save the binary file</param>
     Public Sub SaveVotingStateToBinary(filePath As String)
         Try
-            ' FileMode.Create truncates an existing file. Any exception is caught and dropped, so
-            ' callers cannot tell whether the file was written.
+            ' FileMode.Create truncates an existing file. Any exception is passed on to the caller,
+            ' so a state that was not written is never taken as saved.
             Using stream As New FileStream(filePath, FileMode.Create, FileAccess.Write)
                 Using writer As New BinaryWriter(stream)
                     ' Layout is an Int32 player count, then each name (length-prefixed string) and
@@ -1220,6 +1236,7 @@ Public Class ManOfTheMatchVoting
                 End Using
             End Using
         Catch ex As Exception
+            Throw
         End Try
     End Sub
 
@@ -1259,10 +1276,10 @@ Public Class ManOfTheMatchVoting
                         _maxVotesPlayer = leader
                         _lastUpdateTime = DateTime.FromBinary(lastUpdate)
                         _isVotingActive = isActive
+                        ' Raised under _lock, as on the other update paths, so handlers see the
+                        ' loaded state whole.
+                        OnVotesUpdated()
                     End SyncLock
-                    ' Raised after the lock is released, unlike the other update paths, so
-                    ' handlers here run without holding _lock.
-                    OnVotesUpdated()
                     Return True
                 End Using
             End Using
@@ -1309,9 +1326,9 @@ Public Class ManOfTheMatchVoting
     Public Function GetFormattedVoteCounts() As Dictionary(Of String, String)
         SyncLock _lock
             Dim culture As CultureInfo = CultureInfo.CurrentCulture
-            ' "C0" formats as currency with no decimals in the current culture, so the text
-            ' carries that culture's currency symbol and group separators.
-            Return _votes.ToDictionary(Function(kvp) kvp.Key, Function(kvp) kvp.Value.ToString("C0", culture))
+            ' "N0" formats a whole number in the current culture, so the text carries that
+            ' culture's group separators.
+            Return _votes.ToDictionary(Function(kvp) kvp.Key, Function(kvp) kvp.Value.ToString("N0", culture))
         End SyncLock
     End Function
     ''' <summary>
