@@ -119,8 +119,8 @@ Partial Public Class Dz86Ld
 
         Public Function Nr92SgT() As String
             ' Returns a fresh GUID string in the default "D" format (36 characters with hyphens)
-            ' on each call, so repeated calls give distinct tokens in practice. Each one is kept
-            ' for m6DAf52.
+            ' on each call, so repeated calls give distinct tokens in practice.
+            ' Each one is kept for m6DAf52.
             Dim token As String = Guid.NewGuid().ToString()
             _issuedTokens(token) = True
             Return token

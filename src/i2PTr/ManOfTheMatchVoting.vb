@@ -158,8 +158,8 @@ Public Class ManOfTheMatchVoting
 
         While DateTime.Now < endTime AndAlso _isVotingActive
             ' Each vote goes through IncrementVote, which takes the lock and drops votes once
-            ' voting stops. The player is picked under the lock too, and with no players left
-            ' the simulation ends.
+            ' voting stops.
+            ' The player is picked under the lock too, and with no players left the simulation ends.
             SyncLock _lock
                 If _players.Count = 0 Then Exit While
                 Dim playerIndex As Integer = random.Next(_players.Count)
