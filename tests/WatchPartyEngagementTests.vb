@@ -4,7 +4,7 @@ Imports i2PTr
 Public Class WatchPartyEngagementTests
     Implements IDisposable
 
-    Private ReadOnly platform As New Dz86Ld()
+    Private ReadOnly platform As New WatchPartyPlatform()
     Private ReadOnly partyId As String
 
     ' A party hosted by u1 with u1 and u2 invited, and three chat messages.

@@ -3,7 +3,7 @@ Imports i2PTr
 Public Class WatchPartyTests
     Implements IDisposable
 
-    Private ReadOnly platform As New Dz86Ld()
+    Private ReadOnly platform As New WatchPartyPlatform()
 
     Public Sub New()
         platform.InitializePlatform()
@@ -50,16 +50,16 @@ Public Class WatchPartyTests
         Assert.True(platform.IsUserAuthenticated("u1"))
         Assert.False(platform.IsUserAuthenticated("nobody"))
 
-        platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Login)
+        platform.HandleUserSession("u1", WatchPartyPlatform.y9PLb8c.Login)
         Assert.True(user.IsOnline)
         Assert.True(DateTime.UtcNow - CDate(user.LastLogin) < TimeSpan.FromMinutes(1))
         platform.OnSchedulerElapsed(Nothing, Nothing)
         Assert.True(user.IsOnline)
-        platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Update)
+        platform.HandleUserSession("u1", WatchPartyPlatform.y9PLb8c.Update)
         Assert.True(DateTime.UtcNow - CDate(user.LastActivity) < TimeSpan.FromMinutes(1))
-        platform.HandleUserSession("u1", Dz86Ld.y9PLb8c.Logout)
+        platform.HandleUserSession("u1", WatchPartyPlatform.y9PLb8c.Logout)
         Assert.False(user.IsOnline)
-        Assert.Throws(Of InvalidOperationException)(Sub() platform.HandleUserSession("nobody", Dz86Ld.y9PLb8c.Login))
+        Assert.Throws(Of InvalidOperationException)(Sub() platform.HandleUserSession("nobody", WatchPartyPlatform.y9PLb8c.Login))
 
         platform.UpdateUserPreferences("u1", New Dictionary(Of String, String) From {{"video_quality", "1080"}, {"theme", "dark"}})
         Assert.Equal("1080", user.Preferences("video_quality"))

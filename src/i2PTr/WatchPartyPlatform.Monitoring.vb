@@ -1,5 +1,5 @@
 Namespace i2PTr
-Partial Public Class Dz86Ld
+Partial Public Class WatchPartyPlatform
 
     Private Sub x0GRg(ByVal partyId As String, ByVal userId As String)
         ' FirstOrDefault scans the list in order, so if two parties share an id only the first one

@@ -1,5 +1,5 @@
 Namespace i2PTr
-Partial Public Class Dz86Ld
+Partial Public Class WatchPartyPlatform
     Inherits Form
 
     ''' <summary>

@@ -1,5 +1,5 @@
 Namespace i2PTr
-Partial Public Class Dz86Ld
+Partial Public Class WatchPartyPlatform
     Private UserDatabase As Dictionary(Of String, Li1e5QD)
     Private ActiveWatchParties As List(Of a9R0Tif)
     Private ChatMessages As Queue(Of Ca0m7B3)

@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 
 Namespace i2PTr
-    Partial Public Class Dz86Ld '' Watch Parties
+    Partial Public Class WatchPartyPlatform '' Watch Parties
 
         Private Sub UpdateConnectionsMonitor(userId As String)
 

@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 
 Namespace i2PTr
-Partial Public Class Dz86Ld
+Partial Public Class WatchPartyPlatform
     Partial Private Class Li1e5QD
         Public Property LastLogin As DateTime
         Public Property LastActivity As DateTime
