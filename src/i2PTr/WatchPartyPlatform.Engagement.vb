@@ -78,7 +78,7 @@ Namespace i2PTr
             ' exclude a concurrent call for the same party.
             Parallel.ForEach(watchParty.Participants, Sub(userId)
                                                           SyncLock distributionLock
-                                                              Dim user As Li1e5QD = GetUser(userId)
+                                                              Dim user As UserAccount = GetUser(userId)
 
                                                               If user IsNot Nothing Then
 
@@ -166,7 +166,7 @@ Namespace i2PTr
                 ' users earlier in the loop keep their updated points.
                 rewardDistributions.Add(userId, calculatePoints)
 
-                Dim user As Li1e5QD = GetUser(userId)
+                Dim user As UserAccount = GetUser(userId)
 
                 If user IsNot Nothing Then
 
@@ -195,7 +195,7 @@ Namespace i2PTr
             Dim rewardTasks = New List(Of Task)()
 
             For Each userId In watchParty.Participants
-                Dim user As Li1e5QD = GetUser(userId)
+                Dim user As UserAccount = GetUser(userId)
 
                 Dim userPreferences = user?.Preferences
 
@@ -234,7 +234,7 @@ Namespace i2PTr
 
         Public Sub DistributeBookmark(partyId As String, userId As String, bookmarkData As Object)
 
-            Dim user As Li1e5QD = GetUser(userId)
+            Dim user As UserAccount = GetUser(userId)
 
             If user Is Nothing Then Return
 
@@ -455,7 +455,7 @@ Namespace i2PTr
 
         End Function
 
-        Partial Private Class Li1e5QD
+        Partial Private Class UserAccount
 
             Public Sub New()
                 ' Preferences is created here, so users built through this constructor never hand

@@ -120,7 +120,7 @@ Partial Public Class WatchPartyPlatform
         ' Only offline users get a Login activity, so repeated calls for a user who is already
         ' online do not record it again.
         If Not user.IsOnline Then
-            HandleUserSession(userId, y9PLb8c.Login)
+            HandleUserSession(userId, SessionAction.Login)
         End If
         LogInfo($"Processed access for user: {userId}")
     End Sub

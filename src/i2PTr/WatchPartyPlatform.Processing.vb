@@ -13,7 +13,7 @@ Partial Public Class WatchPartyPlatform
             ' LastActivity is written with DateTime.UtcNow, so it must stay in UTC for this
             ' subtraction to hold. A future LastActivity gives a negative span and never logs out.
             If DateTime.UtcNow.Subtract(user.LastActivity).TotalMinutes > 30 Then
-                HandleUserSession(username, y9PLb8c.Logout)
+                HandleUserSession(username, SessionAction.Logout)
             End If
         End If
     End Sub
@@ -182,7 +182,7 @@ Partial Public Class WatchPartyPlatform
         If user IsNot Nothing Then
             ' A timeout logs the user out unconditionally, with no idle-time check as in
             ' ProcessUserLogout.
-            HandleUserSession(username, y9PLb8c.Logout)
+            HandleUserSession(username, SessionAction.Logout)
             LogInfo($"Handled timeout for user: {username}")
         End If
     End Sub
@@ -388,7 +388,7 @@ Partial Public Class WatchPartyPlatform
     Private Sub ProcessUserDisconnect(ByVal username As String)
         Dim user = GetUser(username)
         If user IsNot Nothing Then
-            HandleUserSession(username, y9PLb8c.Logout)
+            HandleUserSession(username, SessionAction.Logout)
             LogInfo($"Handled disconnection for user: {username}")
         End If
     End Sub

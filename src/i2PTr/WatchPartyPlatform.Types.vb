@@ -2,7 +2,7 @@ Imports System.Collections.Concurrent
 
 Namespace i2PTr
 Partial Public Class WatchPartyPlatform
-    Partial Private Class Li1e5QD
+    Partial Private Class UserAccount
         Public Property LastLogin As DateTime
         Public Property LastActivity As DateTime
         Public Property IsOnline As Boolean
@@ -13,7 +13,7 @@ Partial Public Class WatchPartyPlatform
         Public Property Preferences As ConcurrentDictionary(Of String, String)
     End Class
 
-    Private Class a9R0Tif
+    Private Class WatchParty
         Public Property PartyId As String
         Public Property Name As String
         Public Property HostId As String
@@ -25,14 +25,14 @@ Partial Public Class WatchPartyPlatform
         Public Property EndTime As DateTime
         ''' <summary>
         ''' This is Nothing until assigned because there is no initializer. List(Of T) is not
-        ''' thread-safe, unlike Preferences in Li1e5QD.
+        ''' thread-safe, unlike Preferences in UserAccount.
         ''' </summary>
         Public Property Participants As List(Of String)
         Public Property IsActive As Boolean
         Public Property IsStarted As Boolean
     End Class
 
-    Private Class Ca0m7B3
+    Private Class ChatMessage
         Public Property MessageId As String
         Public Property UserId As String
         Public Property Content As String
@@ -40,7 +40,7 @@ Partial Public Class WatchPartyPlatform
         Public Property PartyId As String
     End Class
 
-    Private Class f4FPb6w
+    Private Class PartyUpdate
         Public Property PartyId As String
         Public Property Name As String
         ''' <summary>
@@ -51,7 +51,7 @@ Partial Public Class WatchPartyPlatform
         Public Property IsActive As Boolean
     End Class
 
-    Private Class n7QHf68
+    Private Class PartyInvite
         Public Property PartyId As String
         Public Property InviterId As String
         ''' <summary>
@@ -61,13 +61,13 @@ Partial Public Class WatchPartyPlatform
         Public Property Token As String
     End Class
 
-    Private Class j7LDq3e
+    Private Class LogEntry
         Public Property Timestamp As DateTime
         Public Property Message As String
-        Public Property Level As Sy1s2Q8
+        Public Property Level As LogLevel
     End Class
 
-    Private Class j4QDg2t
+    Private Class StreamingServer
         Private ReadOnly _connectionString As String
 
         Public Sub New(connectionString As String)
@@ -95,17 +95,17 @@ Partial Public Class WatchPartyPlatform
         Public Sub Do0k7KC(id As String, value As String)
         End Sub
 
-        Public Function q4L9BdJ(id As String) As r4AJy5e
-            ' Builds a new r4AJy5e on each call, with Bandwidth left at its Integer default of 0.
-            Return New r4AJy5e()
+        Public Function q4L9BdJ(id As String) As StreamStats
+            ' Builds a new StreamStats on each call, with Bandwidth left at its Integer default of 0.
+            Return New StreamStats()
         End Function
     End Class
 
-    Private Class g9PDa32
-        Private ReadOnly _encryptionLevel As e4P0EsL
+    Private Class SecurityService
+        Private ReadOnly _encryptionLevel As EncryptionLevel
         Private ReadOnly _issuedTokens As New ConcurrentDictionary(Of String, Boolean)()
 
-        Public Sub New(level As e4P0EsL)
+        Public Sub New(level As EncryptionLevel)
             _encryptionLevel = level
         End Sub
 
@@ -138,10 +138,10 @@ Partial Public Class WatchPartyPlatform
     ''' <summary>
     ''' Stands in for the analytics database: it keeps the events and log entries in memory.
     ''' </summary>
-    Private Class m8TNy67
+    Private Class AnalyticsDatabase
         Private ReadOnly _dbConnection As String
         Private ReadOnly _events As New List(Of Tuple(Of String, Object, DateTime))()
-        Private ReadOnly _entries As New List(Of j7LDq3e)()
+        Private ReadOnly _entries As New List(Of LogEntry)()
 
         Public Sub New(connectionString As String)
             _dbConnection = connectionString
@@ -153,7 +153,7 @@ Partial Public Class WatchPartyPlatform
             End SyncLock
         End Sub
 
-        Public Sub t3PYe60(entry As j7LDq3e)
+        Public Sub t3PYe60(entry As LogEntry)
             SyncLock _entries
                 _entries.Add(entry)
             End SyncLock
@@ -184,14 +184,14 @@ Partial Public Class WatchPartyPlatform
         End Function
     End Class
 
-    Private Class r4AJy5e
+    Private Class StreamStats
         Public Property Bandwidth As Integer
     End Class
 
     ''' <summary>
     ''' Carries only a message; no constructor takes an inner exception.
     ''' </summary>
-    Private Class f8QBb0q
+    Private Class PlatformException
         Inherits Exception
 
         Public Sub New(message As String)
@@ -199,17 +199,17 @@ Partial Public Class WatchPartyPlatform
         End Sub
     End Class
 
-    Public Enum y9PLb8c
+    Public Enum SessionAction
         Login
         Logout
         Update
     End Enum
 
-    Private Enum e4P0EsL
+    Private Enum EncryptionLevel
         High
     End Enum
 
-    Private Enum Sy1s2Q8
+    Private Enum LogLevel
         Info
     End Enum
 
@@ -259,7 +259,7 @@ Partial Public Class WatchPartyPlatform
     ''' The number of participant streams and their average bandwidth (0 with no streams).
     ''' </summary>
     Private Class StreamEvaluator
-        Public Function Evaluate(streams As List(Of r4AJy5e)) As Dictionary(Of String, Object)
+        Public Function Evaluate(streams As List(Of StreamStats)) As Dictionary(Of String, Object)
             Return New Dictionary(Of String, Object) From {
                 {"stream_count", streams.Count},
                 {"average_bandwidth", If(streams.Count = 0, 0.0, streams.Average(Function(s) s.Bandwidth))}

@@ -1,12 +1,12 @@
 Namespace i2PTr
 Partial Public Class WatchPartyPlatform
-    Private UserDatabase As Dictionary(Of String, Li1e5QD)
-    Private ActiveWatchParties As List(Of a9R0Tif)
-    Private ChatMessages As Queue(Of Ca0m7B3)
+    Private UserDatabase As Dictionary(Of String, UserAccount)
+    Private ActiveWatchParties As List(Of WatchParty)
+    Private ChatMessages As Queue(Of ChatMessage)
     Private EventScheduler As System.Timers.Timer
-    Private StreamingService As j4QDg2t
-    Private SecurityManager As g9PDa32
-    Private AnalyticsEngine As m8TNy67
+    Private StreamingService As StreamingServer
+    Private SecurityManager As SecurityService
+    Private AnalyticsEngine As AnalyticsDatabase
 
     Public Sub InitializePlatform()
         Try
@@ -16,9 +16,9 @@ Partial Public Class WatchPartyPlatform
             AddHandler EventScheduler.Elapsed, AddressOf OnSchedulerElapsed
             EventScheduler.Start()
 
-            StreamingService = New j4QDg2t("wss://live.watchparty.example")
-            SecurityManager = New g9PDa32(e4P0EsL.High)
-            AnalyticsEngine = New m8TNy67("meetup_analytics_db")
+            StreamingService = New StreamingServer("wss://live.watchparty.example")
+            SecurityManager = New SecurityService(EncryptionLevel.High)
+            AnalyticsEngine = New AnalyticsDatabase("meetup_analytics_db")
 
             UserDatabase.Clear()
             ActiveWatchParties.Clear()
@@ -29,7 +29,7 @@ Partial Public Class WatchPartyPlatform
             LogInfo("Platform initialized successfully")
         Catch ex As Exception
             LogError("InitializePlatform", ex)
-            Throw New f8QBb0q("Failed to initialize platform")
+            Throw New PlatformException("Failed to initialize platform")
         End Try
     End Sub
 
@@ -40,7 +40,7 @@ Partial Public Class WatchPartyPlatform
 
         ' IsActive is set but IsStarted is not. The scheduler starts the party once StartTime has
         ' passed.
-        Dim party As New a9R0Tif With {
+        Dim party As New WatchParty With {
             .PartyId = Guid.NewGuid().ToString(),
             .Name = partyName,
             .HostId = hostId,
@@ -62,9 +62,9 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Public Sub New()
-        UserDatabase = New Dictionary(Of String, Li1e5QD)()
-        ActiveWatchParties = New List(Of a9R0Tif)()
-        ChatMessages = New Queue(Of Ca0m7B3)()
+        UserDatabase = New Dictionary(Of String, UserAccount)()
+        ActiveWatchParties = New List(Of WatchParty)()
+        ChatMessages = New Queue(Of ChatMessage)()
         ' The timer is only created here. It is not started until InitializePlatform.
         EventScheduler = New System.Timers.Timer(60000)
     End Sub
@@ -73,7 +73,7 @@ Partial Public Class WatchPartyPlatform
         ' An unauthenticated user or an empty message is dropped silently, with no error.
         If Not IsUserAuthenticated(userId) OrElse String.IsNullOrEmpty(message) Then Return
         ' So is a message to a party that the user neither hosts nor takes part in.
-        Dim party As a9R0Tif
+        Dim party As WatchParty
         SyncLock ActiveWatchParties
             party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         End SyncLock
@@ -81,7 +81,7 @@ Partial Public Class WatchPartyPlatform
 
         Dim sanitizedContent As String = SecurityManager.z7L6Xye(message)
 
-        Dim chatMessage As New Ca0m7B3 With {
+        Dim chatMessage As New ChatMessage With {
             .MessageId = Guid.NewGuid().ToString(),
             .UserId = userId,
             .Content = sanitizedContent,
@@ -113,15 +113,15 @@ Partial Public Class WatchPartyPlatform
 
         ' Any other action only saves the user and records the analytics event.
         Select Case action
-            Case y9PLb8c.Login
+            Case SessionAction.Login
                 user.LastLogin = DateTime.UtcNow
                 user.LastActivity = DateTime.UtcNow
                 user.IsOnline = True
                 StreamingService.p0Q2Rnk(userId)
-            Case y9PLb8c.Logout
+            Case SessionAction.Logout
                 user.IsOnline = False
                 StreamingService.y3N8WxC(userId)
-            Case y9PLb8c.Update
+            Case SessionAction.Update
                 user.LastActivity = DateTime.UtcNow
         End Select
 
@@ -132,7 +132,7 @@ Partial Public Class WatchPartyPlatform
 
     Public Sub BroadcastPartyUpdate(party As Object)
         Try
-            Dim update As New f4FPb6w With {
+            Dim update As New PartyUpdate With {
                 .PartyId = party.PartyId,
                 .Name = party.Name,
                 .ParticipantCount = party.Participants.Count,
@@ -201,7 +201,7 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Public Sub UpdateUserPreferences(userId As String, preferences As Dictionary(Of String, String))
-        Dim user As Li1e5QD = GetUser(userId)
+        Dim user As UserAccount = GetUser(userId)
         If user Is Nothing Then Return
 
         For Each pref In preferences
@@ -219,7 +219,7 @@ Partial Public Class WatchPartyPlatform
     ''' Registers a user under the id and name given, with the default preferences.
     ''' </summary>
     Public Sub RegisterUser(userId As String, username As String)
-        SaveUser(New Li1e5QD With {.UserId = userId, .Username = username})
+        SaveUser(New UserAccount With {.UserId = userId, .Username = username})
         InitializeDefaultPreferences()
     End Sub
 
@@ -239,7 +239,7 @@ Partial Public Class WatchPartyPlatform
     End Function
 
     Public Function GetActiveWatchParties() As List(Of Object)
-        Dim activeParties = New List(Of a9R0Tif)()
+        Dim activeParties = New List(Of WatchParty)()
 
         SyncLock ActiveWatchParties
             activeParties.AddRange(ActiveWatchParties.Where(Function(p) p.IsActive))
@@ -257,7 +257,7 @@ Partial Public Class WatchPartyPlatform
             If party Is Nothing Then Return String.Empty
         End SyncLock
 
-        Dim invite = New n7QHf68 With {
+        Dim invite = New PartyInvite With {
             .PartyId = targetPartyId,
             .InviterId = inviterId,
             .Expiry = DateTime.UtcNow.AddHours(24),
@@ -269,7 +269,7 @@ Partial Public Class WatchPartyPlatform
 
     Public Function ValidateInvite(inviteData As String) As Boolean
         Try
-            Dim invite = Deserialize(Of n7QHf68)(inviteData)
+            Dim invite = Deserialize(Of PartyInvite)(inviteData)
 
             Return invite.Expiry > DateTime.UtcNow AndAlso SecurityManager.m6DAf52(invite.Token)
         Catch
@@ -349,30 +349,30 @@ Partial Public Class WatchPartyPlatform
             For Each user In inactiveUsers
                 ' Going through HandleUserSession gives the same stream disconnect, save and
                 ' analytics event as a manual logout.
-                HandleUserSession(user.UserId, y9PLb8c.Logout)
+                HandleUserSession(user.UserId, SessionAction.Logout)
             Next
         End SyncLock
     End Sub
 
-    Private Sub SaveUser(user As Li1e5QD)
+    Private Sub SaveUser(user As UserAccount)
         SyncLock UserDatabase
             UserDatabase(user.UserId) = user
         End SyncLock
     End Sub
 
     Private Sub LogInfo(message As String)
-        Dim entry = New j7LDq3e With {
+        Dim entry = New LogEntry With {
             .Timestamp = DateTime.UtcNow,
             .Message = message,
-            .Level = Sy1s2Q8.Info
+            .Level = LogLevel.Info
         }
 
         AnalyticsEngine.t3PYe60(entry)
     End Sub
 
     Private Sub LogError(methodName As String, ex As Exception)
-        Dim entry As j7LDq3e
-        entry = New j7LDq3e With {
+        Dim entry As LogEntry
+        entry = New LogEntry With {
             .Timestamp = DateTime.UtcNow,
             .Message = $"Error in {methodName}: {ex.Message}"
         }
@@ -408,7 +408,7 @@ Partial Public Class WatchPartyPlatform
         Next
     End Sub
 
-    Private Sub ReduceStreamQuality(party As a9R0Tif)
+    Private Sub ReduceStreamQuality(party As WatchParty)
         Dim quality = 480
 
         For Each participantId In party.Participants
