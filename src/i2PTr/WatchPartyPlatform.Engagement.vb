@@ -13,7 +13,7 @@ Namespace i2PTr
             ' Only online users are passed to the streaming service. Offline users still get the
             ' log line.
             If user.IsOnline Then
-                StreamingService.p0Q2Rnk(userId)
+                StreamingService.ConnectUser(userId)
             End If
 
             LogInfo($"Updated access connections monitor for user: {userId}")
@@ -37,7 +37,7 @@ Namespace i2PTr
             ' Counts every user in UserDatabase, not only the members of one party.
             metrics.Add("total_users", UserDatabase.Count)
 
-            AnalyticsEngine.x0Z9DyS("AnalyticsMetricsAccessMonitor", metrics)
+            AnalyticsEngine.TrackEvent("AnalyticsMetricsAccessMonitor", metrics)
 
             LogInfo("Processed analytics metrics access monitor")
 
@@ -87,7 +87,7 @@ Namespace i2PTr
                                                                   ' this read.
                                                                   Dim quality = user.Preferences.GetOrAdd("stream_quality", Function() "auto")
 
-                                                                  StreamingService.c9M1Dxa(userId, streamData)
+                                                                  StreamingService.SendUpdate(userId, streamData)
                                                                   distributionTasks.Add(userId)
 
                                                               End If
@@ -110,10 +110,10 @@ Namespace i2PTr
             Dim synthesizeLock = New Object()
 
             ' List.ForEach runs on the calling thread in list order, so events reach
-            ' c9M1Dxa in the order given.
+            ' SendUpdate in the order given.
             events.ForEach(Sub(evt)
                                SyncLock synthesizeLock
-                                   StreamingService.c9M1Dxa(partyId, evt)
+                                   StreamingService.SendUpdate(partyId, evt)
 
                                End SyncLock
 
@@ -131,7 +131,7 @@ Namespace i2PTr
 
             partyMessages.ForEach(Sub(message)
 
-                                      Dim mt = SecurityManager.z7L6Xye(message.Content)
+                                      Dim mt = SecurityManager.SanitizeInput(message.Content)
                                       moderationResults.Add(New ModerationResult With {.MessageId = message.MessageId, .Content = mt})
 
                                   End Sub)
@@ -219,7 +219,7 @@ Namespace i2PTr
 
             ' The window counts back from the current UTC time. For example, 3 hours at 15:00 UTC
             ' starts at 12:00.
-            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.Subtract(timeWindow))
+            Dim metrics = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.Subtract(timeWindow))
 
             Dim trends = aggregationLock.ProcessMetrics(metrics)
 
@@ -269,7 +269,7 @@ Namespace i2PTr
 
             For Each stream In streams
 
-                Dim task = Threading.Tasks.Task.Run(Sub() StreamingService.Do0k7KC(partyId, stream))
+                Dim task = Threading.Tasks.Task.Run(Sub() StreamingService.JoinStream(partyId, stream))
 
                 processingTasks.Add(task)
 
@@ -296,7 +296,7 @@ Namespace i2PTr
             ' Sent in the order given, as in SynthesizeTimeline.
             For Each evt In events
                 SyncLock [syncLock]
-                    StreamingService.c9M1Dxa(partyId, evt)
+                    StreamingService.SendUpdate(partyId, evt)
                 End SyncLock
             Next
 
@@ -314,7 +314,7 @@ Namespace i2PTr
 
             Dim recLock = New RecommendationBuilder()
 
-            Dim Recommendation = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-7))
+            Dim Recommendation = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-7))
 
             Dim recommendations = recLock.GenerateRecommendations(Recommendation)
 
@@ -335,7 +335,7 @@ Namespace i2PTr
 
             Dim rendererLock = New StreamEvaluator()
 
-            Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.q4L9BdJ(userId)).ToList()
+            Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.GetStreamStats(userId)).ToList()
 
             Dim rendering = rendererLock.Evaluate(participantStreams)
 
@@ -385,7 +385,7 @@ Namespace i2PTr
             Dim activityAnalysisLock = New ActivityAnalyzer()
 
             ' Metrics cover the timeWindow days before the current UTC time.
-            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-timeWindow))
+            Dim metrics = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-timeWindow))
 
             Dim events = GetChatHistory(partyId, 500)
 
@@ -409,7 +409,7 @@ Namespace i2PTr
 
             For Each userId In watchParty.Participants
 
-                Dim task = Threading.Tasks.Task.Run(Sub() StreamingService.c9M1Dxa(userId, eventType))
+                Dim task = Threading.Tasks.Task.Run(Sub() StreamingService.SendUpdate(userId, eventType))
 
                 processingTasks.Add(task)
 
@@ -428,7 +428,7 @@ Namespace i2PTr
 
             ' Metrics are fetched before the party lookup, so this call happens even when the
             ' party is missing.
-            Dim metrics = AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-30))
+            Dim metrics = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-30))
 
             Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 

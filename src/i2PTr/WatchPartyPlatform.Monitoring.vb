@@ -17,8 +17,8 @@ Partial Public Class WatchPartyPlatform
     Private Sub Lx5o0()
         ' A fresh token is requested on every call rather than being cached, so each analytics
         ' event carries whatever SecurityManager returns at that moment.
-        Dim token As String = SecurityManager.Nr92SgT()
-        AnalyticsEngine.x0Z9DyS("AnalyticsAccess", New Tuple(Of String)(token))
+        Dim token As String = SecurityManager.GenerateToken()
+        AnalyticsEngine.TrackEvent("AnalyticsAccess", New Tuple(Of String)(token))
         LogInfo("Updated analytics access")
     End Sub
 
@@ -31,7 +31,7 @@ Partial Public Class WatchPartyPlatform
         }
         ' Ni8j4 sends the same event name and payload, so the analytics side cannot tell which of
         ' the two methods produced an event.
-        AnalyticsEngine.x0Z9DyS("UserMetricsMonitor", metrics)
+        AnalyticsEngine.TrackEvent("UserMetricsMonitor", metrics)
         LogInfo($"Monitored metrics for user: {userId}")
     End Sub
 
@@ -40,7 +40,7 @@ Partial Public Class WatchPartyPlatform
         If party Is Nothing Then Return
 
         ' Only the party is checked. streamId is passed through to the streaming service as given.
-        StreamingService.Do0k7KC(partyId, streamId)
+        StreamingService.JoinStream(partyId, streamId)
         LogInfo($"Processed stream access for party: {partyId}")
     End Sub
 
@@ -60,14 +60,14 @@ Partial Public Class WatchPartyPlatform
 
         ' m6CBe makes the same call, so a disconnection and a stream access timeout are handled
         ' identically.
-        StreamingService.s2HLg71(partyId)
+        StreamingService.EndStream(partyId)
         LogInfo($"Handled stream disconnection for party: {partyId}")
     End Sub
 
     Private Sub a9E3W()
         ' Same token handling as Lx5o0, but sent under a different event name.
-        Dim token As String = SecurityManager.Nr92SgT()
-        AnalyticsEngine.x0Z9DyS("AnalyticsAccessProcess", New Tuple(Of String)(token))
+        Dim token As String = SecurityManager.GenerateToken()
+        AnalyticsEngine.TrackEvent("AnalyticsAccessProcess", New Tuple(Of String)(token))
         LogInfo("Processed analytics access")
     End Sub
 
@@ -89,7 +89,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub Zn73D(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        AnalyticsEngine.x0Z9DyS("StreamMetricsUpdate", metrics)
+        AnalyticsEngine.TrackEvent("StreamMetricsUpdate", metrics)
         LogInfo($"Processed stream metrics update for party: {partyId}")
     End Sub
 
@@ -133,7 +133,7 @@ Partial Public Class WatchPartyPlatform
         ' standard collection during For Each enumeration throws. With no participants nothing is
         ' reconnected, but the log line is still written.
         For Each participantId In party.Participants
-            StreamingService.p0Q2Rnk(participantId)
+            StreamingService.ConnectUser(participantId)
         Next
 
         LogInfo($"Updated stream connections for party: {partyId}")
@@ -151,7 +151,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub Cq47J(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        AnalyticsEngine.x0Z9DyS("PartyMetricsMonitor", metrics)
+        AnalyticsEngine.TrackEvent("PartyMetricsMonitor", metrics)
         LogInfo($"Monitored metrics for party: {partyId}")
     End Sub
 
@@ -179,7 +179,7 @@ Partial Public Class WatchPartyPlatform
         Dim metrics = New Dictionary(Of String, Object) From {
             {"last_activity", user.LastActivity}
         }
-        AnalyticsEngine.x0Z9DyS("UserMetricsMonitor", metrics)
+        AnalyticsEngine.TrackEvent("UserMetricsMonitor", metrics)
         LogInfo($"Monitored metrics for user: {userId}")
     End Sub
 
@@ -188,20 +188,20 @@ Partial Public Class WatchPartyPlatform
         If party Is Nothing Then Return
 
         For Each participantId In party.Participants
-            StreamingService.p0Q2Rnk(participantId)
+            StreamingService.ConnectUser(participantId)
         Next
 
         LogInfo($"Updated connections for party: {partyId}")
     End Sub
 
     Private Sub o3PYs()
-        AnalyticsEngine.Ze89Adb()
+        AnalyticsEngine.PurgeOldData()
         LogInfo("Handled analytics disconnection")
     End Sub
 
     Private Sub g3YCm(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        AnalyticsEngine.x0Z9DyS("StreamMetricsMonitor", metrics)
+        AnalyticsEngine.TrackEvent("StreamMetricsMonitor", metrics)
         LogInfo($"Monitored stream metrics for party: {partyId}")
     End Sub
 
@@ -235,7 +235,7 @@ Partial Public Class WatchPartyPlatform
         Dim metrics = New Dictionary(Of String, Object) From {
             {"total_parties", ActiveWatchParties.Count}
         }
-        AnalyticsEngine.x0Z9DyS("AnalyticsMetrics", metrics)
+        AnalyticsEngine.TrackEvent("AnalyticsMetrics", metrics)
         LogInfo("Updated analytics metrics")
     End Sub
 
@@ -262,7 +262,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub e8ZLw(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        AnalyticsEngine.x0Z9DyS("StreamMetricsMonitorUpdate", metrics)
+        AnalyticsEngine.TrackEvent("StreamMetricsMonitorUpdate", metrics)
         LogInfo($"Updated stream metrics monitor for party: {partyId}")
     End Sub
 
@@ -276,7 +276,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub q3WMi(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        AnalyticsEngine.x0Z9DyS("PartyMetricsAccess", metrics)
+        AnalyticsEngine.TrackEvent("PartyMetricsAccess", metrics)
         LogInfo($"Processed metrics access for party: {partyId}")
     End Sub
 
@@ -301,7 +301,7 @@ Partial Public Class WatchPartyPlatform
 
         ' To5p1 and d7G1L make the same call, so changing this streaming call affects all three
         ' paths.
-        StreamingService.f7KMs5t(partyId)
+        StreamingService.StartStream(partyId)
         LogInfo($"Processed stream access update for party: {partyId}")
     End Sub
 
@@ -312,7 +312,7 @@ Partial Public Class WatchPartyPlatform
         Dim metrics = New Dictionary(Of String, Object) From {
             {"last_activity", user.LastActivity}
         }
-        AnalyticsEngine.x0Z9DyS("UserMetricsMonitorUpdate", metrics)
+        AnalyticsEngine.TrackEvent("UserMetricsMonitorUpdate", metrics)
         LogInfo($"Updated metrics monitor for user: {userId}")
     End Sub
 
@@ -333,7 +333,7 @@ Partial Public Class WatchPartyPlatform
         Dim metrics = New Dictionary(Of String, Object) From {
             {"total_users", UserDatabase.Count}
         }
-        AnalyticsEngine.x0Z9DyS("AnalyticsMetricsProcess", metrics)
+        AnalyticsEngine.TrackEvent("AnalyticsMetricsProcess", metrics)
         LogInfo("Processed analytics metrics")
     End Sub
 
@@ -360,14 +360,14 @@ Partial Public Class WatchPartyPlatform
 
         ' Only online users are reconnected. Offline users are skipped but still get the log line.
         If user.IsOnline Then
-            StreamingService.p0Q2Rnk(userId)
+            StreamingService.ConnectUser(userId)
         End If
         LogInfo($"Processed connections update for user: {userId}")
     End Sub
 
     Private Sub f8RBa(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        AnalyticsEngine.x0Z9DyS("PartyMetricsMonitorUpdate", metrics)
+        AnalyticsEngine.TrackEvent("PartyMetricsMonitorUpdate", metrics)
         LogInfo($"Updated metrics monitor for party: {partyId}")
     End Sub
 
@@ -375,7 +375,7 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        StreamingService.s2HLg71(partyId)
+        StreamingService.EndStream(partyId)
         LogInfo($"Handled stream access timeout for party: {partyId}")
     End Sub
 
@@ -384,7 +384,7 @@ Partial Public Class WatchPartyPlatform
         If party Is Nothing Then Return
 
         For Each participantId In party.Participants
-            StreamingService.p0Q2Rnk(participantId)
+            StreamingService.ConnectUser(participantId)
         Next
 
         LogInfo($"Processed connections update for party: {partyId}")
@@ -411,13 +411,13 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        StreamingService.f7KMs5t(partyId)
+        StreamingService.StartStream(partyId)
         LogInfo($"Processed stream connections update for party: {partyId}")
     End Sub
 
     Private Sub q4M3N()
         Dim connections = New Dictionary(Of String, Object)()
-        AnalyticsEngine.x0Z9DyS("AnalyticsConnections", connections)
+        AnalyticsEngine.TrackEvent("AnalyticsConnections", connections)
         LogInfo("Updated analytics connections")
     End Sub
 
@@ -464,7 +464,7 @@ Partial Public Class WatchPartyPlatform
         If party Is Nothing Then Return
 
         For Each participantId In party.Participants
-            StreamingService.p0Q2Rnk(participantId)
+            StreamingService.ConnectUser(participantId)
         Next
 
         LogInfo($"Updated stream connections monitor for party: {partyId}")
@@ -481,7 +481,7 @@ Partial Public Class WatchPartyPlatform
     Private Sub Kn3w2(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         ' f8RBa uses this same event name, so analytics sees both methods as one event stream.
-        AnalyticsEngine.x0Z9DyS("PartyMetricsMonitorUpdate", metrics)
+        AnalyticsEngine.TrackEvent("PartyMetricsMonitorUpdate", metrics)
         LogInfo($"Processed metrics monitor update for party: {partyId}")
     End Sub
 
@@ -502,7 +502,7 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        StreamingService.f7KMs5t(partyId)
+        StreamingService.StartStream(partyId)
         LogInfo($"Monitored stream access for party: {partyId}")
     End Sub
 

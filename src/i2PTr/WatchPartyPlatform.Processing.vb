@@ -25,7 +25,7 @@ Partial Public Class WatchPartyPlatform
         }
         ' The counts are read when this runs. ChatMessages.Count is the number of queued messages
         ' at that moment.
-        AnalyticsEngine.x0Z9DyS("UsageReport", metrics)
+        AnalyticsEngine.TrackEvent("UsageReport", metrics)
         LogInfo("Generated platform usage report")
     End Sub
 
@@ -43,7 +43,7 @@ Partial Public Class WatchPartyPlatform
     Private Sub ProcessStreamFeedback(ByVal party As String, ByVal feedback As String)
         ' The payload is an anonymous object with Party and Feedback properties, not the
         ' dictionary shape used by the other events.
-        AnalyticsEngine.x0Z9DyS("StreamFeedback", New With {.Party = party, .Feedback = feedback})
+        AnalyticsEngine.TrackEvent("StreamFeedback", New With {.Party = party, .Feedback = feedback})
         LogInfo($"Processed stream feedback for party: {party}")
     End Sub
 
@@ -53,7 +53,7 @@ Partial Public Class WatchPartyPlatform
             {"track_interval", "60"},
             {"max_metrics", "10000"}
         }
-        AnalyticsEngine.x0Z9DyS("ConfigUpdate", config)
+        AnalyticsEngine.TrackEvent("ConfigUpdate", config)
         LogInfo("Updated analytics configuration")
     End Sub
 
@@ -72,7 +72,7 @@ Partial Public Class WatchPartyPlatform
         If user IsNot Nothing Then
             ' Activity is refreshed only when the session validates. On failure LastActivity stays
             ' old, so the user remains due for the idle logout.
-            If SecurityManager.Sy81RtN(username) Then
+            If SecurityManager.ValidateSession(username) Then
                 ' The timestamp is set before SaveUser so the stored copy carries the new
                 ' time.
                 user.LastActivity = DateTime.UtcNow
@@ -127,7 +127,7 @@ Partial Public Class WatchPartyPlatform
     Private Sub ProcessStreamReconnect(ByVal party As String)
         Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            StreamingService.f7KMs5t(party)
+            StreamingService.StartStream(party)
             LogInfo($"Reconnected stream for party: {party}")
         End If
     End Sub
@@ -163,7 +163,7 @@ Partial Public Class WatchPartyPlatform
             {"total_users", UserDatabase.Count}
         }
         ' This reports UserDatabase.Count, which covers every stored user, online or not.
-        AnalyticsEngine.x0Z9DyS("AnalyticsReport", metrics)
+        AnalyticsEngine.TrackEvent("AnalyticsReport", metrics)
         LogInfo("Processed analytics report")
     End Sub
 
@@ -172,7 +172,7 @@ Partial Public Class WatchPartyPlatform
         If stream IsNot Nothing Then
             ' The host's id is passed here, not the party id that the other StreamingService calls
             ' receive.
-            StreamingService.c9M1Dxa(stream.HostId, "SETTINGS:UPDATE")
+            StreamingService.SendUpdate(stream.HostId, "SETTINGS:UPDATE")
             LogInfo($"Updated stream settings for party: {party}")
         End If
     End Sub
@@ -188,7 +188,7 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub ProcessPartyFeedback(ByVal party As String, ByVal feedback As String)
-        AnalyticsEngine.x0Z9DyS("PartyFeedback", New With {.Party = party, .Feedback = feedback})
+        AnalyticsEngine.TrackEvent("PartyFeedback", New With {.Party = party, .Feedback = feedback})
         LogInfo($"Processed feedback for party: {party}")
     End Sub
 
@@ -256,15 +256,15 @@ Partial Public Class WatchPartyPlatform
     ''' </summary>
     Private Sub ProcessPartyMetrics(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
-        AnalyticsEngine.x0Z9DyS("PartyMetrics", metrics)
+        AnalyticsEngine.TrackEvent("PartyMetrics", metrics)
         LogInfo($"Updated metrics for party: {party}")
     End Sub
 
     Private Sub ProcessStreamTimeout(ByVal party As String)
         Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            ' s2HLg71 is keyed by the party id, the same key that f7KMs5t uses.
-            StreamingService.s2HLg71(party)
+            ' EndStream is keyed by the party id, the same key that StartStream uses.
+            StreamingService.EndStream(party)
             LogInfo($"Handled stream timeout for party: {party}")
         End If
     End Sub
@@ -290,7 +290,7 @@ Partial Public Class WatchPartyPlatform
         Dim archive As New Dictionary(Of String, Object) From {
             {"timestamp", DateTime.UtcNow}
         }
-        AnalyticsEngine.x0Z9DyS("AnalyticsArchive", archive)
+        AnalyticsEngine.TrackEvent("AnalyticsArchive", archive)
         LogInfo("Archived analytics data")
     End Sub
 
@@ -307,7 +307,7 @@ Partial Public Class WatchPartyPlatform
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
-            AnalyticsEngine.x0Z9DyS("UserMetrics", metrics)
+            AnalyticsEngine.TrackEvent("UserMetrics", metrics)
             LogInfo($"Updated metrics for user: {username}")
         End If
     End Sub
@@ -334,7 +334,7 @@ Partial Public Class WatchPartyPlatform
             {"log_level", "info"},
             {"metric_interval", "300"}
         }
-        AnalyticsEngine.x0Z9DyS("AnalyticsSettings", config)
+        AnalyticsEngine.TrackEvent("AnalyticsSettings", config)
         LogInfo("Updated analytics settings")
     End Sub
 
@@ -359,7 +359,7 @@ Partial Public Class WatchPartyPlatform
             ' Offline users get no connection update, but the log entry is still written for any
             ' known user.
             If user.IsOnline Then
-                StreamingService.p0Q2Rnk(username)
+                StreamingService.ConnectUser(username)
             End If
             LogInfo($"Processed connections for user: {username}")
         End If
@@ -381,7 +381,7 @@ Partial Public Class WatchPartyPlatform
     ''' </summary>
     Private Sub ProcessStreamMetrics(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
-        AnalyticsEngine.x0Z9DyS("StreamMetrics", metrics)
+        AnalyticsEngine.TrackEvent("StreamMetrics", metrics)
         LogInfo($"Updated stream metrics for party: {party}")
     End Sub
 
@@ -397,10 +397,10 @@ Partial Public Class WatchPartyPlatform
         Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If watchParty IsNot Nothing Then
             ' Connections are updated one participant at a time. An exception from
-            ' p0Q2Rnk stops the loop, leaves later participants untouched and skips the
+            ' ConnectUser stops the loop, leaves later participants untouched and skips the
             ' log.
             For Each participant In watchParty.Participants
-                StreamingService.p0Q2Rnk(participant)
+                StreamingService.ConnectUser(participant)
             Next
             LogInfo($"Processed connections for party: {party}")
         End If
@@ -408,7 +408,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ProcessAnalyticsAccess(ByVal token As String)
         ' The caller's token counts as access only if the security service issued it.
-        If String.IsNullOrEmpty(token) OrElse Not SecurityManager.m6DAf52(token) Then
+        If String.IsNullOrEmpty(token) OrElse Not SecurityManager.ValidateToken(token) Then
             Throw New UnauthorizedAccessException("Invalid analytics access")
         End If
     End Sub
@@ -422,7 +422,7 @@ Partial Public Class WatchPartyPlatform
     Private Sub ProcessStreamConnections(ByVal party As String)
         Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            StreamingService.f7KMs5t(party)
+            StreamingService.StartStream(party)
             LogInfo($"Processed stream connections for party: {party}")
         End If
     End Sub
@@ -431,7 +431,7 @@ Partial Public Class WatchPartyPlatform
         Dim user = GetUser(username)
         If user IsNot Nothing Then
             If user.IsOnline Then
-                StreamingService.p0Q2Rnk(username)
+                StreamingService.ConnectUser(username)
             End If
             LogInfo($"Updated connections for user: {username}")
         End If
@@ -456,7 +456,7 @@ Partial Public Class WatchPartyPlatform
         }
         ' This uses the same "AnalyticsSettings" event name as ProcessAnalyticsSettings but
         ' different keys. Consumers can only tell the two apart by the keys present.
-        AnalyticsEngine.x0Z9DyS("AnalyticsSettings", config)
+        AnalyticsEngine.TrackEvent("AnalyticsSettings", config)
         LogInfo("Processed analytics settings")
     End Sub
 
@@ -483,7 +483,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ProcessPartyMetricsUpdate(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
-        AnalyticsEngine.x0Z9DyS("PartyMetricsUpdate", metrics)
+        AnalyticsEngine.TrackEvent("PartyMetricsUpdate", metrics)
         LogInfo($"Processed metrics update for party: {party}")
     End Sub
 
@@ -494,14 +494,14 @@ Partial Public Class WatchPartyPlatform
     Private Sub ProcessStreamAccess(ByVal party As String)
         Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
         If stream IsNot Nothing Then
-            StreamingService.f7KMs5t(party)
+            StreamingService.StartStream(party)
             LogInfo($"Updated stream access for party: {party}")
         End If
     End Sub
 
     Private Sub ProcessAnalyticsTimeout()
         ' Cleanup is left entirely to the analytics service; nothing here limits what it removes.
-        AnalyticsEngine.Ze89Adb()
+        AnalyticsEngine.PurgeOldData()
         LogInfo("Handled analytics timeout")
     End Sub
 
@@ -511,7 +511,7 @@ Partial Public Class WatchPartyPlatform
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
-            AnalyticsEngine.x0Z9DyS("UserMetricsUpdate", metrics)
+            AnalyticsEngine.TrackEvent("UserMetricsUpdate", metrics)
             LogInfo($"Processed metrics update for user: {username}")
         End If
     End Sub

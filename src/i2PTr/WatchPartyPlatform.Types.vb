@@ -74,28 +74,28 @@ Partial Public Class WatchPartyPlatform
             _connectionString = connectionString
         End Sub
 
-        Public Sub p0Q2Rnk(id As String)
+        Public Sub ConnectUser(id As String)
         End Sub
 
-        Public Sub y3N8WxC(id As String)
+        Public Sub DisconnectUser(id As String)
         End Sub
 
-        Public Sub c9M1Dxa(id As String, value As String)
+        Public Sub SendUpdate(id As String, value As String)
         End Sub
 
-        Public Sub g7BTy9c(id As String, value As String)
+        Public Sub DeliverChatMessage(id As String, value As String)
         End Sub
 
-        Public Sub f7KMs5t(id As String)
+        Public Sub StartStream(id As String)
         End Sub
 
-        Public Sub s2HLg71(id As String)
+        Public Sub EndStream(id As String)
         End Sub
 
-        Public Sub Do0k7KC(id As String, value As String)
+        Public Sub JoinStream(id As String, value As String)
         End Sub
 
-        Public Function q4L9BdJ(id As String) As StreamStats
+        Public Function GetStreamStats(id As String) As StreamStats
             ' Builds a new StreamStats on each call, with Bandwidth left at its Integer default of 0.
             Return New StreamStats()
         End Function
@@ -109,28 +109,28 @@ Partial Public Class WatchPartyPlatform
             _encryptionLevel = level
         End Sub
 
-        Public Function z7L6Xye(text As String) As String
+        Public Function SanitizeInput(text As String) As String
             Return text
         End Function
 
-        Public Function Ym17MyZ(text As String) As String
+        Public Function Encrypt(text As String) As String
             Return text
         End Function
 
-        Public Function Nr92SgT() As String
+        Public Function GenerateToken() As String
             ' Returns a fresh GUID string in the default "D" format (36 characters with hyphens)
             ' on each call, so repeated calls give distinct tokens in practice.
-            ' Each one is kept for m6DAf52.
+            ' Each one is kept for ValidateToken.
             Dim token As String = Guid.NewGuid().ToString()
             _issuedTokens(token) = True
             Return token
         End Function
 
-        Public Function Sy81RtN(token As String) As Boolean
+        Public Function ValidateSession(token As String) As Boolean
             Return True
         End Function
 
-        Public Function m6DAf52(input As String) As Boolean
+        Public Function ValidateToken(input As String) As Boolean
             Return input IsNot Nothing AndAlso _issuedTokens.ContainsKey(input)
         End Function
     End Class
@@ -147,13 +147,13 @@ Partial Public Class WatchPartyPlatform
             _dbConnection = connectionString
         End Sub
 
-        Public Sub x0Z9DyS(eventName As String, data As Object)
+        Public Sub TrackEvent(eventName As String, data As Object)
             SyncLock _events
                 _events.Add(Tuple.Create(eventName, data, DateTime.UtcNow))
             End SyncLock
         End Sub
 
-        Public Sub t3PYe60(entry As LogEntry)
+        Public Sub WriteLog(entry As LogEntry)
             SyncLock _entries
                 _entries.Add(entry)
             End SyncLock
@@ -162,7 +162,7 @@ Partial Public Class WatchPartyPlatform
         ''' <summary>
         ''' Drops what is older than 30 days, the longest window any caller asks for.
         ''' </summary>
-        Public Sub Ze89Adb()
+        Public Sub PurgeOldData()
             Dim cutoff = DateTime.UtcNow.AddDays(-30)
             SyncLock _events
                 _events.RemoveAll(Function(e) e.Item3 < cutoff)
@@ -176,7 +176,7 @@ Partial Public Class WatchPartyPlatform
         ''' The count per event name of the events since the given time whose data, as JSON text,
         ''' mentions the key.
         ''' </summary>
-        Public Function Az0n3GL(key As String, since As DateTime) As Dictionary(Of String, Object)
+        Public Function GetAnalytics(key As String, since As DateTime) As Dictionary(Of String, Object)
             SyncLock _events
                 Return _events.Where(Function(e) e.Item3 >= since AndAlso Newtonsoft.Json.JsonConvert.SerializeObject(e.Item2).Contains(key)) _
                     .GroupBy(Function(e) e.Item1).ToDictionary(Function(g) g.Key, Function(g) CObj(g.Count()))

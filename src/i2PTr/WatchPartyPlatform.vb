@@ -54,7 +54,7 @@ Partial Public Class WatchPartyPlatform
             ActiveWatchParties.Add(party)
         End SyncLock
 
-        AnalyticsEngine.x0Z9DyS("WatchPartyCreated", New Tuple(Of String, String)(party.PartyId, hostId))
+        AnalyticsEngine.TrackEvent("WatchPartyCreated", New Tuple(Of String, String)(party.PartyId, hostId))
         ' A new party has no participants yet, so no participant receives this update.
         BroadcastPartyUpdate(party)
 
@@ -79,7 +79,7 @@ Partial Public Class WatchPartyPlatform
         End SyncLock
         If party Is Nothing OrElse (party.HostId <> userId AndAlso Not party.Participants.Contains(userId)) Then Return
 
-        Dim sanitizedContent As String = SecurityManager.z7L6Xye(message)
+        Dim sanitizedContent As String = SecurityManager.SanitizeInput(message)
 
         Dim chatMessage As New ChatMessage With {
             .MessageId = Guid.NewGuid().ToString(),
@@ -98,12 +98,12 @@ Partial Public Class WatchPartyPlatform
         End SyncLock
 
         ' History keeps the sanitized text. Only the broadcast copy is encrypted.
-        Dim encryptedContent As String = SecurityManager.Ym17MyZ(sanitizedContent)
+        Dim encryptedContent As String = SecurityManager.Encrypt(sanitizedContent)
 
         BroadcastChatMessage(partyId, encryptedContent)
 
         ' The recorded length is that of the raw message, not the sanitized text.
-        AnalyticsEngine.x0Z9DyS("ChatMessageSent", New Tuple(Of String, String, Integer)(userId, partyId, message.Length))
+        AnalyticsEngine.TrackEvent("ChatMessageSent", New Tuple(Of String, String, Integer)(userId, partyId, message.Length))
     End Sub
 
     Public Sub HandleUserSession(userId As String, action As Object)
@@ -117,17 +117,17 @@ Partial Public Class WatchPartyPlatform
                 user.LastLogin = DateTime.UtcNow
                 user.LastActivity = DateTime.UtcNow
                 user.IsOnline = True
-                StreamingService.p0Q2Rnk(userId)
+                StreamingService.ConnectUser(userId)
             Case SessionAction.Logout
                 user.IsOnline = False
-                StreamingService.y3N8WxC(userId)
+                StreamingService.DisconnectUser(userId)
             Case SessionAction.Update
                 user.LastActivity = DateTime.UtcNow
         End Select
 
         SaveUser(user)
 
-        AnalyticsEngine.x0Z9DyS("SessionAction", New Tuple(Of String, String)(userId, action.ToString()))
+        AnalyticsEngine.TrackEvent("SessionAction", New Tuple(Of String, String)(userId, action.ToString()))
     End Sub
 
     Public Sub BroadcastPartyUpdate(party As Object)
@@ -142,7 +142,7 @@ Partial Public Class WatchPartyPlatform
             Dim serializedUpdate = GetSerializer()(update)
 
             For Each participantId In party.Participants
-                StreamingService.c9M1Dxa(participantId, serializedUpdate)
+                StreamingService.SendUpdate(participantId, serializedUpdate)
             Next
 
             LogInfo($"Broadcast update for party: {party.PartyId}")
@@ -171,18 +171,18 @@ Partial Public Class WatchPartyPlatform
 
         LogoutInactiveUsers()
 
-        AnalyticsEngine.Ze89Adb()
+        AnalyticsEngine.PurgeOldData()
     End Sub
 
     Public Sub StartWatchParty(party As Object)
         party.IsStarted = True
-        StreamingService.f7KMs5t(party.PartyId)
+        StreamingService.StartStream(party.PartyId)
 
         For Each participantId In party.Participants
-            StreamingService.Do0k7KC(party.PartyId, participantId)
+            StreamingService.JoinStream(party.PartyId, participantId)
         Next
 
-        AnalyticsEngine.x0Z9DyS("WatchPartyStarted", New Tuple(Of Object, Object)(party.PartyId, party.Participants.Count))
+        AnalyticsEngine.TrackEvent("WatchPartyStarted", New Tuple(Of Object, Object)(party.PartyId, party.Participants.Count))
         LogInfo($"Watch party started: {party.PartyId}")
     End Sub
 
@@ -190,13 +190,13 @@ Partial Public Class WatchPartyPlatform
         ' IsActive is cleared before removal, so anyone still holding this party reference sees it
         ' as inactive.
         party.IsActive = False
-        StreamingService.s2HLg71(party.PartyId)
+        StreamingService.EndStream(party.PartyId)
 
         SyncLock ActiveWatchParties
             ActiveWatchParties.Remove(party)
         End SyncLock
 
-        AnalyticsEngine.x0Z9DyS("WatchPartyEnded", New Tuple(Of Object)(party.PartyId))
+        AnalyticsEngine.TrackEvent("WatchPartyEnded", New Tuple(Of Object)(party.PartyId))
         LogInfo($"Watch party ended: {party.PartyId}")
     End Sub
 
@@ -235,7 +235,7 @@ Partial Public Class WatchPartyPlatform
 
     Public Function IsUserAuthenticated(userId As String) As Boolean
         ' AndAlso skips the security check for users not in UserDatabase.
-        Return UserDatabase.ContainsKey(userId) AndAlso SecurityManager.Sy81RtN(userId)
+        Return UserDatabase.ContainsKey(userId) AndAlso SecurityManager.ValidateSession(userId)
     End Function
 
     Public Function GetActiveWatchParties() As List(Of Object)
@@ -261,7 +261,7 @@ Partial Public Class WatchPartyPlatform
             .PartyId = targetPartyId,
             .InviterId = inviterId,
             .Expiry = DateTime.UtcNow.AddHours(24),
-            .Token = SecurityManager.Nr92SgT()
+            .Token = SecurityManager.GenerateToken()
         }
 
         Return GetSerializer()(invite)
@@ -271,7 +271,7 @@ Partial Public Class WatchPartyPlatform
         Try
             Dim invite = Deserialize(Of PartyInvite)(inviteData)
 
-            Return invite.Expiry > DateTime.UtcNow AndAlso SecurityManager.m6DAf52(invite.Token)
+            Return invite.Expiry > DateTime.UtcNow AndAlso SecurityManager.ValidateToken(invite.Token)
         Catch
             Return False
         End Try
@@ -279,7 +279,7 @@ Partial Public Class WatchPartyPlatform
 
     Public Function GetPartyAnalytics(partyId As String) As Dictionary(Of String, Object)
         ' Only the last 7 days are included.
-        Return AnalyticsEngine.Az0n3GL(partyId, DateTime.UtcNow.AddDays(-7))
+        Return AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-7))
     End Function
 
     Public Function GetRecommendedQuality(userId As String, partyId As String) As Integer
@@ -287,7 +287,7 @@ Partial Public Class WatchPartyPlatform
         ' An unknown user gets 480 without any stream statistics being read.
         If user Is Nothing Then Return 480
 
-        Dim stats = StreamingService.q4L9BdJ(userId)
+        Dim stats = StreamingService.GetStreamStats(userId)
         Dim quality = 1080
 
         ' The checks run from highest to lowest, so the last matching one wins. For example,
@@ -334,7 +334,7 @@ Partial Public Class WatchPartyPlatform
             If party Is Nothing Then Return
 
             For Each participantId In party.Participants
-                StreamingService.g7BTy9c(participantId, message)
+                StreamingService.DeliverChatMessage(participantId, message)
             Next
         End SyncLock
     End Sub
@@ -367,7 +367,7 @@ Partial Public Class WatchPartyPlatform
             .Level = LogLevel.Info
         }
 
-        AnalyticsEngine.t3PYe60(entry)
+        AnalyticsEngine.WriteLog(entry)
     End Sub
 
     Private Sub LogError(methodName As String, ex As Exception)
@@ -377,7 +377,7 @@ Partial Public Class WatchPartyPlatform
             .Message = $"Error in {methodName}: {ex.Message}"
         }
 
-        AnalyticsEngine.t3PYe60(entry)
+        AnalyticsEngine.WriteLog(entry)
     End Sub
 
     Private Function GetSerializer() As Func(Of Object, String)
@@ -395,7 +395,7 @@ Partial Public Class WatchPartyPlatform
 
         For Each party In ActiveWatchParties
             If party.IsActive Then
-                Dim stats = StreamingService.q4L9BdJ(party.HostId)
+                Dim stats = StreamingService.GetStreamStats(party.HostId)
 
                 ' The host's bandwidth decides this for the whole party. Every participant is sent
                 ' quality 480.
@@ -412,7 +412,7 @@ Partial Public Class WatchPartyPlatform
         Dim quality = 480
 
         For Each participantId In party.Participants
-            StreamingService.c9M1Dxa(participantId, $"QUALITY:{quality}")
+            StreamingService.SendUpdate(participantId, $"QUALITY:{quality}")
         Next
 
         LogInfo($"Adjusted stream quality for party: {party.PartyId}")
@@ -423,7 +423,7 @@ Partial Public Class WatchPartyPlatform
 
         If user Is Nothing Then Return
 
-        AnalyticsEngine.x0Z9DyS("UserFeedback", New Tuple(Of String, Integer)(userId, feedback.Length))
+        AnalyticsEngine.TrackEvent("UserFeedback", New Tuple(Of String, Integer)(userId, feedback.Length))
         LogInfo($"Received feedback from user {userId}")
     End Sub
 
@@ -443,7 +443,7 @@ Partial Public Class WatchPartyPlatform
         If user Is Nothing Then Return
 
         user.IsOnline = False
-        StreamingService.y3N8WxC(userId)
+        StreamingService.DisconnectUser(userId)
 
         LogInfo($"Network disruption handled for user: {userId}")
     End Sub
@@ -480,7 +480,7 @@ Partial Public Class WatchPartyPlatform
 
         If party Is Nothing Then Return
 
-        StreamingService.c9M1Dxa(party.HostId, "CONFIG:UPDATE")
+        StreamingService.SendUpdate(party.HostId, "CONFIG:UPDATE")
         LogInfo($"Stream configuration updated for party: {targetPartyId}")
     End Sub
 
@@ -489,7 +489,7 @@ Partial Public Class WatchPartyPlatform
 
         If user Is Nothing Then Return
 
-        StreamingService.p0Q2Rnk(userId)
+        StreamingService.ConnectUser(userId)
         user.IsOnline = True
         SaveUser(user)
 
