@@ -1,7 +1,7 @@
 Namespace i2PTr
 Partial Public Class WatchPartyPlatform
 
-    Private Sub x0GRg(ByVal partyId As String, ByVal userId As String)
+    Private Sub GrantPartyAccess(ByVal partyId As String, ByVal userId As String)
         ' FirstOrDefault scans the list in order, so if two parties share an id only the first one
         ' is ever touched. An unknown id returns without logging, so a missing log line means no
         ' party matched.
@@ -14,7 +14,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed access for party: {partyId}")
     End Sub
 
-    Private Sub Lx5o0()
+    Private Sub UpdateAnalyticsAccess()
         ' A fresh token is requested on every call rather than being cached, so each analytics
         ' event carries whatever SecurityManager returns at that moment.
         Dim token As String = SecurityManager.GenerateToken()
@@ -22,20 +22,20 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Updated analytics access")
     End Sub
 
-    Private Sub n7R2P(ByVal userId As String)
+    Private Sub MonitorUserMetrics(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         Dim metrics = New Dictionary(Of String, Object) From {
             {"last_activity", user.LastActivity}
         }
-        ' Ni8j4 sends the same event name and payload, so the analytics side cannot tell which of
+        ' ReportUserMetrics sends the same event name and payload, so the analytics side cannot tell which of
         ' the two methods produced an event.
         AnalyticsEngine.TrackEvent("UserMetricsMonitor", metrics)
         LogInfo($"Monitored metrics for user: {userId}")
     End Sub
 
-    Private Sub Gm8c3(ByVal partyId As String, ByVal streamId As String)
+    Private Sub JoinPartyStream(ByVal partyId As String, ByVal streamId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -44,34 +44,34 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed stream access for party: {partyId}")
     End Sub
 
-    Private Sub d3K4H(ByVal partyId As String)
+    Private Sub UpdatePartyAccess(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' Rc5y4, f0FEw and k7MJz also pass the party to BroadcastPartyUpdate. Only the log text differs between
+        ' ProcessPartyAccessUpdate, MonitorPartyAccess and UpdatePartyAccessMonitor also pass the party to BroadcastPartyUpdate. Only the log text differs between
         ' them.
         BroadcastPartyUpdate(party)
         LogInfo($"Updated access for party: {partyId}")
     End Sub
 
-    Private Sub n1GJy(ByVal partyId As String)
+    Private Sub HandleStreamDisconnection(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' m6CBe makes the same call, so a disconnection and a stream access timeout are handled
+        ' HandleStreamAccessTimeout makes the same call, so a disconnection and a stream access timeout are handled
         ' identically.
         StreamingService.EndStream(partyId)
         LogInfo($"Handled stream disconnection for party: {partyId}")
     End Sub
 
-    Private Sub a9E3W()
-        ' Same token handling as Lx5o0, but sent under a different event name.
+    Private Sub TrackAnalyticsAccess()
+        ' Same token handling as UpdateAnalyticsAccess, but sent under a different event name.
         Dim token As String = SecurityManager.GenerateToken()
         AnalyticsEngine.TrackEvent("AnalyticsAccessProcess", New Tuple(Of String)(token))
         LogInfo("Processed analytics access")
     End Sub
 
-    Private Sub Rq36J(ByVal userId As String)
+    Private Sub ValidateUserMetrics(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -79,7 +79,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Validated metrics for user: {userId}")
     End Sub
 
-    Private Sub Xe2k7(ByVal partyId As String)
+    Private Sub ArchivePartyAccess(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -87,13 +87,13 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Archived access for party: {partyId}")
     End Sub
 
-    Private Sub Zn73D(ByVal partyId As String)
+    Private Sub ProcessStreamMetricsUpdate(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("StreamMetricsUpdate", metrics)
         LogInfo($"Processed stream metrics update for party: {partyId}")
     End Sub
 
-    Private Sub Zf93T(ByVal userId As String)
+    Private Sub UpdateUserAccess(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -104,7 +104,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Updated access for user: {userId}")
     End Sub
 
-    Private Sub x1Q4R(ByVal partyId As String)
+    Private Sub CheckPartyMetrics(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         Dim metricValue As Integer
         metricValue = metrics.Values.Sum(Function(count) CInt(count))
@@ -113,7 +113,7 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub z9M4B(ByVal userId As String)
+    Private Sub ProcessUserAccess(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -125,7 +125,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed access for user: {userId}")
     End Sub
 
-    Private Sub e8RFd(ByVal partyId As String)
+    Private Sub UpdateStreamConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -139,23 +139,23 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Updated stream connections for party: {partyId}")
     End Sub
 
-    Private Sub a7N5Q(ByVal partyId As String)
+    Private Sub HandlePartyDisconnection(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' w3T2Z and Mp0x1 also call EndWatchParty, so disconnection and both kinds of timeout end in the
+        ' HandlePartyAccessTimeout and HandlePartyConnectionsTimeout also call EndWatchParty, so disconnection and both kinds of timeout end in the
         ' same party handling.
         EndWatchParty(party)
         LogInfo($"Handled disconnection for party: {partyId}")
     End Sub
 
-    Private Sub Cq47J(ByVal partyId As String)
+    Private Sub MonitorPartyMetrics(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("PartyMetricsMonitor", metrics)
         LogInfo($"Monitored metrics for party: {partyId}")
     End Sub
 
-    Private Sub Sk65K(ByVal partyId As String)
+    Private Sub CheckPartyMetricsAvailable(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         ' Only the empty case is logged. Non-empty metrics are neither sent to analytics nor
         ' logged by this method.
@@ -164,7 +164,7 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub My86S(ByVal partyId As String)
+    Private Sub ArchiveStreamAccess(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -172,7 +172,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Archived stream access for party: {partyId}")
     End Sub
 
-    Private Sub Ni8j4(ByVal userId As String)
+    Private Sub ReportUserMetrics(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -183,7 +183,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Monitored metrics for user: {userId}")
     End Sub
 
-    Private Sub r7KBb(ByVal partyId As String)
+    Private Sub UpdatePartyConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -194,26 +194,26 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Updated connections for party: {partyId}")
     End Sub
 
-    Private Sub o3PYs()
+    Private Sub HandleAnalyticsDisconnection()
         AnalyticsEngine.PurgeOldData()
         LogInfo("Handled analytics disconnection")
     End Sub
 
-    Private Sub g3YCm(ByVal partyId As String)
+    Private Sub MonitorStreamMetrics(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("StreamMetricsMonitor", metrics)
         LogInfo($"Monitored stream metrics for party: {partyId}")
     End Sub
 
-    Private Sub k0C9M(ByVal partyId As String)
+    Private Sub CheckStreamMetricsAvailable(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        ' Same rule as Sk65K: nothing is reported when metrics exist.
+        ' Same rule as CheckPartyMetricsAvailable: nothing is reported when metrics exist.
         If metrics.Count = 0 Then
             LogInfo($"No stream metrics available for party: {partyId}")
         End If
     End Sub
 
-    Private Sub Ao78R(ByVal userId As String)
+    Private Sub ArchiveUserAccess(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -221,7 +221,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Archived access for user: {userId}")
     End Sub
 
-    Private Sub Rc5y4(ByVal partyId As String)
+    Private Sub ProcessPartyAccessUpdate(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -229,7 +229,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed access update for party: {partyId}")
     End Sub
 
-    Private Sub e8AZj()
+    Private Sub UpdateAnalyticsMetrics()
         ' The value is the number of active parties at the moment of the call, not a running
         ' total.
         Dim metrics = New Dictionary(Of String, Object) From {
@@ -239,7 +239,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Updated analytics metrics")
     End Sub
 
-    Private Sub Qw27G(ByVal partyId As String)
+    Private Sub CheckStreamMetrics(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         Dim metricValue As Integer
         ' Read as in ProcessStreamQuality, so a party without a "stream_quality" metric is not
@@ -250,23 +250,23 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub Ep5f6(ByVal userId As String)
+    Private Sub ProcessUserAccessUpdate(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        ' Same order as Zf93T: stamp the activity time first, then hand the user to SaveUser.
+        ' Same order as UpdateUserAccess: stamp the activity time first, then hand the user to SaveUser.
         user.LastActivity = DateTime.UtcNow
         SaveUser(user)
         LogInfo($"Processed access update for user: {userId}")
     End Sub
 
-    Private Sub e8ZLw(ByVal partyId As String)
+    Private Sub UpdateStreamMetricsMonitor(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("StreamMetricsMonitorUpdate", metrics)
         LogInfo($"Updated stream metrics monitor for party: {partyId}")
     End Sub
 
-    Private Sub w3T2Z(ByVal partyId As String)
+    Private Sub HandlePartyAccessTimeout(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -274,20 +274,20 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Handled access timeout for party: {partyId}")
     End Sub
 
-    Private Sub q3WMi(ByVal partyId As String)
+    Private Sub ProcessPartyMetricsAccess(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("PartyMetricsAccess", metrics)
         LogInfo($"Processed metrics access for party: {partyId}")
     End Sub
 
-    Private Sub z7ELq(ByVal userId As String)
+    Private Sub EnsureUserExists(ByVal userId As String)
         Dim user = GetUser(userId)
         ' Unlike the other user lookups, a missing user here throws InvalidOperationException
         ' rather than returning quietly, so callers must be ready to catch it.
         If user Is Nothing Then Throw New InvalidOperationException("User not found")
     End Sub
 
-    Private Sub Wg9j0(ByVal partyId As String)
+    Private Sub ArchivePartyConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -295,17 +295,17 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Archived connections for party: {partyId}")
     End Sub
 
-    Private Sub Pt1k4(ByVal partyId As String)
+    Private Sub ProcessStreamAccessUpdate(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' To5p1 and d7G1L make the same call, so changing this streaming call affects all three
+        ' ProcessStreamConnectionsUpdate and MonitorStreamAccess make the same call, so changing this streaming call affects all three
         ' paths.
         StreamingService.StartStream(partyId)
         LogInfo($"Processed stream access update for party: {partyId}")
     End Sub
 
-    Private Sub Zi5t1(ByVal userId As String)
+    Private Sub UpdateUserMetricsMonitor(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -316,7 +316,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Updated metrics monitor for user: {userId}")
     End Sub
 
-    Private Sub Lj2k3(ByVal partyId As String)
+    Private Sub CheckPartyConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -328,7 +328,7 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub Ff5t0()
+    Private Sub ProcessAnalyticsMetrics()
         ' Counts every entry in UserDatabase, whether or not the user is online.
         Dim metrics = New Dictionary(Of String, Object) From {
             {"total_users", UserDatabase.Count}
@@ -337,7 +337,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Processed analytics metrics")
     End Sub
 
-    Private Sub Be3f9(ByVal partyId As String)
+    Private Sub ValidatePartyConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -346,7 +346,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Validated connections for party: {partyId}")
     End Sub
 
-    Private Sub z1R7H(ByVal partyId As String)
+    Private Sub ArchiveStreamConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -354,7 +354,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Archived stream connections for party: {partyId}")
     End Sub
 
-    Private Sub Te67F(ByVal userId As String)
+    Private Sub ReconnectOnlineUser(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -365,13 +365,13 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed connections update for user: {userId}")
     End Sub
 
-    Private Sub f8RBa(ByVal partyId As String)
+    Private Sub UpdatePartyMetricsMonitor(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("PartyMetricsMonitorUpdate", metrics)
         LogInfo($"Updated metrics monitor for party: {partyId}")
     End Sub
 
-    Private Sub m6CBe(ByVal partyId As String)
+    Private Sub HandleStreamAccessTimeout(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -379,7 +379,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Handled stream access timeout for party: {partyId}")
     End Sub
 
-    Private Sub d1TYz(ByVal partyId As String)
+    Private Sub ProcessPartyConnectionsUpdate(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -390,7 +390,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed connections update for party: {partyId}")
     End Sub
 
-    Private Sub Yg27T()
+    Private Sub CheckAnalyticsMetrics()
         Dim metrics = New Dictionary(Of String, Object) From {
             {"total_parties", ActiveWatchParties.Count}
         }
@@ -399,7 +399,7 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub e2Y4M(ByVal userId As String)
+    Private Sub ArchiveUserConnections(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -407,7 +407,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Archived connections for user: {userId}")
     End Sub
 
-    Private Sub To5p1(ByVal partyId As String)
+    Private Sub ProcessStreamConnectionsUpdate(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -415,13 +415,13 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Processed stream connections update for party: {partyId}")
     End Sub
 
-    Private Sub q4M3N()
+    Private Sub UpdateAnalyticsConnections()
         Dim connections = New Dictionary(Of String, Object)()
         AnalyticsEngine.TrackEvent("AnalyticsConnections", connections)
         LogInfo("Updated analytics connections")
     End Sub
 
-    Private Sub r2YJm(ByVal userId As String)
+    Private Sub MonitorUserConnections(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
@@ -431,7 +431,7 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub f0FEw(ByVal partyId As String)
+    Private Sub MonitorPartyAccess(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -439,27 +439,27 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Monitored access for party: {partyId}")
     End Sub
 
-    Private Sub d4XYp(ByVal partyId As String)
+    Private Sub ValidateStreamConnections(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
         LogInfo($"Validated stream connections for party: {partyId}")
     End Sub
 
-    Private Sub Zt7c8(ByVal partyId As String)
+    Private Sub ArchivePartyMetricsMonitor(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         Dim archived As String = CStr(GetSerializer()(metrics))
         LogInfo($"Archived metrics monitor for party: {partyId}")
     End Sub
 
-    Private Sub w4XGx(ByVal userId As String)
+    Private Sub MonitorUserAccess(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         LogInfo($"Monitored access for user: {userId}")
     End Sub
 
-    Private Sub Dq15E(ByVal partyId As String)
+    Private Sub UpdateStreamConnectionsMonitor(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -470,7 +470,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Updated stream connections monitor for party: {partyId}")
     End Sub
 
-    Private Sub Mp0x1(ByVal partyId As String)
+    Private Sub HandlePartyConnectionsTimeout(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -478,27 +478,27 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Handled connections timeout for party: {partyId}")
     End Sub
 
-    Private Sub Kn3w2(ByVal partyId As String)
+    Private Sub ProcessPartyMetricsMonitorUpdate(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        ' f8RBa uses this same event name, so analytics sees both methods as one event stream.
+        ' UpdatePartyMetricsMonitor uses this same event name, so analytics sees both methods as one event stream.
         AnalyticsEngine.TrackEvent("PartyMetricsMonitorUpdate", metrics)
         LogInfo($"Processed metrics monitor update for party: {partyId}")
     End Sub
 
-    Private Sub f8DKg(ByVal userId As String)
+    Private Sub ValidateUserConnections(ByVal userId As String)
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
         LogInfo($"Validated connections for user: {userId}")
     End Sub
 
-    Private Sub Wm41X(ByVal partyId As String)
+    Private Sub ArchiveStreamMetricsMonitor(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
         Dim archived As String = CStr(GetSerializer()(metrics))
         LogInfo($"Archived stream metrics monitor for party: {partyId}")
     End Sub
 
-    Private Sub d7G1L(ByVal partyId As String)
+    Private Sub MonitorStreamAccess(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
@@ -506,7 +506,7 @@ Partial Public Class WatchPartyPlatform
         LogInfo($"Monitored stream access for party: {partyId}")
     End Sub
 
-    Private Sub k7MJz(ByVal partyId As String)
+    Private Sub UpdatePartyAccessMonitor(ByVal partyId As String)
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
