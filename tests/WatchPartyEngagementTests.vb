@@ -32,7 +32,7 @@ Public Class WatchPartyEngagementTests
 
         platform.DistributeInteractiveRewards(partyId, 25)
         Assert.Equal("25", platform.GetUser("u1").Preferences("reward_points"))
-        platform.DistributeReward1InteractiveRewards(partyId, 40)
+        platform.DistributeInteractiveRewardsInParallel(partyId, 40)
         Assert.Equal("40", platform.GetUser("u2").Preferences("reward_points"))
 
         platform.DistributeBookmark(partyId, "u1", "minute 42")
@@ -43,7 +43,7 @@ Public Class WatchPartyEngagementTests
 
         platform.OptimizeStreamDistribution(partyId, New List(Of Object) From {"s1", "s2"})
         platform.SynthesizeTimeline(partyId, New List(Of Object) From {"kick-off", "goal"})
-        platform.SynchronizeTimeline1(partyId, New List(Of Object) From {"kick-off"})
+        platform.SynchronizeTimeline(partyId, New List(Of Object) From {"kick-off"})
         platform.ModerateChat(partyId, Nothing)
         platform.AggregateEngagementTrends(partyId, TimeSpan.FromHours(3))
         Assert.Equal(2, platform.ProcessEngagementEvents(partyId, "GOAL"))
@@ -89,7 +89,7 @@ Public Class WatchPartyEngagementTests
         Assert.Empty(platform.AnalyzeEngagementActivity("missing", 60))
         Assert.Empty(platform.GenerateAnalytics("missing", "u1"))
         Assert.Throws(Of InvalidOperationException)(Sub() platform.SynthesizeTimeline("missing", New List(Of Object)))
-        platform.SynchronizeTimeline1("missing", New List(Of Object))
+        platform.SynchronizeTimeline("missing", New List(Of Object))
         platform.DistributeInteractiveRewards("missing", 5)
         platform.DistributeBookmark("missing", "nobody", "x")
     End Sub

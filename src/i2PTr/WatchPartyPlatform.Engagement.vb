@@ -1,7 +1,7 @@
 Imports System.Collections.Concurrent
 
 Namespace i2PTr
-    Partial Public Class WatchPartyPlatform '' Watch Parties
+    Partial Public Class WatchPartyPlatform
 
         Private Sub UpdateConnectionsMonitor(userId As String)
 
@@ -20,9 +20,9 @@ Namespace i2PTr
 
         End Sub
 
-        Private Sub MonitorAccessConnections(Partyid As String)
+        Private Sub MonitorAccessConnections(partyId As String)
 
-            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = Partyid)
+            Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
             If watchParty Is Nothing Then Return
 
@@ -59,7 +59,7 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim monitoredAccessPartyPoints As String = CStr(GetSerializer()(watchParty))
+            Dim serializedParty As String = GetSerializer()(watchParty)
 
         End Sub
 
@@ -85,7 +85,7 @@ Namespace i2PTr
                                                                   ' A user with no "stream_quality" entry gets "auto"
                                                                   ' written into their preferences as a side effect of
                                                                   ' this read.
-                                                                  Dim quality = user.Preferences.GetOrAdd("stream_quality", Function() "auto")
+                                                                  user.Preferences.GetOrAdd("stream_quality", Function() "auto")
 
                                                                   StreamingService.SendUpdate(userId, streamData)
                                                                   distributionTasks.Add(userId)
@@ -131,12 +131,10 @@ Namespace i2PTr
 
             partyMessages.ForEach(Sub(message)
 
-                                      Dim mt = SecurityManager.SanitizeInput(message.Content)
-                                      moderationResults.Add(New ModerationResult With {.MessageId = message.MessageId, .Content = mt})
+                                      Dim sanitizedContent = SecurityManager.SanitizeInput(message.Content)
+                                      moderationResults.Add(New ModerationResult With {.MessageId = message.MessageId, .Content = sanitizedContent})
 
                                   End Sub)
-
-            Dim processingLock = New Object()
 
             ' After CompleteAdding, any further Add to this collection throws
             ' InvalidOperationException.
@@ -152,19 +150,17 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim distributionLock = New RewardCalculator()
+            Dim rewardCalculator = New RewardCalculator()
 
             Dim rewardDistributions = New Dictionary(Of String, Integer)()
 
             For Each userId In watchParty.Participants
 
-                Dim rewardContext = rewardData
-
-                Dim calculatePoints = distributionLock.CalculatePoints(rewardContext)
+                Dim points = rewardCalculator.CalculatePoints(rewardData)
 
                 ' Dictionary.Add throws ArgumentException if a participant id appears twice, and
                 ' users earlier in the loop keep their updated points.
-                rewardDistributions.Add(userId, calculatePoints)
+                rewardDistributions.Add(userId, points)
 
                 Dim user As UserAccount = GetUser(userId)
 
@@ -172,7 +168,7 @@ Namespace i2PTr
 
                     ' Points overwrite any earlier "reward_points" value rather than adding to it.
                     ' They are stored as text because Preferences maps strings to strings.
-                    user.Preferences.AddOrUpdate("reward_points", calculatePoints.ToString(), Function(k, v) calculatePoints.ToString())
+                    user.Preferences.AddOrUpdate("reward_points", points.ToString(), Function(k, v) points.ToString())
 
                     SaveUser(user)
 
@@ -184,13 +180,13 @@ Namespace i2PTr
 
         End Sub
 
-        Public Sub DistributeReward1InteractiveRewards(partyId As String, rewardData As Object)
+        Public Sub DistributeInteractiveRewardsInParallel(partyId As String, rewardData As Object)
 
             Dim watchParty = ActiveWatchParties.Find(Function(p) p.PartyId = partyId)
 
             If watchParty Is Nothing Then Return
 
-            Dim distributionLock = New RewardCalculator()
+            Dim rewardCalculator = New RewardCalculator()
 
             Dim rewardTasks = New List(Of Task)()
 
@@ -199,7 +195,7 @@ Namespace i2PTr
 
                 Dim userPreferences = user?.Preferences
 
-                Dim points As Integer = distributionLock.CalculatePoints(rewardData)
+                Dim points As Integer = rewardCalculator.CalculatePoints(rewardData)
                 Dim task = Threading.Tasks.Task.Run(Sub()
                                                         If user Is Nothing Then Return
                                                         userPreferences.AddOrUpdate("reward_points", points.ToString(), Function(k, v) points.ToString())
@@ -215,13 +211,13 @@ Namespace i2PTr
 
         Public Sub AggregateEngagementTrends(partyId As String, timeWindow As TimeSpan)
 
-            Dim aggregationLock = New TrendAggregator()
+            Dim trendAggregator = New TrendAggregator()
 
             ' The window counts back from the current UTC time. For example, 3 hours at 15:00 UTC
             ' starts at 12:00.
             Dim metrics = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.Subtract(timeWindow))
 
-            Dim trends = aggregationLock.ProcessMetrics(metrics)
+            Dim trends = trendAggregator.ProcessMetrics(metrics)
 
             Dim trendKey = New Tuple(Of String, TimeSpan)(partyId, timeWindow)
 
@@ -263,8 +259,6 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return
 
-            Dim optimizationLock = New Object()
-
             Dim processingTasks = New ConcurrentBag(Of Task)()
 
             For Each stream In streams
@@ -281,17 +275,13 @@ Namespace i2PTr
 
         End Sub
 
-        Public Sub SynchronizeTimeline1(partyId As String, events As Object)
+        Public Sub SynchronizeTimeline(partyId As String, events As Object)
 
             Dim watchParty = ActiveWatchParties.Find(Function(p) p.PartyId = partyId)
 
             If watchParty Is Nothing Then Return
 
             Dim [syncLock] = New Object()
-
-            Dim syncTasks = New ConcurrentDictionary(Of String, Object)()
-
-            Dim syncState = New Object()
 
             ' Sent in the order given, as in SynthesizeTimeline.
             For Each evt In events
@@ -312,17 +302,15 @@ Namespace i2PTr
             ' result without a null check.
             If user Is Nothing Then Return New List(Of Object)()
 
-            Dim recLock = New RecommendationBuilder()
+            Dim recommendationBuilder = New RecommendationBuilder()
 
-            Dim Recommendation = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-7))
+            Dim metrics = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-7))
 
-            Dim recommendations = recLock.GenerateRecommendations(Recommendation)
+            Dim recommendations = recommendationBuilder.GenerateRecommendations(metrics)
 
             ' Keeps at most 10 relevant items, in the order returned, and fewer when fewer are
             ' relevant.
-            Dim topRecommendations = recommendations.Where(Function(x) x.IsRelevant).Take(10).ToList()
-
-            Return topRecommendations
+            Return recommendations.Where(Function(x) x.IsRelevant).Take(10).ToList()
 
         End Function
 
@@ -333,19 +321,17 @@ Namespace i2PTr
             ' A missing party yields a new plain Object, not Nothing.
             If watchParty Is Nothing Then Return New Object()
 
-            Dim rendererLock = New StreamEvaluator()
+            Dim streamEvaluator = New StreamEvaluator()
 
             Dim participantStreams = watchParty.Participants.Select(Function(userId) StreamingService.GetStreamStats(userId)).ToList()
 
-            Dim rendering = rendererLock.Evaluate(participantStreams)
-
-            Return rendering
+            Return streamEvaluator.Evaluate(participantStreams)
 
         End Function
 
         Public Function GenerateEngagementVisuals(partyId As String, visualOptions As Object) As Object
 
-            Dim visualLock = New VisualRenderer()
+            Dim visualRenderer = New VisualRenderer()
 
             Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
@@ -354,15 +340,13 @@ Namespace i2PTr
                 {"messages", GetChatHistory(partyId, 1000).Count}
             }
 
-            Dim rendering = visualLock.BuildRender(visuals)
-
-            Return rendering
+            Return visualRenderer.BuildRender(visuals)
 
         End Function
 
         Public Function ProjectEngagementGrowth(partyId As String, timeHorizon As TimeSpan) As Object
 
-            Dim analyticsLock = New SentimentAggregator()
+            Dim sentimentAggregator = New SentimentAggregator()
 
             Dim messages = GetChatHistory(partyId, 1000)
 
@@ -372,38 +356,30 @@ Namespace i2PTr
 
             ' Only messages among those fetched above are filtered, so older ones beyond the fetch
             ' are never considered.
-            Dim sentimentScores = messages.Where(Function(m) m.Timestamp >= timeframe).[Select](Function(m) DirectCast(m, Object)).ToList()
+            Dim recentMessages = messages.Where(Function(m) m.Timestamp >= timeframe).ToList()
 
-            Dim forecasts = analyticsLock.AggregateSentiments(sentimentScores)
-
-            Return forecasts
+            Return sentimentAggregator.AggregateSentiments(recentMessages)
 
         End Function
 
         Public Function AnalyzeEngagementActivity(partyId As String, timeWindow As Integer) As List(Of Object)
 
-            Dim activityAnalysisLock = New ActivityAnalyzer()
+            Dim activityAnalyzer = New ActivityAnalyzer()
 
             ' Metrics cover the timeWindow days before the current UTC time.
             Dim metrics = AnalyticsEngine.GetAnalytics(partyId, DateTime.UtcNow.AddDays(-timeWindow))
 
             Dim events = GetChatHistory(partyId, 500)
 
-            Dim activities = activityAnalysisLock.ProcessEvents(metrics, events)
-
-            Return activities
+            Return activityAnalyzer.ProcessEvents(metrics, events)
 
         End Function
 
         Public Function ProcessEngagementEvents(partyId As String, eventType As Object) As Object
 
-            Dim eventLock = New Object()
-
             Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
             If watchParty Is Nothing Then Return New Object()
-
-            Dim handling = 0
 
             Dim processingTasks = New List(Of Task)()
 
@@ -416,9 +392,8 @@ Namespace i2PTr
             Next
 
             Task.WaitAll(processingTasks.ToArray())
-            handling = processingTasks.Count
 
-            Return handling
+            Return processingTasks.Count
 
         End Function
 
@@ -434,24 +409,20 @@ Namespace i2PTr
 
             If watchParty Is Nothing Then Return New Object()
 
-            Dim projection = growthModel.ProjectGrowth(metrics, watchParty.Participants.Count)
-
-            Return projection
+            Return growthModel.ProjectGrowth(metrics, watchParty.Participants.Count)
 
         End Function
 
         Public Function GenerateAnalytics(partyId As String, userId As String) As Object
 
-            Dim partyUserAnalytics = New GraphBuilder()
+            Dim graphBuilder = New GraphBuilder()
 
             Dim analyticsGraph = New SortedDictionary(Of DateTime, Integer)()
 
             ' Where is deferred, so the user filter runs only when BuildGraph enumerates it.
             Dim userMessages = GetChatHistory(partyId, 200).Where(Function(m) m.UserId = userId)
 
-            Dim graph = partyUserAnalytics.BuildGraph(analyticsGraph, userMessages)
-
-            Return graph
+            Return graphBuilder.BuildGraph(analyticsGraph, userMessages)
 
         End Function
 
