@@ -83,7 +83,7 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(GetSerializer()(party))
+        Dim archived As String = GetSerializer()(party)
         LogInfo($"Archived access for party: {partyId}")
     End Sub
 
@@ -106,8 +106,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub CheckPartyMetrics(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        Dim metricValue As Integer
-        metricValue = metrics.Values.Sum(Function(count) CInt(count))
+        Dim metricValue As Integer = metrics.Values.Sum(Function(count) CInt(count))
         If metricValue > 100 Then
             LogInfo($"High metrics detected for party: {partyId}")
         End If
@@ -168,7 +167,7 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(GetSerializer()(party))
+        Dim archived As String = GetSerializer()(party)
         LogInfo($"Archived stream access for party: {partyId}")
     End Sub
 
@@ -217,7 +216,7 @@ Partial Public Class WatchPartyPlatform
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        Dim archived As String = CStr(GetSerializer()(user))
+        Dim archived As String = GetSerializer()(user)
         LogInfo($"Archived access for user: {userId}")
     End Sub
 
@@ -291,7 +290,7 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(GetSerializer()(party))
+        Dim archived As String = GetSerializer()(party)
         LogInfo($"Archived connections for party: {partyId}")
     End Sub
 
@@ -350,7 +349,7 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        Dim archived As String = CStr(GetSerializer()(party))
+        Dim archived As String = GetSerializer()(party)
         LogInfo($"Archived stream connections for party: {partyId}")
     End Sub
 
@@ -403,7 +402,7 @@ Partial Public Class WatchPartyPlatform
         Dim user = GetUser(userId)
         If user Is Nothing Then Return
 
-        Dim archived As String = CStr(GetSerializer()(user))
+        Dim archived As String = GetSerializer()(user)
         LogInfo($"Archived connections for user: {userId}")
     End Sub
 
@@ -448,7 +447,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ArchivePartyMetricsMonitor(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        Dim archived As String = CStr(GetSerializer()(metrics))
+        Dim archived As String = GetSerializer()(metrics)
         LogInfo($"Archived metrics monitor for party: {partyId}")
     End Sub
 
@@ -494,7 +493,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ArchiveStreamMetricsMonitor(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        Dim archived As String = CStr(GetSerializer()(metrics))
+        Dim archived As String = GetSerializer()(metrics)
         LogInfo($"Archived stream metrics monitor for party: {partyId}")
     End Sub
 

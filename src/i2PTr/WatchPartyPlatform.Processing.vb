@@ -98,8 +98,7 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub ProcessChatActivity(ByVal party As String)
-        Dim activity As Integer
-        activity = GetChatHistory(party, Integer.MaxValue).Count
+        Dim activity As Integer = GetChatHistory(party, Integer.MaxValue).Count
         If activity > 100 Then
             LogInfo($"High chat activity detected in party: {party}")
         End If
@@ -194,8 +193,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ProcessStreamActivity(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
-        Dim activity As Integer
-        activity = metrics.Values.Sum(Function(count) CInt(count))
+        Dim activity As Integer = metrics.Values.Sum(Function(count) CInt(count))
         If activity > 10 Then
             LogInfo($"High stream activity detected for party: {party}")
         End If
@@ -241,7 +239,7 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub ProcessUserConnectionCount()
-        Dim connectionCount
+        Dim connectionCount As Integer
         SyncLock UserDatabase
             connectionCount = UserDatabase.Values.Where(Function(u) u.IsOnline).Count()
         End SyncLock
@@ -322,8 +320,7 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ProcessStreamActivityCheck(ByVal party As String)
         Dim metrics = GetPartyAnalytics(party)
-        Dim activity As Integer
-        activity = metrics.Values.Sum(Function(count) CInt(count))
+        Dim activity As Integer = metrics.Values.Sum(Function(count) CInt(count))
         If activity > 5 Then
             LogInfo($"High stream activity for party: {party}")
         End If

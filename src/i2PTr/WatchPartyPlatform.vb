@@ -249,16 +249,15 @@ Partial Public Class WatchPartyPlatform
     End Function
 
     Public Function GenerateInviteLink(partyId As String, inviterId As String) As String
-        Dim targetPartyId = partyId
         SyncLock ActiveWatchParties
-            Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
+            Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
             ' An empty string means the party was not found, so callers must check for it.
             If party Is Nothing Then Return String.Empty
         End SyncLock
 
         Dim invite = New PartyInvite With {
-            .PartyId = targetPartyId,
+            .PartyId = partyId,
             .InviterId = inviterId,
             .Expiry = DateTime.UtcNow.AddHours(24),
             .Token = SecurityManager.GenerateToken()
@@ -371,8 +370,7 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub LogError(methodName As String, ex As Exception)
-        Dim entry As LogEntry
-        entry = New LogEntry With {
+        Dim entry = New LogEntry With {
             .Timestamp = DateTime.UtcNow,
             .Message = $"Error in {methodName}: {ex.Message}"
         }
@@ -428,13 +426,12 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub UpdatePartyStatus(partyId As String, status As String)
-        Dim targetPartyId = partyId
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
         If party Is Nothing Then Return
 
         BroadcastPartyUpdate(party)
-        LogInfo($"Party {targetPartyId} status updated to {status}")
+        LogInfo($"Party {partyId} status updated to {status}")
     End Sub
 
     Private Sub HandleNetworkDisruption(userId As String)
@@ -460,8 +457,7 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub ValidatePartyAccess(userId As String, partyId As String)
-        Dim targetPartyId = partyId
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
         ' A party that does not exist is treated the same as a user who is not a participant.
         If party Is Nothing OrElse Not party.Participants.Contains(userId) Then Throw New UnauthorizedAccessException("User not authorized for party")
@@ -475,13 +471,12 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Private Sub UpdateStreamConfiguration(partyId As String)
-        Dim targetPartyId = partyId
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
         If party Is Nothing Then Return
 
         StreamingService.SendUpdate(party.HostId, "CONFIG:UPDATE")
-        LogInfo($"Stream configuration updated for party: {targetPartyId}")
+        LogInfo($"Stream configuration updated for party: {partyId}")
     End Sub
 
     Private Sub ReconnectUser(userId As String, partyId As String)
@@ -506,15 +501,14 @@ Partial Public Class WatchPartyPlatform
     End Sub
 
     Public Sub InviteUserToParty(partyId As String, userId As String)
-        Dim targetPartyId = partyId
-        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = targetPartyId)
+        Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
 
         If party Is Nothing Then Return
 
         party.Participants.Add(userId)
         BroadcastPartyUpdate(party)
 
-        LogInfo($"User {userId} invited to party: {targetPartyId}")
+        LogInfo($"User {userId} invited to party: {partyId}")
     End Sub
 
 End Class
