@@ -3,17 +3,17 @@ Partial Public Class WatchPartyPlatform
     Inherits Form
 
     ''' <summary>
-    ''' Unknown usernames are ignored. A user active within the last 30 minutes keeps their status.
+    ''' Unknown user ids are ignored. A user active within the last 30 minutes keeps their status.
     ''' </summary>
-    Private Sub ProcessUserLogout(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserLogout(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             ' The check is strictly greater than 30 whole minutes. TotalMinutes is fractional, so
             ' an idle time of 30.5 minutes logs the user out and exactly 30.0 does not.
             ' LastActivity is written with DateTime.UtcNow, so it must stay in UTC for this
             ' subtraction to hold. A future LastActivity gives a negative span and never logs out.
             If DateTime.UtcNow.Subtract(user.LastActivity).TotalMinutes > 30 Then
-                HandleUserSession(username, SessionAction.Logout)
+                HandleUserSession(userId, SessionAction.Logout)
             End If
         End If
     End Sub
@@ -29,10 +29,10 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Generated platform usage report")
     End Sub
 
-    Private Sub ProcessStreamAccess(ByVal username As String, ByVal party As String)
+    Private Sub ProcessStreamAccess(ByVal userId As String, ByVal partyId As String)
         ' FirstOrDefault returns the first party with this Id, or Nothing. If Ids repeat, only the
         ' first match is ever checked.
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         ' OrElse short-circuits, so IsActive is never read on Nothing. A missing party and an
         ' inactive one raise the same exception, so callers cannot tell them apart.
         If watchParty Is Nothing OrElse Not watchParty.IsActive Then
@@ -40,11 +40,11 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub ProcessStreamFeedback(ByVal party As String, ByVal feedback As String)
+    Private Sub ProcessStreamFeedback(ByVal partyId As String, ByVal feedback As String)
         ' The payload is an anonymous object with Party and Feedback properties, not the
         ' dictionary shape used by the other events.
-        AnalyticsEngine.TrackEvent("StreamFeedback", New With {.Party = party, .Feedback = feedback})
-        LogInfo($"Processed stream feedback for party: {party}")
+        AnalyticsEngine.TrackEvent("StreamFeedback", New With {.Party = partyId, .Feedback = feedback})
+        LogInfo($"Processed stream feedback for party: {partyId}")
     End Sub
 
     Private Sub ProcessAnalyticsUpdate()
@@ -67,12 +67,12 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub ProcessUserReconnect(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserReconnect(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             ' Activity is refreshed only when the session validates. On failure LastActivity stays
             ' old, so the user remains due for the idle logout.
-            If SecurityManager.ValidateSession(username) Then
+            If SecurityManager.ValidateSession(userId) Then
                 ' The timestamp is set before SaveUser so the stored copy carries the new
                 ' time.
                 user.LastActivity = DateTime.UtcNow
@@ -81,12 +81,12 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub ProcessUserDataCaching(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserDataCaching(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
-            Dim cacheKey = $"user_{username}"
+            Dim cacheKey = $"user_{userId}"
             Dim userData As String = GetSerializer()(user)
-            LogInfo($"Cached data for user: {username}")
+            LogInfo($"Cached data for user: {userId}")
         End If
     End Sub
 
@@ -97,21 +97,21 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub ProcessChatActivity(ByVal party As String)
-        Dim activity As Integer = GetChatHistory(party, Integer.MaxValue).Count
+    Private Sub ProcessChatActivity(ByVal partyId As String)
+        Dim activity As Integer = GetChatHistory(partyId, Integer.MaxValue).Count
         If activity > 100 Then
-            LogInfo($"High chat activity detected in party: {party}")
+            LogInfo($"High chat activity detected in party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessStreamQuality(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessStreamQuality(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim quality As Integer
         ' A party whose analytics carry no "stream_quality" metric gets 480, the quality
         ' GetRecommendedQuality gives an unknown user, and is not flagged.
         quality = CInt(If(metrics.ContainsKey("stream_quality"), metrics("stream_quality"), 480))
         If quality < 480 Then
-            LogInfo($"Low stream quality detected for party: {party}")
+            LogInfo($"Low stream quality detected for party: {partyId}")
         End If
     End Sub
 
@@ -123,27 +123,27 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub ProcessStreamReconnect(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            StreamingService.StartStream(party)
-            LogInfo($"Reconnected stream for party: {party}")
+    Private Sub ProcessStreamReconnect(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            StreamingService.StartStream(partyId)
+            LogInfo($"Reconnected stream for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserSettings(ByVal username As String, ByVal settings As Dictionary(Of String, String))
-        Dim user = GetUser(username)
+    Private Sub ProcessUserSettings(ByVal userId As String, ByVal settings As Dictionary(Of String, String))
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
-            UpdateUserPreferences(username, settings)
-            LogInfo($"Processed settings for user: {username}")
+            UpdateUserPreferences(userId, settings)
+            LogInfo($"Processed settings for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessChatAccess(ByVal username As String, ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessChatAccess(ByVal userId As String, ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         ' The user must be listed in Participants. A missing party and a non-member both end in
         ' the same UnauthorizedAccessException.
-        If watchParty Is Nothing OrElse Not watchParty.Participants.Contains(username) Then
+        If watchParty Is Nothing OrElse Not watchParty.Participants.Contains(userId) Then
             Throw New UnauthorizedAccessException("User not authorized for chat")
         End If
     End Sub
@@ -166,75 +166,75 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Processed analytics report")
     End Sub
 
-    Private Sub ProcessStreamSettings(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
+    Private Sub ProcessStreamSettings(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
             ' The host's id is passed here, not the party id that the other StreamingService calls
             ' receive.
-            StreamingService.SendUpdate(stream.HostId, "SETTINGS:UPDATE")
-            LogInfo($"Updated stream settings for party: {party}")
+            StreamingService.SendUpdate(watchParty.HostId, "SETTINGS:UPDATE")
+            LogInfo($"Updated stream settings for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserTimeout(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserTimeout(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             ' A timeout logs the user out unconditionally, with no idle-time check as in
             ' ProcessUserLogout.
-            HandleUserSession(username, SessionAction.Logout)
-            LogInfo($"Handled timeout for user: {username}")
+            HandleUserSession(userId, SessionAction.Logout)
+            LogInfo($"Handled timeout for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessPartyFeedback(ByVal party As String, ByVal feedback As String)
-        AnalyticsEngine.TrackEvent("PartyFeedback", New With {.Party = party, .Feedback = feedback})
-        LogInfo($"Processed feedback for party: {party}")
+    Private Sub ProcessPartyFeedback(ByVal partyId As String, ByVal feedback As String)
+        AnalyticsEngine.TrackEvent("PartyFeedback", New With {.Party = partyId, .Feedback = feedback})
+        LogInfo($"Processed feedback for party: {partyId}")
     End Sub
 
-    Private Sub ProcessStreamActivity(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessStreamActivity(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim activity As Integer = metrics.Values.Sum(Function(count) CInt(count))
         If activity > 10 Then
-            LogInfo($"High stream activity detected for party: {party}")
+            LogInfo($"High stream activity detected for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessChatSettings(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessChatSettings(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
-            LogInfo($"Updated chat settings for party: {party}")
+            LogInfo($"Updated chat settings for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserActivity(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserActivity(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             ' Unlike ProcessUserReconnect, this refreshes activity without a session check.
             user.LastActivity = DateTime.UtcNow
             SaveUser(user)
-            LogInfo($"Processed activity for user: {username}")
+            LogInfo($"Processed activity for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessPartySettingsValidation(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessPartySettingsValidation(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
-            LogInfo($"Validated settings for party: {party}")
+            LogInfo($"Validated settings for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserDataArchive(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserDataArchive(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             Dim archive As String = GetSerializer()(user)
-            LogInfo($"Archived data for user: {username}")
+            LogInfo($"Archived data for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessStreamSettingsUpdate(ByVal party As String, ByVal settings As Dictionary(Of String, String))
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            LogInfo($"Processed stream settings for party: {party}")
+    Private Sub ProcessStreamSettingsUpdate(ByVal partyId As String, ByVal settings As Dictionary(Of String, String))
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            LogInfo($"Processed stream settings for party: {partyId}")
         End If
     End Sub
 
@@ -252,30 +252,30 @@ Partial Public Class WatchPartyPlatform
     ''' No party lookup happens here, so an unknown id still reaches GetPartyAnalytics and the
     ''' tracker.
     ''' </summary>
-    Private Sub ProcessPartyMetrics(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessPartyMetrics(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("PartyMetrics", metrics)
-        LogInfo($"Updated metrics for party: {party}")
+        LogInfo($"Updated metrics for party: {partyId}")
     End Sub
 
-    Private Sub ProcessStreamTimeout(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            ' EndStream is keyed by the party id, the same key that StartStream uses.
-            StreamingService.EndStream(party)
-            LogInfo($"Handled stream timeout for party: {party}")
-        End If
-    End Sub
-
-    Private Sub ProcessPartyChatSettings(ByVal party As String, ByVal settings As Dictionary(Of String, String))
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessStreamTimeout(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
-            LogInfo($"Processed chat settings for party: {party}")
+            ' EndStream is keyed by the party id, the same key that StartStream uses.
+            StreamingService.EndStream(partyId)
+            LogInfo($"Handled stream timeout for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserValidation(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessPartyChatSettings(ByVal partyId As String, ByVal settings As Dictionary(Of String, String))
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            LogInfo($"Processed chat settings for party: {partyId}")
+        End If
+    End Sub
+
+    Private Sub ProcessUserValidation(ByVal userId As String)
+        Dim user = GetUser(userId)
         ' Unknown and offline users are rejected alike. The exception is the only signal, because
         ' nothing is returned.
         If user Is Nothing OrElse Not user.IsOnline Then
@@ -292,37 +292,37 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Archived analytics data")
     End Sub
 
-    Private Sub ProcessPartyActivity(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessPartyActivity(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
-            LogInfo($"Processed activity for party: {party}")
+            LogInfo($"Processed activity for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserMetrics(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserMetrics(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
             AnalyticsEngine.TrackEvent("UserMetrics", metrics)
-            LogInfo($"Updated metrics for user: {username}")
+            LogInfo($"Updated metrics for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessPartyTimeout(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessPartyTimeout(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
             EndWatchParty(watchParty)
-            LogInfo($"Handled timeout for party: {party}")
+            LogInfo($"Handled timeout for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessStreamActivityCheck(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessStreamActivityCheck(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim activity As Integer = metrics.Values.Sum(Function(count) CInt(count))
         If activity > 5 Then
-            LogInfo($"High stream activity for party: {party}")
+            LogInfo($"High stream activity for party: {partyId}")
         End If
     End Sub
 
@@ -335,39 +335,39 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Updated analytics settings")
     End Sub
 
-    Private Sub ProcessStreamSettingsCheck(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            LogInfo($"Validated stream settings for party: {party}")
+    Private Sub ProcessStreamSettingsCheck(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            LogInfo($"Validated stream settings for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessStreamDataArchive(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            Dim archive As String = GetSerializer()(stream)
-            LogInfo($"Archived stream data for party: {party}")
+    Private Sub ProcessStreamDataArchive(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            Dim archive As String = GetSerializer()(watchParty)
+            LogInfo($"Archived stream data for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserConnections(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserConnections(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             ' Offline users get no connection update, but the log entry is still written for any
             ' known user.
             If user.IsOnline Then
-                StreamingService.ConnectUser(username)
+                StreamingService.ConnectUser(userId)
             End If
-            LogInfo($"Processed connections for user: {username}")
+            LogInfo($"Processed connections for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessPartySizeCheck(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessPartySizeCheck(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
             ' Strictly more than 50: a party of 50 is not flagged, one of 51 is.
             If watchParty.Participants.Count > 50 Then
-                LogInfo($"High activity detected in party: {party}")
+                LogInfo($"High activity detected in party: {partyId}")
             End If
         End If
     End Sub
@@ -376,22 +376,22 @@ Partial Public Class WatchPartyPlatform
     ''' Like ProcessPartyMetrics, this tracks metrics for any id without checking that the party
     ''' exists.
     ''' </summary>
-    Private Sub ProcessStreamMetrics(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessStreamMetrics(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("StreamMetrics", metrics)
-        LogInfo($"Updated stream metrics for party: {party}")
+        LogInfo($"Updated stream metrics for party: {partyId}")
     End Sub
 
-    Private Sub ProcessUserDisconnect(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserDisconnect(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
-            HandleUserSession(username, SessionAction.Logout)
-            LogInfo($"Handled disconnection for user: {username}")
+            HandleUserSession(userId, SessionAction.Logout)
+            LogInfo($"Handled disconnection for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessPartyConnections(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessPartyConnections(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
             ' Connections are updated one participant at a time. An exception from
             ' ConnectUser stops the loop, leaves later participants untouched and skips the
@@ -399,7 +399,7 @@ Partial Public Class WatchPartyPlatform
             For Each participant In watchParty.Participants
                 StreamingService.ConnectUser(participant)
             Next
-            LogInfo($"Processed connections for party: {party}")
+            LogInfo($"Processed connections for party: {partyId}")
         End If
     End Sub
 
@@ -410,38 +410,38 @@ Partial Public Class WatchPartyPlatform
         End If
     End Sub
 
-    Private Sub ProcessPartyMetricsArchive(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessPartyMetricsArchive(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim archive As String = GetSerializer()(metrics)
-        LogInfo($"Archived metrics for party: {party}")
+        LogInfo($"Archived metrics for party: {partyId}")
     End Sub
 
-    Private Sub ProcessStreamConnections(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            StreamingService.StartStream(party)
-            LogInfo($"Processed stream connections for party: {party}")
+    Private Sub ProcessStreamConnections(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            StreamingService.StartStream(partyId)
+            LogInfo($"Processed stream connections for party: {partyId}")
         End If
     End Sub
 
-    Private Sub ProcessUserConnectionsUpdate(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserConnectionsUpdate(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             If user.IsOnline Then
-                StreamingService.ConnectUser(username)
+                StreamingService.ConnectUser(userId)
             End If
-            LogInfo($"Updated connections for user: {username}")
+            LogInfo($"Updated connections for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessStreamConnectionsCheck(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessStreamConnectionsCheck(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty IsNot Nothing Then
             Dim connections = watchParty.Participants.Count
             ' Strictly more than 100 participants. A participant count of exactly 100 is not
             ' flagged.
             If connections > 100 Then
-                LogInfo($"High stream connections for party: {party}")
+                LogInfo($"High stream connections for party: {partyId}")
             End If
         End If
     End Sub
@@ -460,39 +460,39 @@ Partial Public Class WatchPartyPlatform
     ''' <summary>
     ''' This throws for an unknown party, whereas most party handlers here silently do nothing.
     ''' </summary>
-    Private Sub ProcessPartyAccess(ByVal party As String)
-        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
+    Private Sub ProcessPartyAccess(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If watchParty Is Nothing Then
             Throw New InvalidOperationException("Party not found")
         End If
     End Sub
 
-    Private Sub ProcessUserMetricsArchive(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserMetricsArchive(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
             Dim archive As String = GetSerializer()(metrics)
-            LogInfo($"Archived metrics for user: {username}")
+            LogInfo($"Archived metrics for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessPartyMetricsUpdate(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessPartyMetricsUpdate(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         AnalyticsEngine.TrackEvent("PartyMetricsUpdate", metrics)
-        LogInfo($"Processed metrics update for party: {party}")
+        LogInfo($"Processed metrics update for party: {partyId}")
     End Sub
 
     ''' <summary>
     ''' This one-argument overload connects the stream and never throws. The two-argument
     ''' ProcessStreamAccess only validates and connects nothing.
     ''' </summary>
-    Private Sub ProcessStreamAccess(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream IsNot Nothing Then
-            StreamingService.StartStream(party)
-            LogInfo($"Updated stream access for party: {party}")
+    Private Sub ProcessStreamAccess(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty IsNot Nothing Then
+            StreamingService.StartStream(partyId)
+            LogInfo($"Updated stream access for party: {partyId}")
         End If
     End Sub
 
@@ -502,28 +502,28 @@ Partial Public Class WatchPartyPlatform
         LogInfo("Handled analytics timeout")
     End Sub
 
-    Private Sub ProcessUserMetricsValidation(ByVal username As String)
-        Dim user = GetUser(username)
+    Private Sub ProcessUserMetricsValidation(ByVal userId As String)
+        Dim user = GetUser(userId)
         If user IsNot Nothing Then
             Dim metrics As New Dictionary(Of String, Object) From {
                 {"last_activity", user.LastActivity}
             }
             AnalyticsEngine.TrackEvent("UserMetricsUpdate", metrics)
-            LogInfo($"Processed metrics update for user: {username}")
+            LogInfo($"Processed metrics update for user: {userId}")
         End If
     End Sub
 
-    Private Sub ProcessStreamValidation(ByVal party As String)
-        Dim stream = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = party)
-        If stream Is Nothing Then
+    Private Sub ProcessStreamValidation(ByVal partyId As String)
+        Dim watchParty = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
+        If watchParty Is Nothing Then
             Throw New InvalidOperationException("Stream not found")
         End If
     End Sub
 
-    Private Sub ProcessStreamMetricsArchive(ByVal party As String)
-        Dim metrics = GetPartyAnalytics(party)
+    Private Sub ProcessStreamMetricsArchive(ByVal partyId As String)
+        Dim metrics = GetPartyAnalytics(partyId)
         Dim archive As String = GetSerializer()(metrics)
-        LogInfo($"Archived stream metrics for party: {party}")
+        LogInfo($"Archived stream metrics for party: {partyId}")
     End Sub
 
 End Class
