@@ -93,8 +93,7 @@ Public Class FanResponseController
 
     ' Sample social media text
     Private Function FetchSocialMediaData() As String
-        Dim socialData As String = "The match is great! Fans are excited and love the atmosphere. Some are angry about the referee."
-        Return socialData
+        Return "The match is great! Fans are excited and love the atmosphere. Some are angry about the referee."
     End Function
 
     ' Simulate sensor data for demonstration
@@ -193,11 +192,10 @@ Public Class FanResponseController
     ' Fetch broadcast data from the social media stream
     Private Async Function AggregateBroadcastDataAsync(cancellationToken As Threading.CancellationToken) As Task(Of List(Of String))
         Dim broadcastData As New List(Of String)()
-        Dim socialMediaData As String
-        socialMediaData = My.Settings.SocialMediaStreamUrl
+        Dim streamUrl As String = My.Settings.SocialMediaStreamUrl
 
         Try
-            Using response As HttpResponseMessage = Await socialMediaStream.GetAsync(socialMediaData, cancellationToken)
+            Using response As HttpResponseMessage = Await socialMediaStream.GetAsync(streamUrl, cancellationToken)
                 If response.IsSuccessStatusCode Then
                     Dim data As String = Await response.Content.ReadAsStringAsync()
                     ' Process the incoming data and update the broadcastData list
@@ -206,9 +204,7 @@ Public Class FanResponseController
                 End If
             End Using
         Catch ex As OperationCanceledException
-        Catch ex As Exception
-            ' A failed fetch reaches the caller instead of passing as an empty result.
-            Throw
+            ' Any other failure reaches the caller instead of passing as an empty result.
         End Try
 
         Return broadcastData
@@ -230,8 +226,7 @@ Public Class FanResponseController
         Dim recentData As Double() = sensorData.Skip(sensorData.Count - historicalData).Take(historicalData).ToArray()
 
         ' Calculate weighted average for prediction
-        Dim prediction As Double = recentData.Zip(weights, Function(d, w) d * w).Sum()
-        Return prediction
+        Return recentData.Zip(weights, Function(d, w) d * w).Sum()
     End Function
 
     ' Queue a fan reaction log entry
@@ -244,8 +239,8 @@ Public Class FanResponseController
     End Sub
 
     ' Render heatmap data onto the PictureBox
-    Private Sub RenderHeatmap(wrmBackground As PictureBox, heatmapData As Double(,))
-        Dim heatmap As New Bitmap(wrmBackground.Width, wrmBackground.Height)
+    Private Sub RenderHeatmap(heatmapBox As PictureBox, heatmapData As Double(,))
+        Dim heatmap As New Bitmap(heatmapBox.Width, heatmapBox.Height)
 
         Using g As Graphics = Graphics.FromImage(heatmap)
             g.Clear(Color.Black)
@@ -253,8 +248,8 @@ Public Class FanResponseController
             Dim rows As Integer = heatmapData.GetLength(0)
             Dim cols As Integer = heatmapData.GetLength(1)
 
-            Dim cellWidth As Double = wrmBackground.Width / cols
-            Dim cellHeight As Double = wrmBackground.Height / rows
+            Dim cellWidth As Double = heatmapBox.Width / cols
+            Dim cellHeight As Double = heatmapBox.Height / rows
 
             For y As Integer = 0 To rows - 1
                 For x As Integer = 0 To cols - 1
@@ -273,13 +268,13 @@ Public Class FanResponseController
 
         ' Update PictureBox with the heatmap
         ' The bitmap it replaces is disposed once the box no longer shows it.
-        Dim previous As Image = wrmBackground.Image
-        If wrmBackground.InvokeRequired Then
+        Dim previous As Image = heatmapBox.Image
+        If heatmapBox.InvokeRequired Then
             ' Controls may only be touched on the thread that created them, so the bitmap is
             ' passed through Invoke.
-            wrmBackground.Invoke(New Action(Of Bitmap)(Sub(image) wrmBackground.Image = image), heatmap)
+            heatmapBox.Invoke(New Action(Of Bitmap)(Sub(image) heatmapBox.Image = image), heatmap)
         Else
-            wrmBackground.Image = heatmap
+            heatmapBox.Image = heatmap
         End If
         previous?.Dispose()
     End Sub
@@ -293,26 +288,25 @@ Public Class FanResponseController
         End If
 
         Dim totalReactions As Integer = fanReactions.Values.Sum()
-        ' A positive reaction counts 1 and a negative one -1: the two averages are their shares of
+        ' A positive reaction counts 1 and a negative one -1: the two shares are their parts of
         ' all reactions, so baseValue is the average reaction, from -1 to 1.
-        Dim historicalAverage As Object = If(fanReactions.ContainsKey("Positive"), fanReactions("Positive"), 0) / totalReactions
-        Dim currentAverage As Object = If(fanReactions.ContainsKey("Negative"), fanReactions("Negative"), 0) / totalReactions
+        Dim positiveShare As Double = If(fanReactions.ContainsKey("Positive"), fanReactions("Positive"), 0) / totalReactions
+        Dim negativeShare As Double = If(fanReactions.ContainsKey("Negative"), fanReactions("Negative"), 0) / totalReactions
         ' Example of using historical data for base value
-        Dim baseValue As Object = historicalAverage - currentAverage
+        Dim baseValue As Double = positiveShare - negativeShare
         Dim random As New Random()
         For i As Integer = 0 To historicalDataPoints - 1
             Dim noise As Double = (random.NextDouble() - 0.5) * 0.1
             ' A half sine wave from 0 up to 0.2 and back, plus noise within ±0.05.
             Dim pattern As Double = Math.Sin(i * Math.PI / historicalDataPoints) * 0.2
-            predictedReactions.Add(Math.Min(1.0, Math.Max(-1.0, CDbl(baseValue + noise + pattern))))
+            predictedReactions.Add(Math.Min(1.0, Math.Max(-1.0, baseValue + noise + pattern)))
         Next
         Return predictedReactions
     End Function
 
     ' Export fan reactions based on mood data for historical or predictive analysis
     Private Sub ExportFanReactions(filePath As String)
-        Dim dataPoints As Object
-        dataPoints = String.Join(Environment.NewLine, fanReactions.Select(Function(r) $"{r.Key}: {r.Value}"))
+        Dim dataPoints As String = String.Join(Environment.NewLine, fanReactions.Select(Function(r) $"{r.Key}: {r.Value}"))
         Try
             File.WriteAllText(filePath, dataPoints)
         Catch ex As Exception
