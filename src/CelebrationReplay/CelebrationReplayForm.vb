@@ -126,10 +126,9 @@ Public Class CelebrationReplayForm : Inherits Form
 
         For Each playerId In avatarPositions.Keys.ToList()
             Dim pos = avatarPositions(playerId)
-            Dim offset As Single = amplitude
             ' Each frame's step is a sine of the frame, so the avatars hop up to about 2 × amplitude
             ' and back down over a cycle of about 63 frames.
-            avatarPositions(playerId) = pos + New Vector3(0, -offset * interpolationFactor * CSng(Math.Sin(frame * interpolationFactor)), 0)
+            avatarPositions(playerId) = pos + New Vector3(0, -amplitude * interpolationFactor * CSng(Math.Sin(frame * interpolationFactor)), 0)
         Next
     End Sub
 
@@ -297,8 +296,7 @@ Public Class CelebrationReplayForm : Inherits Form
             Dim distance As Single = Vector3.Distance(position, lastPosition)
             ' A stored position 250 px away gives 1.5. Distances of 750 px or more are held at
             ' 0.5. An id with no stored position gets 1.0.
-            Dim speed As Single = Math.Max(0.5F, 2.0F - distance / 500.0F)
-            Return speed
+            Return Math.Max(0.5F, 2.0F - distance / 500.0F)
         End If
         Return 1.0F
     End Function
@@ -361,9 +359,8 @@ Public Class CelebrationReplayForm : Inherits Form
 
     Public Sub InterpolateKeyFrames(frame As Integer)
         ' Interpolate between key frames for smooth animations
-        Dim totalFrames As Integer = totalReplayFrames
         ' For example, frame 150 of 300 gives 0.5.
-        Dim interpolationFactor As Single = CSng(frame / totalFrames)
+        Dim interpolationFactor As Single = CSng(frame / totalReplayFrames)
 
         Dim keyFrameAPositions As New Dictionary(Of String, Vector3)()
         Dim keyFrameBPositions As New Dictionary(Of String, Vector3)()
@@ -467,7 +464,6 @@ Public Class CelebrationReplayForm : Inherits Form
         ' at all.
         For x As Integer = 1 To original.Width - 2
             For y As Integer = 1 To original.Height - 2
-                Dim sum As New Color
                 Dim rSum As Single = 0, gSum As Single = 0, bSum As Single = 0
                 Dim aSum As Single = 0
 
@@ -487,13 +483,13 @@ Public Class CelebrationReplayForm : Inherits Form
                 Next
 
                 ' Scale sums to be within 0-255 and set the blurred pixel
-                sum = Color.FromArgb(
+                Dim blurred As Color = Color.FromArgb(
                     Math.Min(255, CInt(aSum)),
                     Math.Min(255, CInt(rSum)),
                     Math.Min(255, CInt(gSum)),
                     Math.Min(255, CInt(bSum))
                 )
-                filtered.SetPixel(x, y, sum)
+                filtered.SetPixel(x, y, blurred)
             Next
         Next
 
@@ -514,19 +510,17 @@ Public Class CelebrationReplayForm : Inherits Form
         Dim deltaX As Single = secondPos.X - firstPos.X
         Dim deltaY As Single = secondPos.Y - firstPos.Y
 
-        Dim angle As Single
-        angle = CSng(Math.Atan2(deltaY, deltaX) * 180 / Math.PI)
+        Dim angle As Single = CSng(Math.Atan2(deltaY, deltaX) * 180 / Math.PI)
 
         Return If(angle < 0, angle + 360, angle)
     End Function
 
     Public Sub UpdateSwirlPositions(frame As Integer)
-        Dim amplitude As Single = 50.0F
+        Dim radius As Single = 50.0F
         Dim angularSpeed As Single = 0.15F
 
         For Each playerId In avatarPositions.Keys.ToList()
             Dim centerPos = avatarPositions(playerId)
-            Dim radius As Single = amplitude
             avatarPositions(playerId) = centerPos + New Vector3(radius * CSng(Math.Cos(frame * angularSpeed)), radius * CSng(Math.Sin(frame * angularSpeed)), 0)
         Next
     End Sub
@@ -700,8 +694,7 @@ Public Class CelebrationReplayForm : Inherits Form
         For Each playerId In avatarPositions.Keys
             If playerAvatars.ContainsKey(playerId) Then
                 Dim pos = avatarPositions(playerId)
-                Dim shadowPosition As PointF
-                shadowPosition = New PointF(pos.X, pos.Y)
+                Dim shadowPosition As New PointF(pos.X, pos.Y)
                 Dim shadowWidth As Single = 80.0F
                 Dim shadowHeight As Single = 30.0F
 
@@ -774,8 +767,7 @@ Public Class CelebrationReplayForm : Inherits Form
 
         Dim inclineRad As Single = 2.0F
         Dim heightOfCone As Single = radius * CSng(Math.Pow(rand.NextDouble(), 1.0 / 3.0))
-        Dim spread As Single
-        spread = CSng(Math.Sin(elevationAngle * inclineRad))
+        Dim spread As Single = CSng(Math.Sin(elevationAngle * inclineRad))
         Dim x As Single = heightOfCone * spread
         Dim y As Single = heightOfCone * spread
         Dim z As Single = heightOfCone
