@@ -194,8 +194,7 @@ Public Class FanCommentary
 
     ' Method to save the recorded commentary to a file
     Private Sub SaveCommentary()
-        Dim fileName As String
-        fileName = $"commentary_{_currentGameID}.txt"
+        Dim fileName As String = $"commentary_{_currentGameID}.txt"
         Dim commentaryFile As String = Path.Combine(_commentaryFilePath, fileName)
         File.WriteAllLines(commentaryFile, _userCommentary)
         Console.WriteLine($"Commentary saved to {commentaryFile}.")

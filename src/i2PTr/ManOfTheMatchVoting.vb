@@ -549,7 +549,7 @@ Public Class ManOfTheMatchVoting
     Public Sub LogVotingStateAsync(logFilePath As String)
         If String.IsNullOrWhiteSpace(logFilePath) Then Throw New ArgumentException("Log file path cannot be empty.", NameOf(logFilePath))
 
-        Task.Run(Async Function()
+        Task.Run(Sub()
                      Try
                          Dim logEntries As New List(Of String)
                          SyncLock _lock
@@ -564,7 +564,7 @@ Public Class ManOfTheMatchVoting
                          File.AppendAllLines(logFilePath, logEntries)
                      Catch ex As Exception
                      End Try
-                 End Function)
+                 End Sub)
     End Sub
 
     ''' <summary>
