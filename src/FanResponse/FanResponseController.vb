@@ -192,10 +192,10 @@ Public Class FanResponseController
     ' Fetch broadcast data from the social media stream
     Private Async Function AggregateBroadcastDataAsync(cancellationToken As Threading.CancellationToken) As Task(Of List(Of String))
         Dim broadcastData As New List(Of String)()
-        Dim streamUrl As String = My.Settings.SocialMediaStreamUrl
+        Dim socialMediaStreamUrl As String = My.Settings.SocialMediaStreamUrl
 
         Try
-            Using response As HttpResponseMessage = Await socialMediaStream.GetAsync(streamUrl, cancellationToken)
+            Using response As HttpResponseMessage = Await socialMediaStream.GetAsync(socialMediaStreamUrl, cancellationToken)
                 If response.IsSuccessStatusCode Then
                     Dim data As String = Await response.Content.ReadAsStringAsync()
                     ' Process the incoming data and update the broadcastData list

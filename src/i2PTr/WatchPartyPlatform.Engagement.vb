@@ -156,11 +156,11 @@ Namespace i2PTr
 
             For Each userId In watchParty.Participants
 
-                Dim points = rewardCalculator.CalculatePoints(rewardData)
+                Dim calculatedPoints = rewardCalculator.CalculatePoints(rewardData)
 
                 ' Dictionary.Add throws ArgumentException if a participant id appears twice, and
                 ' users earlier in the loop keep their updated points.
-                rewardDistributions.Add(userId, points)
+                rewardDistributions.Add(userId, calculatedPoints)
 
                 Dim user As UserAccount = GetUser(userId)
 
@@ -168,7 +168,7 @@ Namespace i2PTr
 
                     ' Points overwrite any earlier "reward_points" value rather than adding to it.
                     ' They are stored as text because Preferences maps strings to strings.
-                    user.Preferences.AddOrUpdate("reward_points", points.ToString(), Function(k, v) points.ToString())
+                    user.Preferences.AddOrUpdate("reward_points", calculatedPoints.ToString(), Function(k, v) calculatedPoints.ToString())
 
                     SaveUser(user)
 

@@ -29,8 +29,8 @@ Partial Public Class WatchPartyPlatform
         Dim metrics = New Dictionary(Of String, Object) From {
             {"last_activity", user.LastActivity}
         }
-        ' ReportUserMetrics sends the same event name and payload, so the analytics side cannot tell which of
-        ' the two methods produced an event.
+        ' ReportUserMetrics sends the same event name and payload, so the analytics side cannot
+        ' tell which of the two methods produced an event.
         AnalyticsEngine.TrackEvent("UserMetricsMonitor", metrics)
         LogInfo($"Monitored metrics for user: {userId}")
     End Sub
@@ -48,8 +48,8 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' ProcessPartyAccessUpdate, MonitorPartyAccess and UpdatePartyAccessMonitor also pass the party to BroadcastPartyUpdate. Only the log text differs between
-        ' them.
+        ' ProcessPartyAccessUpdate, MonitorPartyAccess and UpdatePartyAccessMonitor also pass the
+        ' party to BroadcastPartyUpdate. Only the log text differs between them.
         BroadcastPartyUpdate(party)
         LogInfo($"Updated access for party: {partyId}")
     End Sub
@@ -58,8 +58,8 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' HandleStreamAccessTimeout makes the same call, so a disconnection and a stream access timeout are handled
-        ' identically.
+        ' HandleStreamAccessTimeout makes the same call, so a disconnection and a stream access
+        ' timeout are handled identically.
         StreamingService.EndStream(partyId)
         LogInfo($"Handled stream disconnection for party: {partyId}")
     End Sub
@@ -142,8 +142,8 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' HandlePartyAccessTimeout and HandlePartyConnectionsTimeout also call EndWatchParty, so disconnection and both kinds of timeout end in the
-        ' same party handling.
+        ' HandlePartyAccessTimeout and HandlePartyConnectionsTimeout also call EndWatchParty, so
+        ' disconnection and both kinds of timeout end in the same party handling.
         EndWatchParty(party)
         LogInfo($"Handled disconnection for party: {partyId}")
     End Sub
@@ -298,8 +298,8 @@ Partial Public Class WatchPartyPlatform
         Dim party = ActiveWatchParties.FirstOrDefault(Function(p) p.PartyId = partyId)
         If party Is Nothing Then Return
 
-        ' ProcessStreamConnectionsUpdate and MonitorStreamAccess make the same call, so changing this streaming call affects all three
-        ' paths.
+        ' ProcessStreamConnectionsUpdate and MonitorStreamAccess make the same call, so changing
+        ' this streaming call affects all three paths.
         StreamingService.StartStream(partyId)
         LogInfo($"Processed stream access update for party: {partyId}")
     End Sub
@@ -479,7 +479,8 @@ Partial Public Class WatchPartyPlatform
 
     Private Sub ProcessPartyMetricsMonitorUpdate(ByVal partyId As String)
         Dim metrics = GetPartyAnalytics(partyId)
-        ' UpdatePartyMetricsMonitor uses this same event name, so analytics sees both methods as one event stream.
+        ' UpdatePartyMetricsMonitor uses this same event name, so analytics sees both methods as
+        ' one event stream.
         AnalyticsEngine.TrackEvent("PartyMetricsMonitorUpdate", metrics)
         LogInfo($"Processed metrics monitor update for party: {partyId}")
     End Sub
